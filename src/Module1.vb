@@ -10,7 +10,7 @@ Module Module1
     Public _Odp_OK As String = "{" & Chr(34) & "success" & Chr(34) & ":true," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
     Public _Last_Error As String = "{" & Chr(34) & "success" & Chr(34) & ":true," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
 
-    Public Sub Odczytaj_Licencje(wymus_pobranie_licencji As Boolean, form, _Baza As String)
+    Public Sub Odczytaj_Licencje(wymus_pobranie_licencji As Boolean, form As Object, _Baza As String)
         If (Not wymus_pobranie_licencji AndAlso Osatnio_Pobrano_Licencje.ContainsKey(_Baza.ToUpper)) AndAlso Osatnio_Pobrano_Licencje(_Baza.ToUpper()) >= CDate(Format(Now, "yyyy-MM-dd")) Then
             _writeFileLOG("Odczytaj_Licencje => Była pobrana: " & Format(Osatnio_Pobrano_Licencje(_Baza.ToUpper()), "yyyy-MM-dd"), form)
         Else
@@ -209,7 +209,7 @@ Module Module1
         Dim pom As String = Mid(licencja_bin2, _poz, 1)
         Return IIf(pom = 1, True, False)
     End Function
-    Public Sub _writeFileLOG(_par As String, form)
+    Public Sub _writeFileLOG(_par As String, form As Object)
         Dim _Netwrok_IP As String = ""
         Try
             Dim forwardedIpAddresses As String = CStr(form.context.Request.ServerVariables("HTTP_X_FORWARDED_FOR"))
@@ -285,7 +285,7 @@ Module Module1
             Return ""
         End If
     End Function
-    Public Function _Czy_Integer(_Funkcja_Wolajaca As String, _par As String, _form) As String
+    Public Function _Czy_Integer(_Funkcja_Wolajaca As String, _par As String, _form As Object) As String
         If _par.Trim = "" Then _par = "empty"
         Dim _res As String = _par.Replace(" ", "").Replace(".", ",")
         If IsNumeric(_res) Then
@@ -307,7 +307,7 @@ Module Module1
             Return _par
         End If
     End Function
-    Public Function Pobierz_XML_Stany(_baza As String, _Funkcja_Wolajaca As String, _form, _XML_Wersja As String, _Aktualizuj_FOTO As Boolean, _KEY_CONST As String, Optional _Od As Integer = 0, Optional _Ile As Integer = 0) As String
+    Public Function Pobierz_XML_Stany(_baza As String, _Funkcja_Wolajaca As String, _form As Object, _XML_Wersja As String, _Aktualizuj_FOTO As Boolean, _KEY_CONST As String, Optional _Od As Integer = 0, Optional _Ile As Integer = 0) As String
         _writeFileLOG("JK_Licencja", _form)
         Odczytaj_Licencje(False, _form, _baza)
         _writeFileLOG(_Funkcja_Wolajaca & " (_XML_Wersja = " & _XML_Wersja & " , _Aktualizuj_FOTO = " & _Aktualizuj_FOTO & " ; _Od = " & _Od & " ; _Ile = " & _Ile & " )", _form)
@@ -351,7 +351,7 @@ Module Module1
             Return Return_Blad("Posiadasz licencję " & _Licencja_Wersja & ", do uruchomienia tej metody wymagana jest licencja minimum PLUS 2!")
         End If
     End Function
-    Public Function Pobierz_Liste(_Funkcja_Wolajaca As String, _KEY As String, _form, _Konfiguracja As Boolean, _Baza As String, _Kolumny As String, _Warunek As String, _Sortowanie As String, Optional _Od As Integer = 0, Optional _Ile As Integer = 0) As String
+    Public Function Pobierz_Liste(_Funkcja_Wolajaca As String, _KEY As String, _form As Object, _Konfiguracja As Boolean, _Baza As String, _Kolumny As String, _Warunek As String, _Sortowanie As String, Optional _Od As Integer = 0, Optional _Ile As Integer = 0) As String
         _writeFileLOG(_Funkcja_Wolajaca & " (_Kolumny = " & _Kolumny & " ;  _Warunek = " & _Warunek.Replace("\'", "'").Replace("\""", """") & " ; _Sortowanie = " & _Sortowanie.Replace("\'", "'").Replace("\""", """") & " ; _Od = " & _Od & " ; _Ile = " & _Ile & ")", _form)
         If Czy_Sessja_Aktywna(_KEY, _Funkcja_Wolajaca, My.Settings._CzySprawdzacSesje.Trim.ToUpper = "TAK") Then
             Try
@@ -397,7 +397,7 @@ Module Module1
         End If
     End Function
 
-    Public Function pobierz_pieczatke_firmy(_Funkcja_Wolajaca As String, _KEY As String, _form, _opis_tablicy As String, _opis_elementu As String, _Baza As String) As String
+    Public Function pobierz_pieczatke_firmy(_Funkcja_Wolajaca As String, _KEY As String, _form As Object, _opis_tablicy As String, _opis_elementu As String, _Baza As String) As String
         _writeFileLOG(_Funkcja_Wolajaca, _form)
         If Czy_Sessja_Aktywna(_KEY, _Funkcja_Wolajaca, My.Settings._CzySprawdzacSesje.Trim.ToUpper = "TAK") Then
             Try
@@ -433,7 +433,7 @@ Module Module1
         End If
     End Function
 
-    Public Function Pobierz_Pozycje(_Funkcja_Wolajaca As String, _KEY As String, _form, _Konfiguracja As Boolean, _Baza As String, _Kolumny As String, _Warunek As String) As String
+    Public Function Pobierz_Pozycje(_Funkcja_Wolajaca As String, _KEY As String, _form As Object, _Konfiguracja As Boolean, _Baza As String, _Kolumny As String, _Warunek As String) As String
         _writeFileLOG(_Funkcja_Wolajaca & " (_Kolumny = " & _Kolumny & " ;  _Warunek = " & _Warunek.Replace("\'", "'").Replace("\""", """") & ")", _form)
         If Czy_Sessja_Aktywna(_KEY, _Funkcja_Wolajaca, My.Settings._CzySprawdzacSesje.Trim.ToUpper = "TAK") Then
             Try
@@ -478,7 +478,7 @@ Module Module1
     End Function
 
 #Region "Logowanie i obsługa Key (hasło)"
-    Public Function WyLogowanie(_KEY As String, _form) As String
+    Public Function WyLogowanie(_KEY As String, _form As Object) As String
         GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
         If Czy_Sessja_Aktywna(_KEY, "WyLogowanie", False) Then
             If Tabela_WykonajPolecenie_Local("update JK_Session set JK_Session_Arch = 1 where JK_Session_KEY = '" & Replace(_KEY, "'", "''") & "'", True) = 0 Then
@@ -623,7 +623,7 @@ Module Module1
             End Try
         End If
     End Function
-    Private Function dekoduj_dane2(ByVal obj4, _name As String, _poziom As Integer) As String
+    Private Function dekoduj_dane2(ByVal obj4 As Object, _name As String, _poziom As Integer) As String
         Try
             For i As Integer = 0 To obj4.count - 1
                 Select Case obj4(i).GetType.Name
