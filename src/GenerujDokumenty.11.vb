@@ -11,7 +11,7 @@ Imports System.Web.UI.WebControls
 Imports JK_Tools
 
 
-Module GenerujDokumenty
+Partial Module GenerujDokumenty
 
 
     ''' <summary>

@@ -18,7 +18,7 @@ Partial Module GenerujDokumenty
         _writeFileLOG("dodaj_dokumentHA(_TrnID:= " & _TrnID & " ; _JSON_Nag:=" & _JSON_Nag.Trim & " )", _form)
 
         Dim _Logowanie_Do_Optimy As String = ""
-        _Logowanie_Do_Optimy = MilaTia.Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        _Logowanie_Do_Optimy = Global.MilaTia.Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
         If _Logowanie_Do_Optimy = _Odp_OK Then
             Try
@@ -129,7 +129,7 @@ Partial Module GenerujDokumenty
 
 
         Dim _Logowanie_Do_Optimy As String = ""
-        _Logowanie_Do_Optimy = MilaTia.Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        _Logowanie_Do_Optimy = Global.MilaTia.Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
         If _Logowanie_Do_Optimy = _Odp_OK Then
             Try

@@ -3,7 +3,7 @@ Imports CDNBase
 Imports CDNHlmn
 Imports CDNHeal
 
-Imports JK_Bibliotekax_4.Module_JK_Funkcje
+Imports JK_Bibliotekax_4, JK_Bibliotekax_4.Module_JK_Funkcje
 
 
 

@@ -6,11 +6,7 @@ Imports System.Web.Services
 
 Imports System.Data.SqlClient
 
-Imports CDNBase = CDNBase
-Imports CDNHlmn = CDNHlmn
 Imports CDNKsociet = CDNHlmn
-Imports CDNTwrb1 = CDNTwrb1
-Imports CDNLib = CDNLib
 Imports System.Math
 Imports OP_KASBOLib
 Imports System.Reflection

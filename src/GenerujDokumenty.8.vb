@@ -6,11 +6,7 @@ Imports CDNBase
 Imports System.Data.SqlClient
 Imports System.Net.Json
 Imports System.Data.OleDb
-Module GenerujDokumenty
-    ''' <summary>
-    ''' A module field, so every call in the process shares this one session object.
-    ''' </summary>
-    Public Sesja As CDNBase.AdoSession
+Partial Module GenerujDokumenty
 #Region "Raport_KB"
     ''' <summary>
     ''' Deletes the cash/bank report with the given ID after checking the session key and signing

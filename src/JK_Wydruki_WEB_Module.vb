@@ -46,7 +46,7 @@ Public Module JK_Wydruki_WEB_Module
                 Dim CDNBase_Sesja As CDNBase.AdoSessionClass = Sesja
                 ' The session firm's database is given both to the constructor and to
                 ' Wydruk_do_PDF.
-                Dim _JK_Wydruki_WEB_Class As New MilaTia.JK_Wydruki_WEB_Class(CDNBase_Sesja.Login.Firm.Database)
+                Dim _JK_Wydruki_WEB_Class As New Global.MilaTia.JK_Wydruki_WEB_Class(CDNBase_Sesja.Login.Firm.Database)
 
                 Dim L_Wynik_WYD As String = _JK_Wydruki_WEB_Class.Wydruk_do_PDF(CDNBase_Sesja.Login.Firm.Database, FiltrTPS, ZrodloID, ID, _Plik_Wynikowy_Sciezka, _Plik_Wynikowy_Nazwa, _Rodzaj_Dokumentu, Param)
                 ' oo() runs on both the success path and the error path. Any step added here must
