@@ -58,7 +58,7 @@ Partial Public Class MilaTia
                       "JK_Session_KEY='" & _KEY.Replace("'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
             If dt.Rows.Count > 0 Then
                 Dim _p As String = dt.Rows(0)("JK_Session_ID") & ",'Wydruk','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & _Wydruk_Filtr.Replace("'", "''") & "#" & _Wydruk_TYP & "#" & _Wydruk_ID & "#" & _Wydruk_Nazwa.Replace("'", "''") & "#" & _KEY.Replace("'", "''") & "'"
-                result = Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _p, "JK_Cron_ID", "JK_Cron_ID", True, 0) & "}")
+                result = Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _p, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
                 Return result
             Else
                 result = Return_Blad("Sesja wygasła.")

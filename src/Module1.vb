@@ -316,13 +316,13 @@ Module Module1
                 Select Case _XML_Wersja
                     Case "1"
                         If _KEY_CONST = My.Settings.KEY_CONST Then
-                            Return XML_1(_Aktualizuj_FOTO, _Od, _Ile, 0)
+                            Return XML_1(_Aktualizuj_FOTO, _form, _Od, _Ile)
                         Else
                             Return "<Błąd><![CDATA[Błędny KEY_CONST]]></Błąd>"
                         End If
                     Case "2"
                         If _KEY_CONST = My.Settings.KEY_CONST Then
-                            Return XML_2(_Aktualizuj_FOTO, _Od, _Ile, 0)
+                            Return XML_2(_Aktualizuj_FOTO, _form, _Od, _Ile)
                         Else
                             Return "<Błąd><![CDATA[Błędny KEY_CONST]]></Błąd>"
                         End If
@@ -336,7 +336,7 @@ Module Module1
                         End If
                     Case "4"
                         If _KEY_CONST = My.Settings.KEY_CONST Then
-                            Return XML_4(_Aktualizuj_FOTO, _Od, _Ile, 0)
+                            Return XML_4(_Aktualizuj_FOTO, _form, _Od, _Ile)
                         Else
                             Return "<Błąd><![CDATA[Błędny KEY_CONST]]></Błąd>"
                         End If
