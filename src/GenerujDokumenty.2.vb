@@ -82,7 +82,7 @@ Partial Module GenerujDokumenty
                 Try
                     ' This changes the working directory for the whole process, not just this
                     ' call.
-                    System.Environment.CurrentDirectory = "C:\Program Files (x86)\Comarch ERP Optima"
+                    System.Environment.CurrentDirectory = My.Settings._Sciezka_Do_Optimy
                     My.Computer.FileSystem.CurrentDirectory = System.Environment.CurrentDirectory
 
                     OPTApplication = New CDNBase.Application

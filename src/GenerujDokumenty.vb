@@ -24,7 +24,7 @@ Partial Module GenerujDokumenty
 
             'zapalmy dostęp do możliwości odwolania się do ischorway.ini i sqlighway.ini
 
-            System.Environment.CurrentDirectory = "C:\Program Files (x86)\Comarch ERP Optima"
+            System.Environment.CurrentDirectory = My.Settings._Sciezka_Do_Optimy
             ' The working directory is process-wide. Every later relative path in the service now
             ' resolves against this folder.
             My.Computer.FileSystem.CurrentDirectory = Environment.CurrentDirectory  'Mamy katalog roboczy
