@@ -40,6 +40,7 @@ http {
   server {
     listen 127.0.0.1:18080;
     client_max_body_size 50m;
+    root $ROOT/src;
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";

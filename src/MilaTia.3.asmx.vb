@@ -128,17 +128,17 @@ Partial Public Class MilaTia
                 actualDate = CDate(data_pliku)
 
                 Using client As New WebClient()
-                    client.DownloadFile("https://plikplaski.mf.gov.pl/pliki//" + Format(actualDate, "yyyyMMdd") + ".7z", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") + ".7z")
+                    client.DownloadFile(My.Settings.Adres_Plik_Plaski_VAT + Format(actualDate, "yyyyMMdd") + ".7z", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") + ".7z")
                 End Using
 
                 Try
-                    Dim sevenZipPath As String = "C:\Program Files\7-Zip\7z.exe"
+                    Dim sevenZipPath As String = My.Settings.Sciezka_Do_7Zip
 
                     If Not File.Exists(sevenZipPath) Then
                         Return Return_Blad("Program 7z.exe nie został znaleziony. Zainstaluj 7-Zip.")
                     End If
 
-                    Dim arguments As String = String.Format("x ""{0}"" -o""{1}"" -y", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") + ".7z", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd"))
+                    Dim arguments As String = String.Format("x ""{0}"" -o""{1}"" -y", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") + ".7z", JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd")).Replace("\"c, Path.DirectorySeparatorChar)
 
                     Dim proc As New Process()
                     proc.StartInfo.FileName = sevenZipPath

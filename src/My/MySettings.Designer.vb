@@ -439,6 +439,24 @@ Namespace My
                 Return CType(Me("_Sciezka_Zapisu_Wydrukow"),String)
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://plikplaski.mf.gov.pl/pliki//")>  _
+        Public ReadOnly Property Adres_Plik_Plaski_VAT() As String
+            Get
+                Return CType(Me("Adres_Plik_Plaski_VAT"),String)
+            End Get
+        End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("C:\Program Files\7-Zip\7z.exe")>  _
+        Public ReadOnly Property Sciezka_Do_7Zip() As String
+            Get
+                Return CType(Me("Sciezka_Do_7Zip"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
