@@ -24,10 +24,22 @@ Public Module Usluga
         End Using
     End Function
 
+    Private _klucz As String
+
+    ''' <summary>A session key of the operator that the ERP stand-in accepts (J1), taken once for the run.</summary>
+    Public Function Klucz() As String
+        If _klucz Is Nothing Then
+            Dim odp = Tekst(Wywolaj("JK_Login", "_Baza", "DEMO", "_User", "ADMIN", "_Pass", "admin123"))
+            _klucz = Text.RegularExpressions.Regex.Match(odp, """key"":""([0-9a-f]{64})""").Groups(1).Value
+            Assert.True(_klucz <> "", odp)
+        End If
+        Return _klucz
+    End Function
+
     ''' <summary>The text of a SOAP/HTTP answer: the string inside &lt;string&gt;, or the whole body of a JSON twin.</summary>
     Public Function Tekst(odpowiedz As String) As String
-        Dim x = Xml.Linq.XDocument.Parse(odpowiedz)
-        Return x.Root.Value
+        If Not odpowiedz.StartsWith("<?xml") Then Return odpowiedz
+        Return Xml.Linq.XDocument.Parse(odpowiedz).Root.Value
     End Function
 
     ''' <summary>Runs SQL in a stand-in database (cdn_knf_www, cdn_demo) through psql and gives its output.</summary>
