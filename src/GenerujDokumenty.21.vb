@@ -223,4 +223,93 @@ Partial Module GenerujDokumenty
         Return ret
     End Function
 
+    ''' <summary>
+    ''' Books one new WMS document as the document its DocType names (Rodzaj; TypDokumentu = Rodzaj / 1000) in the buffer,
+    ''' with its lines, their attributes and the WMS_DocId/WMS_DocNumber attributes. Results and errors are recorded as in
+    ''' Dodaj_DokKorWZ_AssecoBS: the new ID goes to pomTrnID, a DocId already booked to pomTrnID_Duplikacja, and an error
+    ''' message is returned.
+    ''' </summary>
+    Function Dodaj_Dok_AssecoBS(Dokument As Dokument_Assecobs, ByRef pomTrnID As String _
+                              , ByRef pomTrnID_Duplikacja As String) As String
+        Dim ret As String = ""
+
+        Dim tekstPolaczenia As String = Sesja.Connection.ConnectionString.ToString
+        tekstPolaczenia = System.Text.RegularExpressions.Regex.Replace(tekstPolaczenia, "(?i)(password|pwd)\s*=[^;]*", "$1=***")
+        _writeFileLOG("ConnectionString Optimy (Dodaj_Dok_AssecoBS) : " & tekstPolaczenia, Nothing)
+        'sprawdzenie czy nie ma dokumentu dodanego (dokumenty w buforze sprawdza już wołający)
+        Dim Tab_Dok As DataTable = Tabela_Select_Local("*", "cdn.dokatrybuty", " DAt_Kod = 'WMS_DocId' and DAt_WartoscTxt = '" & TekstSql(Dokument._DocId) & "'", "", False, 0, 0)
+
+        If Tab_Dok.Rows.Count = 0 Then
+            Try
+                Dim Dok As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
+                Dim D As CDNHlmn.DokumentHaMag = Dok.AddNew()
+                ' SR, DR, WTGR and WTGI carry a longer TypDokumentu only to tell them apart; the type is the Rodzaj's.
+                D.Rodzaj = Dokument._DocType_Rodzaj
+                D.TypDokumentu = Dokument._DocType_Rodzaj \ 1000
+                D.DataDok = Dokument._DocDate
+                D.DataSprzedazy = Dokument._DocDate
+                D.DataWys = Dokument._DocDate
+                D.Bufor = 1
+                D.Uwagi = Dokument._Descryption & vbCrLf & "DocId:" & Dokument._DocId & " DocNumber:" & Dokument._DocNumber
+                If Trim(Dokument._DocExternalNo) <> "" Then D.NumerObcy = Dokument._DocExternalNo
+                If Trim(Dokument._KodKontrahentaOptima) <> "" Then D.Podmiot = Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod = '" & TekstSql(Dokument._KodKontrahentaOptima) & "'")
+                ' The warehouses come as symbols; RelatedWarehouse is the other end of a transfer.
+                D.MagazynZrodlowyID = Tabela_Select_Local("Mag_MagId", "CDN.Magazyny", " Mag_Symbol = '" & TekstSql(Dokument._Warehouse) & "'", "", False, 0, 0).Rows(0).Item("Mag_MagId")
+                If Trim(Dokument._RelatedWarehouse) <> "" Then D.MagazynDocelowyID = Tabela_Select_Local("Mag_MagId", "CDN.Magazyny", " Mag_Symbol = '" & TekstSql(Dokument._RelatedWarehouse) & "'", "", False, 0, 0).Rows(0).Item("Mag_MagId")
+                If Trim(Dokument._Waluta) <> "" Then D.WalutaSymbol = Dokument._Waluta
+                If Trim(Dokument._KursWaluty) <> "" Then D.KursL = CDbl(Dokument._KursWaluty.Replace(".", ","))
+                'pozycje
+                ' If the document has no positions, For Each over a Nothing array throws, and the catch below records the error.
+                For Each Towar As Dokument_Assecobs.Pozycja In Dokument._Pozycje
+                    Dim element As CDNHlmn.ElementHaMag = D.Elementy.AddNew()
+                    element.TowarKod = Towar._MaterialCode
+                    ' The dot is swapped for a comma before CDbl, as in the correction.
+                    element.IloscJM = CDbl(Towar._Quantity.Replace(".", ","))
+                    If Trim(Towar._UM) <> "" Then element.JM = Towar._UM
+                    If Trim(Towar._PriceWLIncludingDiscount) <> "" Then element.CenaWWD = CDbl(Towar._PriceWLIncludingDiscount.Replace(".", ","))
+                    If Trim(Towar._Description) <> "" Then element.TowarOpis = Towar._Description
+                    'atrybuty z pozycji
+                    If Not IsNothing(Towar._Atrybuty) Then
+                        For Each _Atrybuty_ As Dokument_Assecobs.Pozycja.Atrybut In Towar._Atrybuty
+                            Dim Atr As CDNHlmn.ElementAtrybutClass = element.Atrybuty.AddNew()
+                            Dim Deff As Object = Sesja.CreateObject("CDN.DefAtrybuty")
+                            Dim DeffA As CDNTwrb1.DefAtrybutClass = Deff.Item(" DeA_Kod = '" & TekstSql(_Atrybuty_._Kod) & "' ")
+                            Atr.Kod = DeffA.Kod
+                            Atr.Wartosc = _Atrybuty_._Wartosc
+                        Next
+                    End If
+                Next
+
+                'atrybuty wlasne DOC
+                Dim Atr_DokInt As CDNTwrb1.DokAtrybutClass = D.Atrybuty.AddNew()
+                Dim Deff_DokInt As Object = Sesja.CreateObject("CDN.DefAtrybuty")
+                Dim DeffA_DokInt As CDNTwrb1.DefAtrybutClass = Deff_DokInt.Item(" DeA_Kod = 'WMS_DocId' ")
+                Atr_DokInt.Kod = DeffA_DokInt.Kod
+                Atr_DokInt.Wartosc = Dokument._DocId
+
+                Dim Atr_DocNumber As CDNTwrb1.DokAtrybutClass = D.Atrybuty.AddNew()
+                Dim Deff_DocNumber As Object = Sesja.CreateObject("CDN.DefAtrybuty")
+                Dim DeffA_DocNumber As CDNTwrb1.DefAtrybutClass = Deff_DocNumber.Item(" DeA_Kod = 'WMS_DocNumber' ")
+                Atr_DocNumber.Kod = DeffA_DocNumber.Kod
+                Atr_DocNumber.Wartosc = Dokument._DocNumber
+
+                Sesja.Save()
+
+                If pomTrnID.Trim <> "" Then pomTrnID &= ","
+                pomTrnID &= """ID"":" & D.ID
+
+            Catch ex As Exception
+                Tabela_Result(Dokument._DocType_Rodzaj, Dokument._DocId, -1, Dokument._DocNumber, Dokument._ClientCode, "Dodaj_Dok_AssecoBS ###### " & pomTrnID_Duplikacja.Trim & vbCrLf & " ###### " & vbCrLf & ex.Message)
+                ret = ex.Message
+            End Try
+        Else
+            Tabela_Result(Dokument._DocType_Rodzaj, Dokument._DocId, -1, Dokument._DocNumber, Dokument._ClientCode, "Dodaj_Dok_AssecoBS ###### zapis duplikacji dokumentów... ( DAt_Kod = 'WMS_DocId' and DAt_WartoscTxt = '" & Dokument._DocId & "')")
+            _writeFileLOG("zapis duplikacji dokumentów... ( DAt_Kod = 'WMS_DocId' and DAt_WartoscTxt = '" & Dokument._DocId & "')", Nothing)
+            If pomTrnID_Duplikacja.Trim <> "" Then pomTrnID_Duplikacja &= ","
+            pomTrnID_Duplikacja &= """DocId"":" & Dokument._DocId
+            _writeFileLOG("koniec zapiu duplikacji dokumentów...", Nothing)
+        End If
+        Return ret
+    End Function
+
 End Module
