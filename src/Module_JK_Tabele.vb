@@ -6,11 +6,11 @@ Module Module_JK_Tabele
     Private Tabela_WykonajPolecenie_Baza_Command As SqlCommand
     Private Tabela_WykonajPolecenie_Konfiguracja_Command As SqlCommand
 
-    Private _Serwer As String = My.Settings.WS_Serwer
+    Friend _Serwer As String = My.Settings.WS_Serwer
     Private _Serwer_Konfiguracja As String = My.Settings.WS_Serwer_Konfiguracja
-    Private _Serwer_Integrated_Security As Boolean = My.Settings.WS_Serwer_Integrated_Security
-    Private _Serwer_User As String = My.Settings.WS_Serwer_User
-    Private _Serwer_Haslo As String = My.Settings.WS_Serwer_Haslo
+    Friend _Serwer_Integrated_Security As Boolean = My.Settings.WS_Serwer_Integrated_Security
+    Friend _Serwer_User As String = My.Settings.WS_Serwer_User
+    Friend _Serwer_Haslo As String = My.Settings.WS_Serwer_Haslo
 
     Private Czy_Jest_JK_Session As Boolean = False
 
