@@ -218,7 +218,7 @@ Partial Module GenerujDokumenty
                                     End Select
                                 Next
 
-                                JK_Module_Optima.JK_OPT_Login = OPTApplication.LoginSubscription(_LOGIN, _PASS, _BAZA, _PODSTAWOWY, _FINANSEBASIC, _FINANSEPRO, _LOGISTYKABASIC, _LOGISTYKAPRO, _RETAILBASIC, _RETAILPRO, _HRBASIC, _HRPRO, _DODATKOWY_FA, _DODATKOWY_CRM, _DODATKOWY_KH, _DODATKOWY_OBD, _DODATKOWY_OW, _DODATKOWY_ST)
+                                Login = OPTApplication.LoginSubscription(_LOGIN, _PASS, _BAZA, _PODSTAWOWY, _FINANSEBASIC, _FINANSEPRO, _LOGISTYKABASIC, _LOGISTYKAPRO, _RETAILBASIC, _RETAILPRO, _HRBASIC, _HRPRO, _DODATKOWY_FA, _DODATKOWY_CRM, _DODATKOWY_KH, _DODATKOWY_OBD, _DODATKOWY_OW, _DODATKOWY_ST)
 
                             End If
                         Else
