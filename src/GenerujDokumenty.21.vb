@@ -237,7 +237,7 @@ Partial Module GenerujDokumenty
         tekstPolaczenia = System.Text.RegularExpressions.Regex.Replace(tekstPolaczenia, "(?i)(password|pwd)\s*=[^;]*", "$1=***")
         _writeFileLOG("ConnectionString Optimy (Dodaj_Dok_AssecoBS) : " & tekstPolaczenia, Nothing)
         'sprawdzenie czy nie ma dokumentu dodanego (dokumenty w buforze sprawdza już wołający)
-        Dim Tab_Dok As DataTable = Tabela_Select_Local("*", "cdn.dokatrybuty", " DAt_Kod = 'WMS_DocId' and DAt_WartoscTxt = '" & TekstSql(Dokument._DocId) & "'", "", False, 0, 0)
+        Dim Tab_Dok As DataTable = Tabela_Select_P1_Local("SELECT * FROM cdn.dokatrybuty WHERE DAt_Kod = 'WMS_DocId' and DAt_WartoscTxt = @_P1_Text", Dokument._DocId)
 
         If Tab_Dok.Rows.Count = 0 Then
             Try
@@ -254,8 +254,8 @@ Partial Module GenerujDokumenty
                 If Trim(Dokument._DocExternalNo) <> "" Then D.NumerObcy = Dokument._DocExternalNo
                 If Trim(Dokument._KodKontrahentaOptima) <> "" Then D.Podmiot = Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod = '" & TekstSql(Dokument._KodKontrahentaOptima) & "'")
                 ' The warehouses come as symbols; RelatedWarehouse is the other end of a transfer.
-                D.MagazynZrodlowyID = Tabela_Select_Local("Mag_MagId", "CDN.Magazyny", " Mag_Symbol = '" & TekstSql(Dokument._Warehouse) & "'", "", False, 0, 0).Rows(0).Item("Mag_MagId")
-                If Trim(Dokument._RelatedWarehouse) <> "" Then D.MagazynDocelowyID = Tabela_Select_Local("Mag_MagId", "CDN.Magazyny", " Mag_Symbol = '" & TekstSql(Dokument._RelatedWarehouse) & "'", "", False, 0, 0).Rows(0).Item("Mag_MagId")
+                D.MagazynZrodlowyID = Tabela_Select_P1_Local("SELECT Mag_MagId FROM CDN.Magazyny WHERE Mag_Symbol = @_P1_Text", Dokument._Warehouse).Rows(0).Item("Mag_MagId")
+                If Trim(Dokument._RelatedWarehouse) <> "" Then D.MagazynDocelowyID = Tabela_Select_P1_Local("SELECT Mag_MagId FROM CDN.Magazyny WHERE Mag_Symbol = @_P1_Text", Dokument._RelatedWarehouse).Rows(0).Item("Mag_MagId")
                 If Trim(Dokument._Waluta) <> "" Then D.WalutaSymbol = Dokument._Waluta
                 If Trim(Dokument._KursWaluty) <> "" Then D.KursL = CDbl(Dokument._KursWaluty.Replace(".", ","))
                 'pozycje

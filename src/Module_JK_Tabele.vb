@@ -222,6 +222,19 @@ Module Module_JK_Tabele
         End Try
     End Function
 
+    Public Function Tabela_Select_P1_Local(TekstPolecenia As String, _P1_Text As String) As DataTable
+        _Last_Error = UstalConnection_Local(False)
+        Tabela_WykonajPolecenie_Baza_Command.CommandText = TekstPolecenia
+        Tabela_WykonajPolecenie_Baza_Command.Parameters.Clear()
+        Tabela_WykonajPolecenie_Baza_Command.Parameters.AddWithValue("@_P1_Text", _P1_Text)
+        Tabela_Select_P1_Local = New DataTable
+        Try
+            Tabela_Select_P1_Local.Load(Tabela_WykonajPolecenie_Baza_Command.ExecuteReader)
+        Finally
+            Tabela_WykonajPolecenie_Baza_Command.Parameters.Clear()
+        End Try
+    End Function
+
     Public Function Tabela_Insert_Local(ByVal _tabela As String, ByVal _kolumny As String, ByVal _wartosci As String, ByVal _oddaj As String, ByVal _oddaj_ID As String, ByVal _Czy_Konfiguracja As Boolean) As Object
 
         _Last_Error = UstalConnection_Local(_Czy_Konfiguracja)
