@@ -37,7 +37,7 @@ CREATE TABLE CDN.TwrESklep (TeS_TeSID int PRIMARY KEY, TeS_TwrID int);
 CREATE TABLE CDN.Zamienniki (ZAM_ZAMID int PRIMARY KEY, ZAM_TwrID int, ZAM_Lp int);
 CREATE TABLE CDN.Marki (Mrk_MrkID int PRIMARY KEY, Mrk_Nazwa citext, Mrk_Logo int);
 CREATE TABLE CDN.Producenci (Prd_PrdID int PRIMARY KEY, Prd_Kod citext, Prd_Logo int);
-CREATE TABLE CDN.DaneBinarne (DAB_DABID int PRIMARY KEY, DAB_TS_Mod timestamp);
+CREATE TABLE CDN.DaneBinarne (DAB_DABID int PRIMARY KEY, DAB_TS_Mod timestamp, DAB_Wartosc bytea);
 -- DBL_Typ 4 = picture; a brand's logo is Mrk_Logo = DBL_DBLID, a producer's Prd_Logo = DAB_DABID
 CREATE TABLE CDN.DaneBinarneLinki (DBL_DBLID int PRIMARY KEY, DBL_DABID int, DBL_TwrID int, DBL_Typ int);
 CREATE TABLE CDN.ProdReceptury (PdR_PdRID int PRIMARY KEY, PdR_TwrID int);
