@@ -181,7 +181,7 @@ Partial Public Class MilaTia
 
         If IsNumeric(_Od) And IsNumeric(_Ile) Then
             _Warunek = " ( (TwG_GIDTyp = 16) AND (TwG_GrOTyp = - 16) ) " & IIf(_Warunek.Trim <> "", " and ( " & _Warunek & " ) ", "")
-            Context.Response.Write(Pobierz_Liste("JK_JSON_pobierz_liste_grup_towaru_pagination", _KEY, Me, False, "cdn.towary", _Kolumny.Trim, _Warunek.Trim, _Sortowanie.Trim, CInt(_Od), CInt(_Ile)))
+            Context.Response.Write(Pobierz_Liste("JK_JSON_pobierz_liste_grup_towaru_pagination", _KEY, Me, False, "CDN.TwrGrupy", _Kolumny.Trim, _Warunek.Trim, _Sortowanie.Trim, CInt(_Od), CInt(_Ile)))
         Else
             If _Od.Trim = "" Then : _Od = "empty" : End If
             If _Ile.Trim = "" Then : _Ile = "empty" : End If
