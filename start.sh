@@ -14,6 +14,8 @@ stop() {
 
 if [ "${1:-}" = stop ]; then stop; exit 0; fi
 stop
+# the servers below run on: they keep none of the caller's descriptors (a caller's lock, say)
+for fd in $(ls /proc/$$/fd); do [ "$fd" -gt 2 ] && eval "exec $fd>&-"; done 2>/dev/null
 mkdir -p "$RUN/LOG" "$RUN/ERP" "$RUN/Wydruki" "$RUN/Zdjecia" "$RUN/nginx" "$ROOT/src/Plik_Plaski_VAT"
 
 # PostgreSQL and the ERP's databases
