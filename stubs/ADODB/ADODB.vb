@@ -20,6 +20,15 @@ Namespace ADODB
         Private _Widok As New DataView(_Tabela)
         Private _Pozycja As Integer
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A recordset over rows already at hand (the ERP stand-in's relation rows).</summary>
+        Public Sub New(Tabela As DataTable)
+            _Tabela = Tabela
+            _Widok = New DataView(Tabela)
+        End Sub
+
         ''' <summary>Runs the SQL text Source on ActiveConnection (a Connection or a connection string); cursor and lock types are not used.</summary>
         Public Sub Open(Source As String, ActiveConnection As Object, Optional CursorType As Integer = -1, Optional LockType As Integer = -1, Optional Options As Integer = -1)
             Dim _Polaczenie As String = If(TypeOf ActiveConnection Is String, ActiveConnection, ActiveConnection.ConnectionString)

@@ -211,8 +211,8 @@ Namespace CDNBase
             End Get
         End Property
 
-        ''' <summary>The stand-in keeps no relation rows to hand out as a recordset.</summary>
-        Public ReadOnly Property Recordset As Object
+        ''' <summary>Only a document's relations (CDNHlmn.RelacjeHaMag) have rows to hand out as a recordset.</summary>
+        Public Overridable ReadOnly Property Recordset As Object
             Get
                 Throw New NotSupportedException("Kolekcja nie ma zestawu rekordów.")
             End Get

@@ -9,7 +9,20 @@ Namespace CDNHeal
     Public Class Kategoria : Inherits ObiektERP : End Class
     Public Class Waluta : Inherits ObiektERP : Public Symbol As Object : End Class
     Public Class DefinicjaDokumentu : Inherits ObiektERP : Public Symbol As Object : End Class
-    Public Class SchematPlatnosci : Inherits ObiektERP : Public RachunekNr, LiczbaPorz As Object : End Class
+    Public Class SchematPlatnosci
+        Inherits ObiektERP
+        Public RachunekNr, LiczbaPorz As Object
+
+        ''' <summary>The account number as a filter (Spl_RachunekNr0) names it.</summary>
+        Public Property RachunekNr0 As Object
+            Get
+                Return RachunekNr
+            End Get
+            Set(value As Object)
+                RachunekNr = value
+            End Set
+        End Property
+    End Class
     Public Class Pracownik : Inherits ObiektERP : End Class
     Public Class Deklaracja : Inherits ObiektERP : Public Pracownik As New Pracownik : End Class
     Public Class Wyplata : Inherits ObiektERP : End Class
@@ -25,6 +38,16 @@ Namespace CDNHeal
         Public Akronim, Nazwa1, Nazwa2, Nazwa3, Pesel, Email, Telefon, OsNazwisko, Finalny, Export, PowiazanyUoV, Kategoria, PodatekVAT, AwfZgoda, AwfZgodaData, ZgodaNaEFaktury, FPlID, EAN, Grupa, TerminPlat, Termin As Object
         Public NumerNIP As New NIP, Adres As New IAdres
         Public Przedstawiciele As ClientCollectionClass = Kolekcja(GetType(Przedstawiciel)), Atrybuty As ClientCollectionClass = Kolekcja(GetType(CDNTwrb1.DokAtrybutClass)), SchematyPlatnosci As ClientCollectionClass = Kolekcja(GetType(SchematPlatnosci))
+
+        ''' <summary>The code as a filter (Knt_Kod) names it: the contractor's Akronim.</summary>
+        Public Property Kod As Object
+            Get
+                Return Akronim
+            End Get
+            Set(value As Object)
+                Akronim = value
+            End Set
+        End Property
     End Class
 
     Public Class Przedstawiciel
@@ -40,17 +63,18 @@ Namespace CDNHlmn
     Public Class DokumentyHaMag : Inherits ClientCollectionClass : End Class
     Public Class ElementAtrybut : Inherits ObiektERP : Public DeAId As Object : End Class
     Public Class ElementAtrybutClass : Inherits ElementAtrybut : Public Kod, Wartosc As Object : End Class
-    Public Class KwotaCelnaElement : Inherits ObiektERP : Public Nazwa, WartoscPLN, WplywNaPlatnosc As Object : End Class
+    Public Class KwotaCelnaElement : Inherits ObiektERP : Public Nazwa As Object = "", WartoscPLN, WplywNaPlatnosc As Object : End Class
     Public Class KSeFPodmiot3Class : Inherits ObiektERP : Public PodmiotTyp, PodmiotId, RolaPodmiotu As Object : End Class
 
     Public Class DokumentHaMag
         Inherits ObiektERP
-        Public Rodzaj, TypDokumentu, OryginalID, Korekta, NumerObcy, Bufor, DataDok, DataSprzedazy, DataWys, FormaPlatnosci, Termin, Podmiot, Odbiorca, Platnik, Kategoria, KategoriaOpis, Uwagi As Object
+        Public NumerObcy As Object = ""
+        Public Rodzaj, TypDokumentu, OryginalID, Korekta, Bufor, DataDok, DataSprzedazy, DataWys, FormaPlatnosci, Termin, Podmiot, Odbiorca, Platnik, Kategoria, KategoriaOpis, Uwagi As Object
         Public PodNazwa1, PodNazwa2, PodNazwa3, PodNipE, PodNipKraj, OdbNazwa1, OdbNazwa2, OdbNazwa3, OdbNipE, OdbNipKraj, OdbTelefon, OdbEmail, NumerPelnyPrw, BlokadaPlatnosci, TypNB, Finalny, Export As Object
         Public TypSubElementu, PlatnikRachunekLp, PlatnikRachunekNr, MagazynZrodlowyID, MagazynDocelowyID, WalutaSymbol, NumerKursu, KursL As Object
         Public PodAdres As New CDNHeal.IAdres, OdbAdres As New CDNHeal.IAdres, Numerator As New OP_KASBOLib.NumeratorClass
         Public Elementy As ClientCollectionClass = Kolekcja(GetType(ElementHaMag)), Atrybuty As ClientCollectionClass = Kolekcja(GetType(CDNTwrb1.DokAtrybutClass)), KSeFPodmioty3 As ClientCollectionClass = Kolekcja(GetType(KSeFPodmiot3Class))
-        Public Zaliczki As ClientCollectionClass = Kolekcja(GetType(DokumentHaMag)), Relacje As ClientCollectionClass = Kolekcja(GetType(DokumentHaMag))
+        Public Zaliczki As ClientCollectionClass = Kolekcja(GetType(DokumentHaMag)), Relacje As New RelacjeHaMag With {.Typ = GetType(DokumentHaMag), .Wlasciciel = Me}
 
         Public ReadOnly Property PodID As Integer
             Get
@@ -61,7 +85,7 @@ Namespace CDNHlmn
         ''' <summary>Symbol/number/register of the document's numerator, the parts that are set.</summary>
         Public ReadOnly Property NumerPelny As String
             Get
-                Return String.Join("/", {Numerator.DefinicjaDokumentu?.Symbol, Numerator.NumerNr, Numerator.Rejestr}.Select(Function(x) Convert.ToString(x)).Where(Function(x) x <> ""))
+                Return String.Join("/", {Numerator.DefinicjaDokumentu?.Symbol, Numerator.NumerNr, Numerator.Rejestr}.Select(Function(x) Convert.ToString(x)).Where(Function(x) x <> "" AndAlso x <> "0"))
             End Get
         End Property
 
@@ -82,7 +106,7 @@ Namespace CDNHlmn
 
     Public Class ElementHaMag
         Inherits ObiektERP
-        Public TowarKod, TowarID, TowarNazwa, TowarOpis, IloscJM, JM, MagID, Cena0, CenaWWD, Rabat, Kategoria, KategoriaOpis, Stawka, Flaga, Lp As Object
+        Public TowarKod, TowarID, TowarNazwa, TowarOpis, IloscJM, JM, MagID, Cena0, CenaWWD, Rabat, Kategoria, KategoriaOpis, Stawka, Flaga, Lp, LpPow As Object
         Public TraElemKwotyCelne As ClientCollectionClass = Kolekcja(GetType(KwotaCelnaElement)), Atrybuty As ClientCollectionClass = Kolekcja(GetType(ElementAtrybutClass))
         Private _Dostawy As ClientCollectionClass = Kolekcja(GetType(DostawaElem))
 
@@ -90,6 +114,16 @@ Namespace CDNHlmn
             Get
                 Return _Dostawy
             End Get
+        End Property
+
+        ''' <summary>The product code as a filter (TrE_TwrKod) names it.</summary>
+        Public Property TwrKod As Object
+            Get
+                Return TowarKod
+            End Get
+            Set(value As Object)
+                TowarKod = value
+            End Set
         End Property
 
         Public Sub UstawNazweTowaru(Nazwa As String)
@@ -116,16 +150,38 @@ Namespace CDNHlmn
     Public Class DostawaElem
         Inherits ObiektERP
         Public TrSIdDost, IloscDostepna, JM, Ilosc As Object
-        Public Cecha1_DeAId, Cecha1_Kod, Cecha1_WartoscSformatowana, Cecha1_Format, Cecha1_Wartosc As Object
-        Public Cecha2_DeAId, Cecha2_Kod, Cecha2_WartoscSformatowana, Cecha2_Format, Cecha2_Wartosc As Object
-        Public Cecha3_DeAId, Cecha3_Kod, Cecha3_WartoscSformatowana, Cecha3_Format, Cecha3_Wartosc As Object
-        Public Cecha4_DeAId, Cecha4_Kod, Cecha4_WartoscSformatowana, Cecha4_Format, Cecha4_Wartosc As Object
-        Public Cecha5_DeAId, Cecha5_Kod, Cecha5_WartoscSformatowana, Cecha5_Format, Cecha5_Wartosc As Object
-        Public Cecha6_DeAId, Cecha6_Kod, Cecha6_WartoscSformatowana, Cecha6_Format, Cecha6_Wartosc As Object
-        Public Cecha7_DeAId, Cecha7_Kod, Cecha7_WartoscSformatowana, Cecha7_Format, Cecha7_Wartosc As Object
-        Public Cecha8_DeAId, Cecha8_Kod, Cecha8_WartoscSformatowana, Cecha8_Format, Cecha8_Wartosc As Object
-        Public Cecha9_DeAId, Cecha9_Kod, Cecha9_WartoscSformatowana, Cecha9_Format, Cecha9_Wartosc As Object
-        Public Cecha10_DeAId, Cecha10_Kod, Cecha10_WartoscSformatowana, Cecha10_Format, Cecha10_Wartosc As Object
+        Public Cecha1_DeAId, Cecha1_Format, Cecha1_Wartosc As Object, Cecha1_Kod As Object = "", Cecha1_WartoscSformatowana As Object = ""
+        Public Cecha2_DeAId, Cecha2_Format, Cecha2_Wartosc As Object, Cecha2_Kod As Object = "", Cecha2_WartoscSformatowana As Object = ""
+        Public Cecha3_DeAId, Cecha3_Format, Cecha3_Wartosc As Object, Cecha3_Kod As Object = "", Cecha3_WartoscSformatowana As Object = ""
+        Public Cecha4_DeAId, Cecha4_Format, Cecha4_Wartosc As Object, Cecha4_Kod As Object = "", Cecha4_WartoscSformatowana As Object = ""
+        Public Cecha5_DeAId, Cecha5_Format, Cecha5_Wartosc As Object, Cecha5_Kod As Object = "", Cecha5_WartoscSformatowana As Object = ""
+        Public Cecha6_DeAId, Cecha6_Format, Cecha6_Wartosc As Object, Cecha6_Kod As Object = "", Cecha6_WartoscSformatowana As Object = ""
+        Public Cecha7_DeAId, Cecha7_Format, Cecha7_Wartosc As Object, Cecha7_Kod As Object = "", Cecha7_WartoscSformatowana As Object = ""
+        Public Cecha8_DeAId, Cecha8_Format, Cecha8_Wartosc As Object, Cecha8_Kod As Object = "", Cecha8_WartoscSformatowana As Object = ""
+        Public Cecha9_DeAId, Cecha9_Format, Cecha9_Wartosc As Object, Cecha9_Kod As Object = "", Cecha9_WartoscSformatowana As Object = ""
+        Public Cecha10_DeAId, Cecha10_Format, Cecha10_Wartosc As Object, Cecha10_Kod As Object = "", Cecha10_WartoscSformatowana As Object = ""
+    End Class
+
+    ''' <summary>
+    ''' The documents made from a document (AgregujDokumenty). Its recordset has a row per made document: TrR_TrRID,
+    ''' TrR_TrNID (this document), TrR_TrNTyp, TrR_FaTyp (the made document's type), TrR_FaID (its ID).
+    ''' </summary>
+    Public Class RelacjeHaMag
+        Inherits ClientCollectionClass
+        Friend ReadOnly Dokumenty As New List(Of DokumentHaMag)
+
+        Public Overrides ReadOnly Property Recordset As Object
+            Get
+                Dim _Tabela As New DataTable, _Dok As DokumentHaMag = Wlasciciel
+                For Each _Kolumna In {"TrR_TrRID", "TrR_TrNID", "TrR_TrNTyp", "TrR_FaTyp", "TrR_FaID"}
+                    _Tabela.Columns.Add(_Kolumna, GetType(Integer))
+                Next
+                For Each _d In Dokumenty
+                    _Tabela.Rows.Add(_Tabela.Rows.Count + 1, _Dok.ID, _Dok.TypDokumentu, _d.TypDokumentu, _d.ID)
+                Next
+                Return New ADODB.RecordsetClass(_Tabela)
+            End Get
+        End Property
     End Class
 
     Public Class SerwisHaMagClass
@@ -152,6 +208,9 @@ Namespace CDNHlmn
             _Nowy.TypDokumentu = TypDocelowy
             _Nowy.Rodzaj = TypDocelowy * 1000
             Sesja.NadajID(_Nowy)
+            For _i = 0 To UBound(_Id, 2)
+                DirectCast(_Kolekcja.Item("TrN_TrNID = " & _Id(0, _i)), DokumentHaMag).Relacje.Dokumenty.Add(_Nowy)
+            Next
             NowyTrNID = _Nowy.ID
             Blad = 0
         End Sub
@@ -226,7 +285,8 @@ Namespace CDNTwrb1
 
     Public Class Towar
         Inherits ObiektERP
-        Public Nieaktywny, Kod, EdycjaOpisu, EdycjaNazwy, JMCalkowite, SplitPay, KV7ID, KodDostawcy, EAN, NumerKat, TwGGIDNumer, Produkt, Typ, Nazwa, Opis, Stawka, StawkaZak, Flaga, FlagaZak, JM As Object
+        Public Kod As Object = ""
+        Public Nieaktywny, EdycjaOpisu, EdycjaNazwy, JMCalkowite, SplitPay, KV7ID, KodDostawcy, EAN, NumerKat, TwGGIDNumer, Produkt, Typ, Nazwa, Opis, Stawka, StawkaZak, Flaga, FlagaZak, JM As Object
         Public Ceny As ClientCollectionClass = Kolekcja(GetType(Cena)), Atrybuty As ClientCollectionClass = Kolekcja(GetType(TwrAtrybutClass))
         Private ReadOnly Receptury As ClientCollectionClass = Kolekcja(GetType(Receptura))
 
@@ -246,11 +306,11 @@ Namespace OP_KASBOLib
     Public Class ZdarzeniaKB : Inherits ClientCollectionClass : End Class
     Public Class KartaKr : Inherits ObiektERP : End Class
     Public Class DokumentKK : Inherits ObiektERP : Public PodmiotID As Object : End Class
-    Public Class ZdarzenieKB : Inherits ObiektERP : Public KwotaSys, KwotaRozSys As Object : End Class
+    Public Class ZdarzenieKB : Inherits ObiektERP : Public PodmiotID, DokumentTyp, DokumentID, KwotaSys, KwotaRozSys As Object : End Class
     Public Class FormaPlatnosci : Inherits ObiektERP : Public Nazwa, Typ, Rachunek, Termin, Nieaktywny As Object : End Class
     Public Class RaportKB : Inherits ObiektERP : Public Rachunek, NumerObcy, DataOtw, DataZam, Zamkniety As Object : End Class
     Public Class INumerator : Public DefinicjaDokumentu As CDNHeal.DefinicjaDokumentu : End Class
-    Public Class Numerator : Inherits INumerator : Public Rejestr, NumerNr As Object : End Class
+    Public Class Numerator : Inherits INumerator : Public Rejestr As Object, NumerNr As Object = 0 : End Class
     Public Class NumeratorClass : Inherits Numerator : End Class
 
     Public Class Rachunek
