@@ -12,13 +12,16 @@ stop() {
   done
 }
 
-if [ "${1:-}" = stop ]; then stop; exit 0; fi
+if [ "${1:-}" = stop ]; then
+  stop
+  [ -f "$RUN/postgresql.started" ] && pg_ctlcluster 15 main stop && rm -f "$RUN/postgresql.started"
+  exit 0
+fi
 stop
-# the servers below run on: they keep none of the caller's descriptors (a caller's lock, say)
-for fd in $(ls /proc/$$/fd); do [ "$fd" -gt 2 ] && eval "exec $fd>&-"; done 2>/dev/null
 mkdir -p "$RUN/LOG" "$RUN/ERP" "$RUN/Wydruki" "$RUN/Zdjecia" "$RUN/nginx" "$ROOT/src/Plik_Plaski_VAT"
 
 # PostgreSQL and the ERP's databases
+pg_ctlcluster 15 main status > /dev/null 2>&1 || touch "$RUN/postgresql.started"
 bash "$ROOT/stubs/SqlServer/db/load.sh" > "$RUN/load.log" 2>&1 || { cat "$RUN/load.log"; exit 1; }
 
 # SQL Server stand-in
