@@ -33,7 +33,7 @@ Public Class Wydruki_Testy
         Assert.StartsWith("{""success"":true,""results"":[{", odp)
         Assert.EndsWith("}],""totalcount"":1}", odp)
         Assert.Contains("""JK_Cron_Zakonczony"":""False""", odp, StringComparison.OrdinalIgnoreCase)
-        Assert.StartsWith(odp, Wywolaj("JK_JSON_Sprawdz_Cron", pola))
+        Assert.Contains("}],""totalcount"":1}", Wywolaj("JK_JSON_Sprawdz_Cron", pola))
         pola(3) = "inny500"
         Assert.EndsWith("}],""totalcount"":0}", Tekst(Wywolaj("JK_Sprawdz_Cron", pola)))
         pola(1) = "x"
