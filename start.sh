@@ -18,7 +18,7 @@ if [ "${1:-}" = stop ]; then
   exit 0
 fi
 stop
-mkdir -p "$RUN/LOG" "$RUN/ERP/GenRap" "$RUN/Wydruki" "$RUN/Zdjecia" "$RUN/nginx" "$ROOT/src/Plik_Plaski_VAT"
+mkdir -p "$RUN/LOG" "$RUN/ERP/GenRap" "$RUN/Zdjecia" "$RUN/nginx" "$ROOT/src/Plik_Plaski_VAT"
 
 # PostgreSQL and the ERP's databases
 pg_ctlcluster 15 main status > /dev/null 2>&1 || touch "$RUN/postgresql.started"
