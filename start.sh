@@ -12,17 +12,26 @@ stop() {
   done
 }
 
-if [ "${1:-}" = stop ]; then
+stop_all() {
   stop
   [ -f "$RUN/postgresql.started" ] && pg_ctlcluster 15 main stop && rm -f "$RUN/postgresql.started"
+}
+
+if [ "${1:-}" = stop ]; then
+  stop_all
   exit 0
 fi
 stop
 mkdir -p "$RUN/LOG" "$RUN/ERP/GenRap" "$RUN/Zdjecia" "$RUN/nginx" "$ROOT/src/Plik_Plaski_VAT"
 
+# Build what it starts: the service (with JK_Bibliotekax_4 and the stand-ins it references) and the SQL Server stand-in
+for p in src/MilaTia.vbproj stubs/SqlServer/SqlServer.vbproj; do
+  dotnet build -nologo -v q "$ROOT/$p" > "$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; echo "build of $p failed"; exit 1; }
+done
+
 # PostgreSQL and the ERP's databases
 pg_ctlcluster 15 main status > /dev/null 2>&1 || touch "$RUN/postgresql.started"
-bash "$ROOT/stubs/SqlServer/db/load.sh" > "$RUN/load.log" 2>&1 || { cat "$RUN/load.log"; exit 1; }
+bash "$ROOT/stubs/SqlServer/db/load.sh" > "$RUN/load.log" 2>&1 || { cat "$RUN/load.log"; stop_all; exit 1; }
 
 # SQL Server stand-in
 (cd "$ROOT/stubs/SqlServer" && exec dotnet bin/Debug/net10.0/SqlServer.dll) > "$RUN/sqlserver.log" 2>&1 &
@@ -66,5 +75,5 @@ for i in $(seq 1 120); do
   curl -sf -o /dev/null "$URL" && break
   sleep 1
 done
-curl -sf -o /dev/null "$URL" || { echo "the service did not answer at $URL (logs in $RUN)"; exit 1; }
+curl -sf -o /dev/null "$URL" || { echo "the service did not answer at $URL (logs in $RUN)"; stop_all; exit 1; }
 echo "$URL"

@@ -4,10 +4,10 @@ set -u
 ROOT=$(cd "$(dirname "$0")" && pwd)
 cd "$ROOT"
 export MONO_IOMAP=all
-for p in src/MilaTia.vbproj stubs/SqlServer/SqlServer.vbproj tests/MilaTia.Tests/MilaTia.Tests.vbproj; do
-  dotnet build -nologo -v q "$p" || { echo "build of $p failed"; echo "0 passed, 1 failed"; exit 1; }
-done
-./start.sh || { ./start.sh stop; echo "0 passed, 1 failed"; exit 1; }
+# start.sh builds the service and the SQL Server stand-in; here only the test project is built
+./start.sh || { echo "0 passed, 1 failed"; exit 1; }
+dotnet build -nologo -v q -p:BuildProjectReferences=false tests/MilaTia.Tests/MilaTia.Tests.vbproj ||
+  { ./start.sh stop; echo "build of the tests failed"; echo "0 passed, 1 failed"; exit 1; }
 RUNNER=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 mono "$RUNNER" tests/MilaTia.Tests/bin/Debug/net48/MilaTia.Tests.dll -noshadow -parallel none -xml /tmp/milatia/tests.xml | tee /tmp/milatia/tests.out
 rc=${PIPESTATUS[0]}
