@@ -12,12 +12,20 @@ Namespace CDNBase
 
         ''' <summary>
         ''' Logs the operator in when the pair is listed in appSettings ERP_Operatorzy ("OPERATOR:haslo;OP2:haslo2"; the operator
-        ''' is compared without case, the password exactly). Any other pair throws. Module flags are not checked.
+        ''' is compared without case, the password exactly). Any other pair throws, and so does a company whose database
+        ''' (appSettings ERP_Polaczenie, {0} = company) can't be opened. Module flags are not checked.
         ''' </summary>
         Public Function Login(Kod As String, Haslo As String, Baza As String, ParamArray Moduly() As Object) As ILogin
             For Each _Para In (ConfigurationManager.AppSettings("ERP_Operatorzy") & "").Split(";"c)
                 Dim _p = _Para.Trim.Split(New Char() {":"c}, 2)
                 If _p.Length = 2 AndAlso String.Equals(_p(0).Trim, Kod, StringComparison.OrdinalIgnoreCase) AndAlso _p(1) = Haslo Then
+                    Try
+                        Using _Baza As New SqlClient.SqlConnection(String.Format(ConfigurationManager.AppSettings("ERP_Polaczenie") & "", Baza))
+                            _Baza.Open()
+                        End Using
+                    Catch ex As Exception
+                        Throw New Exception("Nie można otworzyć bazy firmy " & Baza & ".")
+                    End Try
                     Zalogowany = New ILogin With {.Aplikacja = Me, .Firm = New Firma With {.Database = Baza}}
                     Return Zalogowany
                 End If

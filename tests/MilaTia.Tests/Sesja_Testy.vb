@@ -2,13 +2,15 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' J1–J6 (session, server time, licence, predefined columns). The logins go to an own company SESJA100 (CDN.Bazy row 100, the
-''' same database CDN_DEMO), so that archiving "the user's older sessions" never ends the ADMIN/DEMO sessions of other tests.
+''' same database CDN_DEMO; the ERP stand-in's login opens an empty cdn_sesja100), so that archiving "the user's older sessions"
+''' never ends the ADMIN/DEMO sessions of other tests.
 ''' </summary>
 Public Class Sesja_Testy
     Friend Const Firma As String = "SESJA100"
 
     Friend Shared Function Zaloguj() As String
-        Sql("cdn_knf_www", "INSERT INTO CDN.Bazy (Baz_BazID, Baz_Nazwa, Baz_Nieaktywna, Baz_Dostep) VALUES (100, '" & Firma & "', 0, 'xxx=CDN_DEMO,yyy') ON CONFLICT DO NOTHING")
+        Sql("cdn_knf_www", "INSERT INTO CDN.Bazy (Baz_BazID, Baz_Nazwa, Baz_Nieaktywna, Baz_Dostep) VALUES (100, '" & Firma & "', 0, 'xxx=CDN_DEMO,yyy') ON CONFLICT DO NOTHING;" &
+            "SELECT 'CREATE DATABASE cdn_sesja100' WHERE NOT EXISTS (SELECT FROM pg_database WHERE datname = 'cdn_sesja100')" & vbLf & "\gexec")
         Dim odp = Tekst(Wywolaj("JK_Login", "_Baza", Firma, "_User", "ADMIN", "_Pass", "admin123"))
         Assert.Matches("^\{""success"":true,""results"":\{""key"":""[0-9a-f]{64}""\},""totalcount"":0\}$", odp)
         Return Regex.Match(odp, "[0-9a-f]{64}").Value
@@ -39,6 +41,7 @@ Public Class Sesja_Testy
         Assert.Equal(klucz, Sql("cdn_knf_www", "SELECT string_agg(JK_Session_KEY, ',') FROM JK_Session WHERE JK_Session_Baza = '" & Firma & "' AND JK_Session_Arch = 0"))
         Assert.DoesNotContain("Sesja wygasła.", Lista(klucz))
         Assert.StartsWith("{""success"":false,""results"":{""error"":""BŁĄD logowania do Optimy! ", Tekst(Wywolaj("JK_Login", "_Baza", Firma, "_User", "ADMIN", "_Pass", "zle")))
+        Assert.StartsWith("{""success"":false,""results"":{""error"":""BŁĄD logowania do Optimy! ", Tekst(Wywolaj("JK_Login", "_Baza", "NIEMA", "_User", "ADMIN", "_Pass", "admin123")))
     End Sub
 
     <Fact> Public Sub J1_Sprawdzenie_sesji_przesuwa_jej_wygasniecie()
