@@ -19,14 +19,15 @@ Namespace CDNBase
             For Each _Para In (ConfigurationManager.AppSettings("ERP_Operatorzy") & "").Split(";"c)
                 Dim _p = _Para.Trim.Split(New Char() {":"c}, 2)
                 If _p.Length = 2 AndAlso String.Equals(_p(0).Trim, Kod, StringComparison.OrdinalIgnoreCase) AndAlso _p(1) = Haslo Then
+                    Dim _Firma As New Firma With {.Database = Baza}
                     Try
-                        Using _Baza As New SqlClient.SqlConnection(String.Format(ConfigurationManager.AppSettings("ERP_Polaczenie") & "", Baza))
+                        Using _Baza As New SqlClient.SqlConnection(_Firma.Polaczenie)
                             _Baza.Open()
                         End Using
                     Catch ex As Exception
                         Throw New Exception("Nie można otworzyć bazy firmy " & Baza & ".")
                     End Try
-                    Zalogowany = New ILogin With {.Aplikacja = Me, .Firm = New Firma With {.Database = Baza}}
+                    Zalogowany = New ILogin With {.Aplikacja = Me, .Firm = _Firma}
                     Return Zalogowany
                 End If
             Next
@@ -66,6 +67,13 @@ Namespace CDNBase
     ''' <summary>The company logged in to; Database is the company name given to Login.</summary>
     Public Class Firma
         Public Database As String
+
+        ''' <summary>Its database: appSettings ERP_Polaczenie (a SqlClient connection string), {0} = company name.</summary>
+        Friend ReadOnly Property Polaczenie As String
+            Get
+                Return String.Format(ConfigurationManager.AppSettings("ERP_Polaczenie") & "", Database)
+            End Get
+        End Property
     End Class
 
     Public Class AdoSession
@@ -132,10 +140,10 @@ Namespace CDNBase
             Obiekt.ID = 1 + Obiekty.Where(Function(o) o.GetType Is Obiekt.GetType).Max(Function(o) o.ID)
         End Sub
 
-        ''' <summary>The company database: appSettings ERP_Polaczenie (a SqlClient connection string), {0} = company name.</summary>
+        ''' <summary>The company database (Firma.Polaczenie).</summary>
         Public ReadOnly Property Connection As ADODB.Connection
             Get
-                Return New ADODB.Connection With {.ConnectionString = String.Format(ConfigurationManager.AppSettings("ERP_Polaczenie") & "", Login.Firm.Database)}
+                Return New ADODB.Connection With {.ConnectionString = Login.Firm.Polaczenie}
             End Get
         End Property
 
