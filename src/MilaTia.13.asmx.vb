@@ -24,6 +24,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_dodaj_dokumentHA_Korekta_DokumentuHA(_TrnID As String, _Typ_Korekty As String, _JSON_Nag As String, _JSON_Elem As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(79, _KEY) Then
             Context.Response.Write("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
@@ -37,6 +38,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_dodaj_dokumentHA_KorektaGraniczna(_TrnID As String, _JSON_Nag As String, _JSON_Elem As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(79, _KEY) Then
             Context.Response.Write("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
@@ -51,6 +53,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_pobierz_liste_nazw_KorektaGraniczna(_Kolumny As String, _Warunek As String, _Sortowanie As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(106, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -65,6 +68,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_pobierz_liste_dostaw_towaru(_TwrID As String, _MagID As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(79, _KEY) Then
             Context.Response.Write("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
@@ -77,6 +81,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_ustaw_dostawy_pozycji_dokumentuHA(_TrnID As String, _JSON_Dostawy As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(79, _KEY) Then
             Context.Response.Write("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
@@ -89,6 +94,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_dodaj_dostawy_pozycji_dokumentuHA(_TrnID As String, _JSON_Dostawy As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(79, _KEY) Then
             Context.Response.Write("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
@@ -101,6 +107,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_dodaj_pozycje_dokumentHA(_TrnID As String, _JSON_Elem As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(101, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -113,6 +120,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_zmien_dokumentHA(_TrnID As String, _JSON_Nag As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(102, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -125,6 +133,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_usun_dokumentHA(_ID_Dokumentu As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(103, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -137,6 +146,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_przeksztalc_dokumentHA(_ID_Dokumentu As String, _NEW_TrN_TypDokumentu As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(104, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -149,6 +159,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_pobierz_liste_pozycji_dokumentuHA_pagination(_Kolumny As String, _Warunek As String, _Sortowanie As String, _Od As String, _Ile As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(105, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -170,6 +181,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_pobierz_liste_pozycji_dokumentuHA(_Kolumny As String, _Warunek As String, _Sortowanie As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(106, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -182,6 +194,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_zmien_pozycje_dokumentuHA(_TrnID As String, _TreID As String, _JSON_Elem As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(107, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
@@ -194,6 +207,7 @@ Partial Public Class MilaTia
     Public Sub JK_JSON_Sprawdz_Cron(_Cron_ID As String, _Cron_KEY As String, _KEY As String)
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+            Exit Sub
         End If
         If Not Sprawdz_upr_do_metody(108, _KEY) Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
