@@ -187,7 +187,7 @@ Partial Public Class MilaTia
     'Dla każdego wyniku z tabel zawierających dane są generowane pliki XML danych dla bazy _Baza (wszystkie wyniki zapisywane są do jednej wspólnej bazy, czyli zbioru plików XML)
     <WebMethod(Description:="(id:15) Parametry: _Baza As String (par.wymagany), _XML_Wersja As String (par.wymagany), _Aktualizuj_FOTO as string (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY_CONST As String (par.wymagany).")>
     Public Function JK_pobierz_XML_Stany(ByVal _Baza As String, ByVal _XML_Wersja As String, ByVal _Aktualizuj_FOTO As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY_CONST As String) As String
-        If Sprawdz_upr_do_metody(15, "_KEY") = False Then Return (Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
+        If Sprawdz_upr_do_metody(15, _KEY_CONST) = False Then Return (Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
         If IsNumeric(_Od) And IsNumeric(_Ile) Then
             Return (Pobierz_XML_Stany(_Baza, "JK_pobierz_XML_Stany", Me, _XML_Wersja, IIf(_Aktualizuj_FOTO.Trim.ToUpper = "TAK", True, False), _KEY_CONST, CInt(_Od), CInt(_Ile)))
         Else

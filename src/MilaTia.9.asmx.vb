@@ -36,8 +36,7 @@ Partial Public Class MilaTia
     <WebMethod(Description:="(id:54) Parametry: _Baza As String (par.wymagany), _XML_Wersja As String (par.wymagany), _Aktualizuj_FOTO as string (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY_CONST As String (par.wymagany).")>
     Public Sub JK_JSON_pobierz_XML_Stany(ByVal _Baza As String, ByVal _XML_Wersja As String, ByVal _Aktualizuj_FOTO As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY_CONST As String)
         Const id As Integer = 54
-        Const sszczegoly As String = "_KEY"
-        If Sprawdz_upr_do_metody(id, sszczegoly) = False Then Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
+        If Sprawdz_upr_do_metody(id, _KEY_CONST) = False Then Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")) : Exit Sub
         If IsNumeric(_Od) = True And IsNumeric(_Ile) = True Then
             Context.Response.Write(Pobierz_XML_Stany(_Baza, "JK_JSON_pobierz_XML_Stany", Me, _XML_Wersja, IIf(_Aktualizuj_FOTO.Trim.ToUpper = "TAK", True, False), _KEY_CONST, CInt(_Od), CInt(_Ile)))
         Else
@@ -49,7 +48,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:55) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_zamiennikow_towarow_pagination(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(55, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -65,7 +64,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:56) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_zamiennikow__towarow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(56, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -74,7 +73,7 @@ Partial Public Class MilaTia
     End Sub
     <WebMethod(Description:="(id:55) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.wymagany), _Od As Integer (par.wymagany), _Ile As Integer (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_towarow_pagination(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _Od As String, ByVal _Ile As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(55, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -90,7 +89,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:56) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_towarow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(56, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -100,7 +99,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:57) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_towarow_eSklep(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(57, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -110,7 +109,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:58) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_jezyki_towarow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(58, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -120,7 +119,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:59) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_atrybutow_towarow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(59, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -140,8 +139,8 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:59) Parametry: _Twr_TwrID As String (par.wymagany), _DAt_DeAId As String (par.wymagany), _DAt_WartoscTxt As String (par.wymagany), _PrzenosicNaDostawy As String (par.wymagany), _PrzenosicNaDokumenty As String (par.wymagany), _Obowiazkowy As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_dodaj_atrybutTWR(ByVal _Twr_TwrID As String, ByVal _DAt_DeAId As String, ByVal _DAt_WartoscTxt As String, ByVal _PrzenosicNaDostawy As String, ByVal _PrzenosicNaDokumenty As String, ByVal _Obowiazkowy As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
-        If Sprawdz_upr_do_metody(47, _KEY) = False Then
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
+        If Sprawdz_upr_do_metody(59, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
         End If
@@ -160,7 +159,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:60) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_wartosci_atrybutu(ByVal _ID_Atrybutu As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(60, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
@@ -175,8 +174,8 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:60) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_definicji_atrybutow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
-        If Sprawdz_upr_do_metody(56, _KEY) = False Then
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
+        If Sprawdz_upr_do_metody(60, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
         End If
@@ -185,7 +184,7 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:61) Parametry: _Kolumny As String (par.opcjonalny), _Warunek As String (par.opcjonalny), _Sortowanie As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_pobierz_liste_magazynow(ByVal _Kolumny As String, ByVal _Warunek As String, ByVal _Sortowanie As String, ByVal _KEY As String)
-        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
+        If My.MySettings.Default.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")) : Exit Sub
         If Sprawdz_upr_do_metody(61, _KEY) = False Then
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Return
