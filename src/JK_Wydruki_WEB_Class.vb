@@ -395,7 +395,7 @@ Public Class JK_Wydruki_WEB_Class
                 _wydrukObj.EMAIL_ATTACHFILEPREFIX = _Nazwa_Plik
                 _wydrukObj.Wykonaj(_dictionary)
 
-                Return Return_OK_Tekst("{""Plik_Wynikowy_Sciezka"":""" & _Sciezka_Plik & """,""Wydruk_Nazwa"":""" & _Nazwa_Plik.Replace("/", "_") & """}")
+                Return Return_OK_Tekst("{""Plik_Wynikowy_Sciezka"":""" & JSON_Tekst(_Sciezka_Plik) & """,""Wydruk_Nazwa"":""" & JSON_Tekst(Mid(_Sciezka_Plik_Pelen, _Sciezka_Plik.Length + 1)) & """}")
             Catch ex As Exception
                 Return Return_Blad(ex.Message)
             End Try

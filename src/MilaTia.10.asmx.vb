@@ -49,7 +49,7 @@ Partial Public Class MilaTia
 
                         For Each kolumna As DataColumn In tablica.Columns
                             If _wartosc_JSON.Trim <> "" Then : _wartosc_JSON &= "," : End If
-                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JK_DBNull(wiersz(kolumna.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JSON_Tekst(JK_DBNull(wiersz(kolumna.ColumnName), "").ToString) & """"
                         Next
 
                         _Return_JSON &= "{" & _wartosc_JSON & "}"
@@ -93,7 +93,7 @@ Partial Public Class MilaTia
 
                         For Each kolumna As DataColumn In tablica.Columns
                             If _wartosc_JSON.Trim <> "" Then : _wartosc_JSON &= "," : End If
-                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JK_DBNull(wiersz(kolumna.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JSON_Tekst(JK_DBNull(wiersz(kolumna.ColumnName), "").ToString) & """"
                         Next
 
                         _Return_JSON &= "{" & _wartosc_JSON & "}"
@@ -138,7 +138,7 @@ Partial Public Class MilaTia
 
                         For Each kolumna As DataColumn In tablica.Columns
                             If _wartosc_JSON.Trim <> "" Then : _wartosc_JSON &= "," : End If
-                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JK_DBNull(wiersz(kolumna.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            _wartosc_JSON &= """" & kolumna.ColumnName & """:""" & JSON_Tekst(JK_DBNull(wiersz(kolumna.ColumnName), "").ToString) & """"
                         Next
 
                         _Return_JSON &= "{" & _wartosc_JSON & "}"

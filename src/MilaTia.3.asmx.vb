@@ -162,7 +162,7 @@ Partial Public Class MilaTia
                                 Dim hash As String = sb.ToString()
 
                                 Dim fileAll As String = File.ReadAllText(JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") & "\" & Format(actualDate, "yyyyMMdd") + ".json.sha512sum", System.Text.Encoding.UTF8)
-                                Dim fileAllPart As String() = fileAll.Trim.Split(Chr(32))
+                                Dim fileAllPart As String() = fileAll.Trim.Split(New Char() {Chr(32)}, StringSplitOptions.RemoveEmptyEntries)
 
                                 If hash.ToLower <> fileAllPart(0).Trim Or Format(actualDate, "yyyyMMdd") + ".json" <> fileAllPart(1).Trim Then
                                     Return Return_Blad("Błąd podczas kontroli spójności pliku!")
@@ -174,7 +174,7 @@ Partial Public Class MilaTia
                     Return Return_Blad("Błąd podczas rozpakowywania: " & ex.Message)
                 End Try
 
-                Return Return_OK_Tekst("{""success"":true,""results"":{""" & JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") & ".7z" & """},""totalcount"":0}")
+                Return Return_OK_Tekst("""" & JSON_Tekst(JK_LastChar(Server.MapPath("~"), "\") & "Plik_Plaski_VAT\Plik_Plaski_VAT_" & Format(actualDate, "yyyyMMdd") & ".7z") & """")
             Catch webEx As WebException
                 Return Return_Blad("Wystąpił błąd sieci: " & webEx.Message)
             Catch ex As Exception
@@ -244,7 +244,7 @@ Partial Public Class MilaTia
                                 If Mid(line, 1, 6) = prefixTrans Then
                                     line = line.Replace(Chr(34), "").Replace(",", "").Trim
                                     If line = _tmpValTransakcji Then
-                                        Return Return_OK_Tekst("{""success"":true,""results"":{""Zarejestrowany""},""totalcount"":0}")
+                                        Return Return_OK_Tekst("""Zarejestrowany""")
                                     End If
                                 End If
                             End If

@@ -140,7 +140,7 @@ Partial Public Class MilaTia
                         Dim item As String = ""
                         For Each dc As DataColumn In DT.Columns
                             If item.Trim <> "" Then item = item & ","
-                            item = item & """" & dc.ColumnName & """" & ":" & """" & JK_DBNull(dr(dc.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            item = item & """" & dc.ColumnName & """" & ":" & """" & JSON_Tekst(JK_DBNull(dr(dc.ColumnName), "").ToString) & """"
                         Next
                         data = data & "{" & item & "}"
                     Next
@@ -197,7 +197,7 @@ Partial Public Class MilaTia
                         Dim item As String = ""
                         For Each dc As DataColumn In DT.Columns
                             If item.Trim <> "" Then item = item & ","
-                            item = item & """" & dc.ColumnName & """" & ":" & """" & JK_DBNull(dr(dc.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            item = item & """" & dc.ColumnName & """" & ":" & """" & JSON_Tekst(JK_DBNull(dr(dc.ColumnName), "").ToString) & """"
                         Next
                         data = data & "{" & item & "}"
                     Next
@@ -255,7 +255,7 @@ Partial Public Class MilaTia
                         Dim item As String = ""
                         For Each dc As DataColumn In DT.Columns
                             If item.Trim <> "" Then item = item & ","
-                            item = item & """" & dc.ColumnName & """" & ":" & """" & JK_DBNull(dr(dc.ColumnName), "").ToString.Replace("'", "\'").Replace("""", "\""") & """"
+                            item = item & """" & dc.ColumnName & """" & ":" & """" & JSON_Tekst(JK_DBNull(dr(dc.ColumnName), "").ToString) & """"
                         Next
                         data = data & "{" & item & "}"
                     Next

@@ -231,10 +231,12 @@ Module Module1
             Dim _msg As Object = 0
         End Try
 
-        writeFileLOG = New System.IO.StreamWriter((My.Settings.WS_LOGI & "\" & Format(Now, "yyyy_MM_dd") & ".log").ToString, True)
-        writeFileLOG.WriteLine(_Netwrok_IP & " ; " & Format(Now, "yyyy-MM-dd HH:mm:ss:fff") & " ; " & _par)
-        writeFileLOG.Flush()
-        writeFileLOG.Close()
+        SyncLock GetType(Module1)
+            writeFileLOG = New System.IO.StreamWriter((My.Settings.WS_LOGI & "\" & Format(Now, "yyyy_MM_dd") & ".log").ToString, True)
+            writeFileLOG.WriteLine(_Netwrok_IP & " ; " & Format(Now, "yyyy-MM-dd HH:mm:ss:fff") & " ; " & _par)
+            writeFileLOG.Flush()
+            writeFileLOG.Close()
+        End SyncLock
     End Sub
 
     Public Function Kodowanie_UTF8_WIN1250(_String As String) As String
@@ -256,9 +258,9 @@ Module Module1
                     System.Text.Encoding.Convert(encSource, encDestination,
                       bytSource)
             Dim _res() As Char =
-                    New Char(encSource.GetCharCount(bytDestination, 0,
-                _String.Length - 1)) {}
-            encSource.GetChars(bytDestination, 0, bytDestination.Length, _res, 0)
+                    New Char(encDestination.GetCharCount(bytDestination, 0,
+                bytDestination.Length) - 1) {}
+            encDestination.GetChars(bytDestination, 0, bytDestination.Length, _res, 0)
             Dim res As String = New String(_res)
             Return res
         End With
@@ -380,7 +382,7 @@ Module Module1
                         tp = New System.Text.StringBuilder
                         For Each column As DataColumn In dt.Columns
                             If tp.Length > 0 Then tp.Append(",")
-                            tp.Append("""" & column.ColumnName & Chr(34) & ":" & Chr(34) & (row(column.ColumnName) & "").ToString.Replace("'", "\'").Replace("""", "\""") & """")
+                            tp.Append("""" & column.ColumnName & Chr(34) & ":" & Chr(34) & JSON_Tekst((row(column.ColumnName) & "").ToString) & """")
                         Next
                         tw.Append("{") : tw.Append(tp) : tw.Append("}")
                     Next row
@@ -417,7 +419,7 @@ Module Module1
                         If tw.Length > 0 Then tw.Append(",")
                         tp = New System.Text.StringBuilder
                         If tp.Length > 0 Then tp.Append(",")
-                        tp.Append("""" & row("Fir_Numer") & Chr(34) & ":" & Chr(34) & (row("Fir_Wartosc") & "").ToString.Replace("'", "\'").Replace("""", "\""") & """")
+                        tp.Append("""" & row("Fir_Numer") & Chr(34) & ":" & Chr(34) & JSON_Tekst((row("Fir_Wartosc") & "").ToString) & """")
                         tw.Append("{") : tw.Append(tp) : tw.Append("}")
                     Next row
                     Return Return_OK_tablica(tw.ToString, dt_c.Rows(0)(0))
@@ -453,7 +455,7 @@ Module Module1
                         tp = New System.Text.StringBuilder
                         For Each column As DataColumn In dt.Columns
                             If tp.Length > 0 Then tp.Append(",")
-                            tp.Append("""" & column.ColumnName & Chr(34) & ":" & Chr(34) & (row(column.ColumnName) & "").ToString.Replace("'", "\'").Replace("""", "\""") & """")
+                            tp.Append("""" & column.ColumnName & Chr(34) & ":" & Chr(34) & JSON_Tekst((row(column.ColumnName) & "").ToString) & """")
                         Next
                         If tw.Length > 0 Then tw.Append(",")
                         tw.Append("{") : tw.Append(tp) : tw.Append("}")
@@ -556,7 +558,12 @@ Module Module1
 #Region "Funkcje_Zwracaja_Odpowiedz"
     Public Function Return_Blad(_Tekst As String) As String
         _writeFileLOG("{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & _Tekst & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}", _GarlaTo_WS_Optima)
-        Return "{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & _Tekst.ToString.Replace("'", "\'").Replace("""", "\""") & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
+        Return "{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & JSON_Tekst(_Tekst.ToString) & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
+    End Function
+
+    ''' <summary>Text as it stands between the quotes of a JSON string: backslash, quote and control characters escaped.</summary>
+    Public Function JSON_Tekst(_Tekst As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(_Tekst.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t"), "[\x00-\x1F]", Function(m) "\u" & AscW(m.Value).ToString("x4"))
     End Function
 
     Public Function Return_OK_tablica(_JSON As String, _Ile_rekordow As Integer) As String
@@ -592,7 +599,7 @@ Module Module1
 #End Region
 
 #Region "json parser"
-    Dim pom_tbl As Object = New ArrayList
+    <ThreadStatic> Dim pom_tbl As Object
     Public Function dekoduj_dane(jsonText As String)
         pom_tbl = New ArrayList
         If jsonText.Trim <> "" Then

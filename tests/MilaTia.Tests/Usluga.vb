@@ -36,6 +36,33 @@ Public Module Usluga
         Return _klucz
     End Function
 
+    ''' <summary>A SOAP 1.1 call that sends only the given fields (the others are left out, as a SOAP caller may), giving the result's text.</summary>
+    Public Function WywolajSOAP(metoda As String, ParamArray pola() As String) As String
+        Dim cialo As New Text.StringBuilder
+        For i = 0 To pola.Length - 1 Step 2
+            cialo.Append(New Xml.Linq.XElement(Xml.Linq.XName.Get(pola(i), "MilaTia"), pola(i + 1)).ToString)
+        Next
+        Using wc As New WebClient
+            wc.Encoding = Text.Encoding.UTF8
+            wc.Headers("Content-Type") = "text/xml; charset=utf-8"
+            wc.Headers("SOAPAction") = """MilaTia/" & metoda & """"
+            Try
+                Dim odp = wc.UploadString(Adres.TrimEnd("/"c), "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><" &
+                                          metoda & " xmlns=""MilaTia"">" & cialo.ToString & "</" & metoda & "></soap:Body></soap:Envelope>")
+                Return Xml.Linq.XDocument.Parse(odp).Descendants(Xml.Linq.XName.Get(metoda & "Result", "MilaTia")).First.Value
+            Catch ex As WebException When ex.Response IsNot Nothing
+                Using r As New IO.StreamReader(ex.Response.GetResponseStream())
+                    Return r.ReadToEnd()
+                End Using
+            End Try
+        End Using
+    End Function
+
+    ''' <summary>A JSON answer read as JSON (it must be valid JSON).</summary>
+    Public Function Json(odpowiedz As String) As Object
+        Return New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(odpowiedz)
+    End Function
+
     ''' <summary>The text of a SOAP/HTTP answer: the string inside &lt;string&gt;, or the whole body of a JSON twin.</summary>
     Public Function Tekst(odpowiedz As String) As String
         If Not odpowiedz.StartsWith("<?xml") Then Return odpowiedz

@@ -23,7 +23,7 @@ Public Module PlikVAT
         Return s
     End Function
 
-    ''' <summary>Packs the flat file of date `data` (yyyy-MM-dd) listing NIP+Rachunek as a payer; zepsuty gives a sha512sum that doesn't match.</summary>
+    ''' <summary>Packs the flat file of date `data` (yyyy-MM-dd) listing NIP+Rachunek as a payer, its sha512sum as sha512sum writes it (two spaces); zepsuty gives one that doesn't match.</summary>
     Public Sub Zrob(data As String, nip As String, Optional zepsuty As Boolean = False)
         Dim d = data.Replace("-", ""), tmp = Path.Combine(Path.GetTempPath(), "vat_" & d), cel = Path.Combine(Katalog(), "stubs/vat/" & d & ".7z")
         Directory.CreateDirectory(tmp)
@@ -33,7 +33,7 @@ Public Module PlikVAT
         File.WriteAllBytes(Path.Combine(tmp, d & ".json"), json)
         If zepsuty Then json = Text.Encoding.UTF8.GetBytes("inny")
         Using sha As New SHA512Managed
-            File.WriteAllText(Path.Combine(tmp, d & ".json.sha512sum"), BitConverter.ToString(sha.ComputeHash(json)).Replace("-", "").ToLower & " " & d & ".json" & vbLf)
+            File.WriteAllText(Path.Combine(tmp, d & ".json.sha512sum"), BitConverter.ToString(sha.ComputeHash(json)).Replace("-", "").ToLower & "  " & d & ".json" & vbLf)
         End Using
         File.Delete(cel)
         Dim p As New ProcessStartInfo("7z", "a """ & cel & """ " & d & ".json " & d & ".json.sha512sum") With {.WorkingDirectory = tmp, .UseShellExecute = False, .RedirectStandardOutput = True}
@@ -54,8 +54,8 @@ Public Class VAT_Testy
         PlikVAT.Zrob("2031-01-15", "1234567890")
         For Each k In {"1", "0"}
             Dim odp = Pobierz("2031-01-15", k)
-            Assert.StartsWith("{""success"":true,""results"":{""success"":true,""results"":{""", odp)
-            Assert.EndsWith("Plik_Plaski_VAT\Plik_Plaski_VAT_20310115.7z""},""totalcount"":0},""totalcount"":0}", odp)
+            Assert.StartsWith("{""success"":true,""results"":""", odp)
+            Assert.EndsWith("Plik_Plaski_VAT\Plik_Plaski_VAT_20310115.7z", Json(odp)("results"))
         Next
         Assert.True(File.Exists(Path.Combine(Katalog(), "src/Plik_Plaski_VAT/Plik_Plaski_VAT_20310115/20310115.json")))
     End Sub
@@ -64,7 +64,7 @@ Public Class VAT_Testy
     <Fact> Public Sub Sprawdz_NIP_i_rachunek()
         PlikVAT.Zrob("2036-06-16", "5260250274")
         Pobierz("2036-06-16", "0")
-        Assert.Equal("{""success"":true,""results"":{""success"":true,""results"":{""Zarejestrowany""},""totalcount"":0},""totalcount"":0}",
+        Assert.Equal("{""success"":true,""results"":""Zarejestrowany"",""totalcount"":0}",
                      Tekst(Wywolaj("Plik_Plaski_VAT_sprawdz", "data", "2036-06-16", "NIP", "526-025-02-74", "rachunek_bankowy", "1234 5678 9012 3456 7890 1234 56")))
         Assert.Equal("{""success"":false,""results"":{""error"":""NieZarejestrowany""},""totalcount"":0}",
                      Tekst(Wywolaj("Plik_Plaski_VAT_sprawdz", "data", "2036-06-16", "NIP", "5260250275", "rachunek_bankowy", Rachunek)))
