@@ -77,10 +77,10 @@ Partial Public Class MilaTia
                                                          _KEY As String, _NumerNr As String, _Rejestr As String, _DDfID As String, _DDf_Symbol As String) As String
         If My.Settings.Tylko_Pobieranie_XML.ToUpper().Trim() = "TAK" Then Return Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
         If Not Sprawdz_upr_do_metody(89, _KEY) Then Return Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
-        If _DDf_Symbol.Trim = "" Then _DDf_Symbol = Nothing
-        If _DDfID.Trim = "" Then _DDfID = Nothing
-        If _NumerNr.Trim = "" Then _NumerNr = Nothing
-        If _Rejestr.Trim = "" Then _Rejestr = Nothing
+        If Trim(_DDf_Symbol) = "" Then _DDf_Symbol = Nothing
+        If Trim(_DDfID) = "" Then _DDfID = Nothing
+        If Trim(_NumerNr) = "" Then _NumerNr = Nothing
+        If Trim(_Rejestr) = "" Then _Rejestr = Nothing
         Return Przeksztalc_dokumentHA_FPF_do_Zaliczki_DleteInsert(CInt(_TrN_TrNID_FPF), CDbl(_Kwota_Zaliczki), CBool(IIf(_Kasuj_Pozycje.Trim().ToUpper() = "TAK", True, False)), _JSON_Elem, "JK_przeksztalc_dokumentHA_FPF_do_Zaliczki_DleteInsert", Me, _KEY, CInt(_NumerNr), _Rejestr, _DDfID, _DDf_Symbol)
     End Function
 

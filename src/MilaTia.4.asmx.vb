@@ -33,8 +33,8 @@ Partial Public Class MilaTia
                                         , Me _
                                         , False _
                                         , "cdn.FormyPlatnosci" _
-                                        , _Kolumny.Trim _
-                                        , _Warunek.Trim _
+                                        , Trim(_Kolumny) _
+                                        , Trim(_Warunek) _
                                         , _Sortowanie.Trim _
                                         , CInt(_Od) _
                                         , CInt(_Ile) _

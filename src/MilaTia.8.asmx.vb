@@ -83,10 +83,10 @@ Partial Public Class MilaTia
                             _sb_Zdjecia_base64.Append(GenerujDokumenty.Zapisz_zdjecia_marek(CStr(row.Item("Mrk_Nazwa")), Me, IIf(_Czy_Pobierac_z_Bazy.Trim.ToUpper = "TAK", True, False)))
                         Next
                         GenerujDokumenty.Wylogowanie_Z_Optimy(Me)
+                        Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & _sb_Zdjecia_base64.ToString & "]}"))
                     Else
                         Context.Response.Write(_Logowanie_Odp)
                     End If
-                    Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & _sb_Zdjecia_base64.ToString & "]}"))
                 Else
                     Context.Response.Write(Return_Blad("Brak rekordów."))
                 End If
@@ -142,10 +142,10 @@ Partial Public Class MilaTia
                             _sb_Zdjecia_base64.Append(GenerujDokumenty.Zapisz_zdjecia_producentow(CStr(row.Item("Prd_Kod")), Me, IIf(_Czy_Pobierac_z_Bazy.Trim.ToUpper = "TAK", True, False)))
                         Next
                         GenerujDokumenty.Wylogowanie_Z_Optimy(Me)
+                        Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & _sb_Zdjecia_base64.ToString & "]}"))
                     Else
                         Context.Response.Write(_Logowanie_Odp)
                     End If
-                    Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & _sb_Zdjecia_base64.ToString & "]}"))
                 Else
                     Context.Response.Write(Return_Blad("Brak rekordów."))
                 End If

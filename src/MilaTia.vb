@@ -61,11 +61,10 @@ Partial Public Class MilaTia
                             res.Append(GenerujDokumenty.Zapisz_zdjecia(Wiersz_Tabeli("Twr_Kod"), Me, _Czy_Pobierac_z_Bazy.Trim().ToUpper() = "TAK"))
                         Next
                         GenerujDokumenty.Wylogowanie_Z_Optimy(Me)
-
+                        Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & res.ToString() & "]}"))
                     Else
                         Context.Response.Write(_logowanie_do_opt)
                     End If
-                    Context.Response.Write(Return_OK_Tekst("{""Zdjecia"":[" & res.ToString() & "]}"))
                 Else
                     Context.Response.Write(Return_Blad("Brak rekordów."))
                 End If

@@ -9,9 +9,9 @@ Public MustInherit Class Listy_Baza
     Protected Shared Sub Wstaw()
         If _wstawione Then Return
         Sql("cdn_demo", "DELETE FROM CDN.Magazyny WHERE Mag_MagID BETWEEN 200 AND 499; INSERT INTO CDN.Magazyny VALUES (201, 'LMAG1'), (202, 'LMAG2');
-DELETE FROM CDN.Towary WHERE Twr_TwrID BETWEEN 200 AND 499; INSERT INTO CDN.Towary (Twr_TwrID, Twr_Kod, Twr_Nazwa) VALUES (201, 'LTWR1', 'Towar 1'), (202, 'LTWR2', 'Towar 2');
+DELETE FROM CDN.Towary WHERE Twr_TwrID BETWEEN 200 AND 499; INSERT INTO CDN.Towary (Twr_TwrID, Twr_Kod, Twr_Nazwa) VALUES (201, 'LTWR1', 'Towar 1'), (202, 'LTWR2', 'Towar 2'), (203, 'K''L\203', 'Towar 3');
 DELETE FROM CDN.TwrIlosci WHERE TwI_TwrID BETWEEN 200 AND 499; INSERT INTO CDN.TwrIlosci (TwI_TwrID, TwI_MagID, TwI_Data, TwI_Ilosc, TwI_Rezerwacje) VALUES
-  (201, 201, '2024-01-01', 10, 1), (201, 201, '2024-02-01', 20, 5), (201, 201, '2024-03-01', 30, 0), (201, 202, '2024-01-15', 7, 2);
+  (201, 201, '2024-01-01', 10, 1), (201, 201, '2024-02-01', 20, 5), (201, 201, '2024-03-01', 30, 0), (201, 202, '2024-01-15', 7, 2), (203, 201, '2024-01-01', 1, 0);
 DELETE FROM CDN.TwrESklep WHERE TeS_TeSID BETWEEN 200 AND 499; INSERT INTO CDN.TwrESklep VALUES (201, 201);
 DELETE FROM CDN.TwrJezykObcy WHERE TwJ_TwJID BETWEEN 200 AND 499; INSERT INTO CDN.TwrJezykObcy VALUES (201, 201, 'Goods one');
 DELETE FROM CDN.Zamienniki WHERE ZAM_ZAMID BETWEEN 200 AND 499; INSERT INTO CDN.Zamienniki VALUES (201, 201, 1);
@@ -33,7 +33,7 @@ DELETE FROM CDN.KntAtrybuty WHERE KnA_KnAID BETWEEN 200 AND 499; INSERT INTO CDN
 DELETE FROM CDN.TraNag WHERE TrN_TrNID BETWEEN 200 AND 499; INSERT INTO CDN.TraNag VALUES (201, 0, 'FA/L/1'), (202, 0, 'FA/L/2'), (203, 0, 'FA/L/3');
 DELETE FROM CDN.TraElem WHERE TrE_TrEID BETWEEN 200 AND 499; INSERT INTO CDN.TraElem VALUES (201, 201, 201, 'LTWR1');
 DELETE FROM CDN.DokAtrybuty WHERE DAt_DAtID BETWEEN 200 AND 499; INSERT INTO CDN.DokAtrybuty VALUES (201, 201, 201, 'LATR', 'x');
-DELETE FROM CDN.KwotyCelne WHERE KCe_KCeID BETWEEN 200 AND 499; INSERT INTO CDN.KwotyCelne VALUES (201, 'Lcło');
+DELETE FROM CDN.KwotyCelne WHERE KCe_KCeID BETWEEN 200 AND 499; INSERT INTO CDN.KwotyCelne VALUES (201, 'L''cło\');
 DELETE FROM CDN.ProdReceptury WHERE PdR_PdRID BETWEEN 200 AND 499; INSERT INTO CDN.ProdReceptury VALUES (201, 201);
 -- settlements: document 201 settled in full, 202 in part, 203 not at all
 DELETE FROM CDN.BnkZdarzenia WHERE BZd_BZdID BETWEEN 200 AND 499; INSERT INTO CDN.BnkZdarzenia VALUES (201, 1, 201, 100, 100, 'PLN'), (202, 1, 202, 50, 20, 'PLN');
@@ -126,6 +126,8 @@ Public Class Listy_Testy
 
     <Fact> Public Sub J15_Formy_platnosci()
         Lista("CDN.FormyPlatnosci", "FPl_FPlID", "FPl_Nazwa = 'Lgotówka'", 1, "JK_pobierz_liste_form_platnosci_pagination", "JK_JSON_pobierz_liste_form_platnosci_pagination")
+        ' a SOAP caller may leave out the optional _Kolumny and _Warunek
+        Assert.StartsWith("{""success"":true,""results"":[{", WywolajSOAP("JK_pobierz_liste_form_platnosci_pagination", "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", Klucz()))
     End Sub
 
     <Fact> Public Sub J16_Kontrahenci_atrybuty_kontrahentow()
@@ -152,7 +154,10 @@ Public Class Listy_Testy
     End Sub
 
     <Fact> Public Sub J19_Nazwy_kwot_celnych()
-        Lista("CDN.KwotyCelne", "KCe_KCeID", "KCe_Nazwa = 'Lcło'", 1, "JK_pobierz_liste_nazw_KorektaGraniczna", "JK_JSON_pobierz_liste_nazw_KorektaGraniczna")
+        Lista("CDN.KwotyCelne", "KCe_KCeID", "KCe_KCeID = 201", 1, "JK_pobierz_liste_nazw_KorektaGraniczna", "JK_JSON_pobierz_liste_nazw_KorektaGraniczna")
+        ' a value with an apostrophe and a backslash stays valid JSON
+        Dim odp = Tekst(Wywolaj("JK_pobierz_liste_nazw_KorektaGraniczna", "_Kolumny", "", "_Warunek", "KCe_KCeID = 201", "_Sortowanie", "", "_KEY", Klucz()))
+        Assert.Equal("L'cło\", Json(odp)("results")(0)("KCe_Nazwa"))
     End Sub
 
     <Fact> Public Sub J20_Receptury_skladniki_brak_rekordow()
@@ -225,6 +230,7 @@ Public Class Listy_Stany_Zdjecia_XML
         Dim w30 = "{""success"":true,""results"":[" & w201.Replace("15.0000", "30.0000").Replace("20.0000", "30.0000").Replace("5.0000", "0.0000") & "],""totalcount"":1}"
         Assert.Equal(w30, Tekst(Wywolaj("JK_pobierz_stan_towaru_magazyn", "_Data", "2024.12.31", "_MAG_ID", "201", "_Twr_ID", "201", "_KEY", Klucz())))
         Assert.Equal(w30, Wywolaj("JK_JSON_pobierz_stan_towaru_magazyn", "_Data", "2024.12.31", "_MAG_ID", "201", "_Twr_ID", "201", "_KEY", Klucz()))
+        Assert.Equal("K'L\203", Json(Tekst(Wywolaj("JK_pobierz_stan_towaru", "_Data", "2024.02.15", "_Twr_ID", "203", "_KEY", Klucz())))("results")(0)("Twr_Kod"))
         Assert.Equal(Blad("IsNumeric(_Twr_ID:=x)=false"), Tekst(Wywolaj("JK_pobierz_stan_towaru", "_Data", "2024.02.15", "_Twr_ID", "x", "_KEY", Klucz())))
         Assert.Equal(Blad("Sesja wygasła."), Tekst(Wywolaj("JK_pobierz_stan_towaru", "_Data", "2024.02.15", "_Twr_ID", "201", "_KEY", "Lwygasly")))
     End Sub
@@ -236,11 +242,10 @@ Public Class Listy_Stany_Zdjecia_XML
         Assert.Equal(Blad("Brak rekordów."), Tekst(Wywolaj("JK_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "202", "_KEY", Klucz())))
         Assert.Equal(Blad("Niepoprawna lista _TwrIDs."), Tekst(Wywolaj("JK_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "201,a", "_KEY", Klucz())))
         Assert.Equal(Blad("Sesja wygasła."), Tekst(Wywolaj("JK_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "201", "_KEY", "Lwygasly")))
-        Dim pusta = "{""success"":true,""results"":{""Zdjecia"":[]},""totalcount"":0}"
-        Assert.Equal(demo & pusta, Wywolaj("JK_JSON_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "201", "_KEY", Klucz()))
-        Assert.Equal(demo & pusta, Wywolaj("JK_JSON_pobierz_liste_zdjec_marek", "_Czy_Pobierac_z_Bazy", "TAK", "_MrkIds", "201", "_KEY", Klucz()))
+        Assert.Equal(demo, Wywolaj("JK_JSON_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "201", "_KEY", Klucz()))
+        Assert.Equal(demo, Wywolaj("JK_JSON_pobierz_liste_zdjec_marek", "_Czy_Pobierac_z_Bazy", "TAK", "_MrkIds", "201", "_KEY", Klucz()))
         Assert.Equal(Blad("Nieprawidłowa lista identyfikatorów."), Wywolaj("JK_JSON_pobierz_liste_zdjec_marek", "_Czy_Pobierac_z_Bazy", "TAK", "_MrkIds", "a", "_KEY", Klucz()))
-        Assert.Equal(demo & pusta, Wywolaj("JK_JSON_pobierz_liste_zdjec_producentow", "_Czy_Pobierac_z_Bazy", "TAK", "_PrdIds", "201", "_KEY", Klucz()))
+        Assert.Equal(demo, Wywolaj("JK_JSON_pobierz_liste_zdjec_producentow", "_Czy_Pobierac_z_Bazy", "TAK", "_PrdIds", "201", "_KEY", Klucz()))
         Assert.Equal(Blad("Brak rekordów."), Wywolaj("JK_JSON_pobierz_liste_zdjec_producentow", "_Czy_Pobierac_z_Bazy", "TAK", "_PrdIds", "202", "_KEY", Klucz()))
     End Sub
 

@@ -115,6 +115,10 @@ Public Class Zapisy_Testy
         Assert.Equal(Blad("Błąd! JSON_Elem nie może być pusty!"), Wolaj("JK_JSON_dodaj_dokumentHA", "_JSON_Nag,_JSON_Elem", Klucz(), "_JSON_Elem", ""))
     End Sub
 
+    <Fact> Public Sub J44_SOAP_bez_pol_opcjonalnych_konczy_sie_na_licencji_DEMO()
+        Assert.Equal(Demo, WywolajSOAP("JK_przeksztalc_dokumentHA_FPF_do_Zaliczki_DleteInsert", "_TrN_TrNID_FPF", "1", "_Kwota_Zaliczki", "1", "_Kasuj_Pozycje", "Nie", "_JSON_Elem", "{}", "_KEY", Klucz()))
+    End Sub
+
     <Fact> Public Sub J45_Typ_korekty_spoza_0_1_2_odrzucony_przed_licencja()
         Dim b = Blad("Dopuszczalne parametry dla _Typ_Korekty to: 0 - zwrot całkowity; 1 - korekta ilości; 2 - korekta wartości ")
         Assert.Equal(b, Wolaj("JK_dodaj_dokumentHA_Korekta_DokumentuHA", "_TrnID,_Typ_Korekty,_JSON_Nag,_JSON_Elem", Klucz(), "_Typ_Korekty", "5"))
