@@ -48,7 +48,7 @@ Partial Module GenerujDokumenty
 
         ' A permanent key is accepted only when it is also registered for this calling function,
         ' compared trimmed and case-insensitively.
-        If _funkcje_Vektor IsNot Nothing AndAlso _funkcje_Vektor(0).Trim.ToUpper = _KEY.Trim.ToUpper And _funkcje_Vektor(1).Trim.ToUpper = _Funkcja_Wolajaca.Trim.ToUpper Then
+        If _funkcje_Vektor IsNot Nothing AndAlso _funkcje_Vektor(0).Trim.ToUpper = _KEY.Trim.ToUpper AndAlso _funkcje_Vektor(1).Trim.ToUpper = _Funkcja_Wolajaca.Trim.ToUpper Then
             _LOGIN = _funkcje_Vektor(2)
             _PASS = _funkcje_Vektor(3)
             _BAZA = _funkcje_Vektor(4)
@@ -91,9 +91,8 @@ Partial Module GenerujDokumenty
                         ' An empty setting skips module selection and logs in with every module
                         ' argument left as Missing.
                         If My.Settings.Wymagane_moduły_Optimy.ToString.Trim <> "" Then
-                            ' Entries are separated by ";" and upper-cased. The standard branch
-                            ' matches them untrimmed, so "KP; KH" does not select KH there.
-                            ' Unknown names are ignored.
+                            ' Entries are separated by ";", upper-cased and matched trimmed, so
+                            ' "KP; KH" selects KH too. Unknown names are ignored.
                             Dim Moduly_Vektor As String() = My.Settings.Wymagane_moduły_Optimy.ToString.Trim.ToUpper.Split(New Char() {";"})
 
                             ' A result of 1 means the company uses a subscription key, which needs
@@ -120,7 +119,7 @@ Partial Module GenerujDokumenty
                                 Dim _KB_PLUS As Boolean = False
                                 Dim _HA_PLUS As Boolean = False
                                 For Each __ In Moduly_Vektor
-                                    Select Case __
+                                    Select Case __.Trim
                                         Case "KP"
                                             _KP = True
                                         Case "KH"
@@ -231,18 +230,21 @@ Partial Module GenerujDokumenty
 
                         Login = OPTApplication.Login(_LOGIN, _PASS, _BAZA, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value, Missing.Value)
 
-                        ' The fallback login has already run, but the module problem is still
-                        ' returned as an error.
+                        ' The module problem is logged and the login goes on with the fallback.
                         If Not IsNothing(ex.InnerException) Then
-                            Return Return_Blad("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message)
+                            _writeFileLOG("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message, _form)
                         Else
-                            Return Return_Blad("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & ex.Message)
+                            _writeFileLOG("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & ex.Message, _form)
                         End If
 
                     End Try
 
-                    ' A non-empty HASP description stops the login before a session is created.
-                    If OPTApplication.HASPErrorDesc.Trim <> "" Then Return Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & OPTApplication.HASPErrorDesc.Trim)
+                    ' A non-empty HASP description stops the login before a session is created; the login is undone.
+                    If OPTApplication.HASPErrorDesc.Trim <> "" Then
+                        Dim _HASPErrorDesc As String = OPTApplication.HASPErrorDesc.Trim
+                        Wylogowanie_Z_Optimy(_form)
+                        Return Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & _HASPErrorDesc)
+                    End If
 
                     ' The session is created only after the login and HASP checks have passed.
                     Sesja = Login.CreateSession
@@ -251,6 +253,7 @@ Partial Module GenerujDokumenty
 
                 Catch ex As Exception
 
+                    Wylogowanie_Z_Optimy(_form)
                     Return Return_Blad("#CBłąd logowania do Optimy! " & vbNewLine & ex.Message)
 
                 End Try

@@ -86,11 +86,10 @@ Partial Module GenerujDokumenty
                     Dim Handlowiec_Plus As Boolean = False
 
                     For Each co_wybrane As String In _tablica
-                        ' The whole setting is trimmed and upper-cased, but the single entries are
-                        ' not. "KP; KH" yields " KH", which matches no case. Unknown codes are
-                        ' ignored without a message, and a repeated code only sets the same flag
-                        ' again.
-                        Select Case co_wybrane
+                        ' The whole setting is upper-cased and each entry trimmed, so "KP; KH"
+                        ' selects KH too. Unknown codes are ignored without a message, and a
+                        ' repeated code only sets the same flag again.
+                        Select Case co_wybrane.Trim
                             Case "KP" 'kp wymagane
                                 Kadry_Plac = True
                             Case "KH" 'kh wymagane
@@ -167,8 +166,9 @@ Partial Module GenerujDokumenty
                 Sprawdz_Haslo_OPT_Local = Return_OK("")
             Else
                 Zwolnij_LicencjeOPT(_form)
+                Dim _HASPErrorDesc As String = OPTApplication.HASPErrorDesc.Trim
                 Wylogowanie_Z_Optimy(_form)
-                Sprawdz_Haslo_OPT_Local = Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & OPTApplication.HASPErrorDesc.Trim)
+                Sprawdz_Haslo_OPT_Local = Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & _HASPErrorDesc)
                 Exit Function
             End If
 

@@ -25,9 +25,8 @@ Public Module Module_Logowanie_Do_Optimy
                     ' With no modules configured, login follows the operator's own settings, as in
                     ' the Else branch.
                     If My.Settings.Wymagane_moduły_Optimy.ToString.Trim <> "" Then
-                        ' Entries are uppercased but not trimmed before the classic Select. "KP;
-                        ' FA" yields " FA", which matches nothing there. Empty entries from ";;"
-                        ' are ignored.
+                        ' Entries are uppercased and trimmed before the Select, so "KP; FA" selects
+                        ' FA too. Empty entries from ";;" are ignored.
                         Dim modulyOptimy() As String = My.Settings.Wymagane_moduły_Optimy.ToString.Trim.ToUpper.Split(CType(";", Char))
                         ' Any result other than 1 takes the classic licence path.
                         If GenerujDokumenty.OPTApplication.IsSubscriptionKeyTypeForCompany(pU, pB) <> 1 Then
@@ -54,7 +53,7 @@ Public Module Module_Logowanie_Do_Optimy
 
                             For Each m In modulyOptimy
 
-                                Select Case m
+                                Select Case m.Trim
                                     Case "KP"
                                         kp = True
                                     Case "KH"
@@ -119,8 +118,8 @@ Public Module Module_Logowanie_Do_Optimy
                             Dim _DodatkowyModuł_Obieg_Dokumentów As System.Object = Nothing
                             Dim _DodatkowyModuł_Menadżer_Serwisu As System.Object = Nothing
 
-                            ' Unlike the classic branch, entries are trimmed here, so spaces after
-                            ' ';' are accepted.
+                            ' As in the classic branch, entries are trimmed, so spaces after ';'
+                            ' are accepted.
                             For Each m In modulyOptimy
                                 Dim mm As String = m.Trim
                                 Select Case mm
@@ -164,15 +163,15 @@ Public Module Module_Logowanie_Do_Optimy
                     End If
 
                 Catch _err As Exception
-                    ' Any failure in the module path falls back to login by operator settings. An
-                    ' error is still returned after the fallback, and no session is created. If
-                    ' this call throws, the exception reaches the catch at 167.
+                    ' Any failure in the module path falls back to login by operator settings. The
+                    ' module problem is logged and the login goes on with the fallback. If this
+                    ' call throws, the exception reaches the outer catch.
                     GenerujDokumenty.Login = GenerujDokumenty.OPTApplication.Login(pU, pP, pB)
                     _writeFileLOG(" chyba użyty numer klucza HASP :" & GenerujDokumenty.OPTApplication.HASPKeyNumber & " / " & GenerujDokumenty.OPTApplication.HASPKeyNumberEx, _form)
                     If Not IsNothing(_err.InnerException) Then
-                        Return Return_Blad("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & _err.Message & vbNewLine & _err.InnerException.Message)
+                        _writeFileLOG("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & _err.Message & vbNewLine & _err.InnerException.Message, _form)
                     Else
-                        Return Return_Blad("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & _err.Message)
+                        _writeFileLOG("#CBłąd logowania do Optimy - problem z modułami - logowanie wg ustawień operatora! " & vbNewLine & _err.Message, _form)
                     End If
                 End Try
 
@@ -180,8 +179,9 @@ Public Module Module_Logowanie_Do_Optimy
                 ' undone before the error is returned.
                 If GenerujDokumenty.OPTApplication.HASPErrorDesc.Trim <> "" Then
                     _writeFileLOG(" chyba użyty numer klucza HASP :" & GenerujDokumenty.OPTApplication.HASPKeyNumber & " / " & GenerujDokumenty.OPTApplication.HASPKeyNumberEx, _form)
+                    Dim _HASPErrorDesc As String = GenerujDokumenty.OPTApplication.HASPErrorDesc.Trim
                     GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
-                    Return Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & GenerujDokumenty.OPTApplication.HASPErrorDesc.Trim)
+                    Return Return_Blad("#CHASPError (sprawdź w konfiguracji aplikacji ustawienia wymaganych modułów): " & _HASPErrorDesc)
                 End If
                 ' The key number is logged on success as well.
                 _writeFileLOG(" chyba użyty numer klucza HASP :" & GenerujDokumenty.OPTApplication.HASPKeyNumber & " / " & GenerujDokumenty.OPTApplication.HASPKeyNumberEx, _form)
@@ -195,8 +195,8 @@ Public Module Module_Logowanie_Do_Optimy
                 Return Return_Blad("#CBłąd logowania do Optimy! " & vbNewLine & ex.Message)
             End Try
         Catch ex2 As Exception
-            ' Catches exceptions raised inside the inner handlers, for example a failing logout at
-            ' 168. This message has no "#C" prefix.
+            ' Catches exceptions raised inside the inner handlers, for example a failing logout in
+            ' the catch above. This message has no "#C" prefix.
             GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
             Return Return_Blad("BŁĄD logowania do Optimy! " & ex2.Message)
         End Try
