@@ -59,6 +59,7 @@ Partial Module GenerujDokumenty
                                 ' current culture.
                                 Return Return_OK_Tekst("{""BRK_BRKID"":" & RozliczenieKB.ID & ",""BRK_Kwota"":" & Format(RozliczenieKB.Kwota, "#########0.00").Trim & "}")
                             Else
+                                Wylogowanie_Z_Optimy(_form)
                                 Return Return_Blad("Dokument był już rozliczony (_BZd_DokumentID: " & _BZd_DokumentID & ")!")
                             End If
                         Else

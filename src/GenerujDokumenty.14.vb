@@ -32,21 +32,27 @@ Partial Module GenerujDokumenty
 
         If login = _Odp_OK Then
 
-            Dim Dok As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
-            Dim Dokument As CDNHlmn.DokumentHaMag = Dok.AddNew
+            Dim Dokument As CDNHlmn.DokumentHaMag
+            Try
+                Dim Dok As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
+                Dokument = Dok.AddNew
 
-            ' The original is loaded before Rodzaj is set because the correction's Rodzaj depends
-            ' on the original's. Rodzaj 301004 gives 301009, and any other gives 301008.
-            Dim Dok_Orginal As CDNHlmn.DokumentHaMag = Dok.Item(" trn_trnid = " & _TrnID & " ")
+                ' The original is loaded before Rodzaj is set because the correction's Rodzaj depends
+                ' on the original's. Rodzaj 301004 gives 301009, and any other gives 301008.
+                Dim Dok_Orginal As CDNHlmn.DokumentHaMag = Dok.Item(" trn_trnid = " & _TrnID & " ")
 
-            If Dok_Orginal.Rodzaj = 301004 Then
-                Dokument.Rodzaj = 301009
-                Dokument.TypDokumentu = 301
-            Else
-                Dokument.Rodzaj = 301008
-                Dokument.TypDokumentu = 301
-            End If
-            Dokument.Korekta = 5
+                If Dok_Orginal.Rodzaj = 301004 Then
+                    Dokument.Rodzaj = 301009
+                    Dokument.TypDokumentu = 301
+                Else
+                    Dokument.Rodzaj = 301008
+                    Dokument.TypDokumentu = 301
+                End If
+                Dokument.Korekta = 5
+            Catch ex As Exception
+                Wylogowanie_Z_Optimy(_form)
+                Return Return_Blad(ex.Message)
+            End Try
 
             ' This has its own Try so a rejected original ID is logged and the session closed
             ' before any JSON is read.

@@ -290,7 +290,7 @@ Partial Module GenerujDokumenty
         Catch ex As Exception
             ' Records the failure with -1 in place of document IDs, then logs out before returning
             ' the exception message.
-            Tabela_Result(Nag.Rodzaj, -1, -1, Nag.NumerObcy, Nag.Podmiot.ID, "dodaj_dokumentHA ###### " & vbNewLine & ex.Message)
+            Tabela_Result(Nag.Rodzaj, -1, -1, Nag.NumerObcy, If(Nag.Podmiot Is Nothing, -1, Nag.Podmiot.ID), "dodaj_dokumentHA ###### " & vbNewLine & ex.Message)
 
             Wylogowanie_Z_Optimy(_form)
 

@@ -184,21 +184,27 @@ Partial Module GenerujDokumenty
         Dim Logowanie As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
         If Logowanie = _Odp_OK Then
 
-            Dim _Dokumenty As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
+            Dim Dokument As CDNHlmn.DokumentHaMag
+            Try
+                Dim _Dokumenty As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
 
-            Dim Dokument As CDNHlmn.DokumentHaMag = _Dokumenty.AddNew
+                Dokument = _Dokumenty.AddNew
 
-            Dim DokumentOryginalny As CDNHlmn.DokumentHaMag = _Dokumenty.Item(" trn_trnid = " & _TrnID & " ")
+                Dim DokumentOryginalny As CDNHlmn.DokumentHaMag = _Dokumenty.Item(" trn_trnid = " & _TrnID & " ")
 
-            ' Rodzaj is the original type times 1000 plus the correction kind, and a full return
-            ' counts as 1. For example, type 302 with _Typ_Korekty 2 gives 302002.
-            Dokument.Rodzaj = (DokumentOryginalny.TypDokumentu * 1000) + IIf(_Typ_Korekty = 0, 1, _Typ_Korekty)
+                ' Rodzaj is the original type times 1000 plus the correction kind, and a full return
+                ' counts as 1. For example, type 302 with _Typ_Korekty 2 gives 302002.
+                Dokument.Rodzaj = (DokumentOryginalny.TypDokumentu * 1000) + IIf(_Typ_Korekty = 0, 1, _Typ_Korekty)
 
-            Dokument.TypDokumentu = DokumentOryginalny.TypDokumentu
+                Dokument.TypDokumentu = DokumentOryginalny.TypDokumentu
 
-            ' Uses the same 0 to 1 mapping as Rodzaj, so Korekta is always 1 or 2.
-            Dokument.Korekta = IIf(_Typ_Korekty = 0, 1, _Typ_Korekty)
-            Dokument.Bufor = 1
+                ' Uses the same 0 to 1 mapping as Rodzaj, so Korekta is always 1 or 2.
+                Dokument.Korekta = IIf(_Typ_Korekty = 0, 1, _Typ_Korekty)
+                Dokument.Bufor = 1
+            Catch ex As Exception
+                Wylogowanie_Z_Optimy(_form)
+                Return Return_Blad(ex.Message)
+            End Try
 
 
             Dim Numerator As OP_KASBOLib.Numerator

@@ -284,6 +284,7 @@ Partial Module GenerujDokumenty
                         ' The response carries the parent recipe ID, not the component ID.
                         Return Return_OK_Tekst("{" & """PdR_PdRId"":" & Receptura.ID() & "}")
                     Else
+                        Wylogowanie_Z_Optimy(_form)
                         Return Return_Blad("Brak PdR_PdRId = " & Dane_PozycjiReceptury_Docelowej.Rows(0)("PdS_PdRId"))
                     End If
                 Else
@@ -342,6 +343,7 @@ Partial Module GenerujDokumenty
                     Return Return_Blad("Brak pozycji receptury o _PdSId:=" & _PdSId)
                 End If
 
+                Wylogowanie_Z_Optimy(_form)
                 Return Return_Blad("Brak PdS_PdSID = " & _PdSId)
 
             Catch e As Exception

@@ -18,9 +18,10 @@ Partial Module GenerujDokumenty
         _writeFileLOG("pobierz_liste_dostaw_towaru(_TwrID :=" & _TwrID & ")", _form)
         Dim _Logowanie_Do_Optimy As String = GenerujDokumenty.Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
         If _Logowanie_Do_Optimy = _Odp_OK Then
+            Dim AppSession As CDNBase.AdoSession = Nothing
             Try
-                ' A separate session from Sesja; it is disposed before returning on success.
-                Dim AppSession As CDNBase.AdoSession = Login.CreateSession()
+                ' A separate session from Sesja; it is disposed before returning.
+                AppSession = Login.CreateSession()
                 Dim Towary As CDNTwrb1.Towary
                 Dim Towar As CDNTwrb1.Towar
                 Towary = AppSession.CreateObject("CDN.Towary")
@@ -81,10 +82,12 @@ Partial Module GenerujDokumenty
                     If _Wyloguj_Z_Optimy Then GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
                     Return Return_OK_Tekst(JSON_STR)
                 Else
+                    AppSession.Dispose()
                     If _Wyloguj_Z_Optimy Then GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
                     Return Return_Blad("Towar jest Archiwalny!")
                 End If
             Catch ex As Exception
+                If AppSession IsNot Nothing Then AppSession.Dispose()
                 If _Wyloguj_Z_Optimy Then GenerujDokumenty.Wylogowanie_Z_Optimy(_form)
                 Return Return_Blad(ex.Message)
             End Try
