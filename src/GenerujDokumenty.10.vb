@@ -70,7 +70,7 @@ Partial Module GenerujDokumenty
                                     obiekt.Rachunek = n_BRaID
 
                                 Case "BZp_Typ".Trim.ToUpper : obiekt.Typ = CInt(obiekt_Parametr(2).ToString.Trim)
-                                Case "BZp_KKrID".Trim.ToUpper : obiekt.KartaKr = Sesja.CreateObject("KartyKredytowe").item("KKr_KKrId=" & CInt(obiekt_Parametr(2).ToString.Trim))
+                                Case "BZp_KKrID".Trim.ToUpper : obiekt.KartaKr = Sesja.CreateObject("CDN.Karty").item("KKr_KKrId=" & CInt(obiekt_Parametr(2).ToString.Trim))
                                 Case "BZp_KartaNr".Trim.ToUpper : obiekt.KartaKrNr = obiekt_Parametr(2).ToString.Trim
                                 Case "BZp_KartaDW".Trim.ToUpper : obiekt.KartaKrDW = CDate(obiekt_Parametr(2).ToString.Trim)
 
@@ -89,7 +89,7 @@ Partial Module GenerujDokumenty
 
                                 Case "BZp_BNaID".Trim.ToUpper : obiekt.Bank = Sesja.CreateObject("CDN.Banki").item("BNa_BNaId=" & CInt(obiekt_Parametr(2).ToString.Trim))
                                 Case "BZp_RachunekNr".Trim.ToUpper : obiekt.RachunekNr = obiekt_Parametr(2).ToString.Trim
-                                Case "BZp_IBAN".Trim.ToUpper : obiekt.IBAN = CInt(obiekt_Parametr(2).ToString.Trim)
+                                Case "BZp_IBAN".Trim.ToUpper : obiekt.IBAN = obiekt_Parametr(2).ToString.Trim
 
                                 Case "BZp_Nazwa1".Trim.ToUpper : obiekt.Nazwa1 = obiekt_Parametr(2).ToString.Trim
                                 Case "BZp_Nazwa2".Trim.ToUpper : obiekt.Nazwa2 = obiekt_Parametr(2).ToString.Trim
@@ -123,7 +123,7 @@ Partial Module GenerujDokumenty
                                 Case "BZp_Waluta".Trim.ToUpper : obiekt.Waluta = Sesja.CreateObject("CDN.Waluty").item("WNa_Symbol=" & KB_Literal_Tekstowy(obiekt_Parametr(2).ToString.Trim))
                                 Case "BZp_WalutaDok".Trim.ToUpper : obiekt.WalutaDok = Sesja.CreateObject("CDN.Waluty").item("WNa_Symbol=" & KB_Literal_Tekstowy(obiekt_Parametr(2).ToString.Trim))
 
-                                Case "BZp_KursL".Trim.ToUpper : obiekt.KursL = CDbl(obiekt_Parametr(2).ToString.Trim)
+                                Case "BZp_KursL".Trim.ToUpper : obiekt.KursL = CDbl(obiekt_Parametr(2).ToString.Trim.Replace(".", ","))
                                 Case "BZp_KursM".Trim.ToUpper : obiekt.KursM = CInt(obiekt_Parametr(2).ToString.Trim)
                                 Case "BZp_Kierunek".Trim.ToUpper : obiekt.Kierunek = CInt(obiekt_Parametr(2).ToString.Trim)
                                 Case "BZp_Rozliczono".Trim.ToUpper : obiekt.Rozliczono = CInt(obiekt_Parametr(2).ToString.Trim)

@@ -93,7 +93,7 @@ Partial Module GenerujDokumenty
                                     ZapisKB.Typ = CInt(pole(2).ToString.Trim)
 
                                 Case "BZp_KKrID".Trim.ToUpper()
-                                    ZapisKB.KartaKr = CType(Sesja.CreateObject("KartyKredytowe").item("KKr_KKrId=" & CStr(CInt(pole(2).ToString.Trim))),
+                                    ZapisKB.KartaKr = CType(Sesja.CreateObject("CDN.Karty").item("KKr_KKrId=" & CStr(CInt(pole(2).ToString.Trim))),
                                                             OP_KASBOLib.KartaKr)
 
                                 Case "BZp_KartaNr".Trim.ToUpper()
@@ -127,7 +127,7 @@ Partial Module GenerujDokumenty
                                     ZapisKB.RachunekNr = pole(2).ToString.Trim
 
                                 Case "BZp_IBAN".Trim.ToUpper()
-                                    ZapisKB.IBAN = CInt(pole(2).ToString.Trim)
+                                    ZapisKB.IBAN = pole(2).ToString.Trim
 
                                 Case "BZp_Nazwa1".Trim.ToUpper()
                                     ZapisKB.Nazwa1 = pole(2).ToString.Trim
@@ -172,11 +172,11 @@ Partial Module GenerujDokumenty
                                 '-- Kwoty
                                 '--------------------------------------------------------------------------------------------------
                                 Case "BZp_KwotaSys".Trim.ToUpper()
-                                    ZapisKB.KwotaSys = CDec(pole(2).ToString.Trim)
+                                    ZapisKB.KwotaSys = CDec(pole(2).ToString.Trim.Replace(".", ","))
                                 Case "BZp_Kwota".Trim.ToUpper()
                                     ' The dot is turned into a comma before CDec. Under a culture
                                     ' whose decimal separator is a comma, "12.50" is read as
-                                    ' 12,50. BZp_KwotaSys gets no such replacement.
+                                    ' 12,50. BZp_KwotaSys and BZp_KursL get the same replacement.
                                     ZapisKB.Kwota = CDec(pole(2).ToString.Trim.Replace(".", ","))
 
                                 Case "BZp_Waluta".Trim.ToUpper()
@@ -190,7 +190,7 @@ Partial Module GenerujDokumenty
                                                       CDNHeal.Waluta)
 
                                 Case "BZp_KursL".Trim.ToUpper()
-                                    ZapisKB.KursL = CDbl(pole(2).ToString.Trim)
+                                    ZapisKB.KursL = CDbl(pole(2).ToString.Trim.Replace(".", ","))
                                 Case "BZp_KursM".Trim.ToUpper()
                                     ZapisKB.KursM = CInt(pole(2).ToString.Trim)
 

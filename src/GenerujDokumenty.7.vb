@@ -94,7 +94,7 @@ Partial Module GenerujDokumenty
                     Dim _FormyPlatnosci As OP_KASBOLib.FormyPlatnosci = Sesja.CreateObject("CDN.FormyPlatnosci")
                     ' Looks up the existing payment method by the ID passed in. A failed lookup
                     ' ends in the Catch.
-                    Dim _FormaPlatnosci As OP_KASBOLib.FormaPlatnosci = _FormyPlatnosci.Item("BRa_BRaID=" & _BRa_BRaID)
+                    Dim _FormaPlatnosci As OP_KASBOLib.FormaPlatnosci = _FormyPlatnosci.Item("FPl_FPlId=" & _BRa_BRaID)
                     ' Same column rules as when adding. Only the columns sent are changed, and
                     ' blank values leave the stored value unchanged.
                     For Each _kolumna In _dane
@@ -147,7 +147,7 @@ Partial Module GenerujDokumenty
                     Dim _FormyPlatnosci As OP_KASBOLib.FormyPlatnosci = Sesja.CreateObject("CDN.FormyPlatnosci")
                     ' The delete is written only by the Save that follows. Any error before Save
                     ' returns its message instead.
-                    _FormyPlatnosci.Delete("BRa_BRaID=" & _BRa_BRaID)
+                    _FormyPlatnosci.Delete("FPl_FPlId=" & _BRa_BRaID)
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
                     Return Return_OK("")

@@ -97,7 +97,6 @@ Namespace CDNBase
             {"CDN.DokumentyKK", {GetType(ClientCollectionClass), GetType(OP_KASBOLib.DokumentKK)}},
             {"CDN.FormyPlatnosci", {GetType(OP_KASBOLib.FormyPlatnosci), GetType(OP_KASBOLib.FormaPlatnosci)}},
             {"CDN.Karty", {GetType(ClientCollectionClass), GetType(OP_KASBOLib.KartaKr)}},
-            {"KartyKredytowe", {GetType(ClientCollectionClass), GetType(OP_KASBOLib.KartaKr)}},
             {"CDN.Kategorie", {GetType(ClientCollectionClass), GetType(CDNHeal.Kategoria)}},
             {"CDN.Kontrahenci", {GetType(CDNHeal.Kontrahenci), GetType(CDNHeal.Kontrahent)}},
             {"CDN.Pracownicy", {GetType(ClientCollectionClass), GetType(CDNHeal.Pracownik)}},
