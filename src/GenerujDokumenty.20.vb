@@ -207,16 +207,6 @@ Partial Module GenerujDokumenty
         Dim aryFi As IO.FileInfo()
         Dim fi As IO.FileInfo
 
-        ' Old files for this code are deleted before a fresh export, so a lower image count leaves
-        ' no stale numbers behind.
-        If _Czy_Pobierac_z_Bazy Then
-            di = New IO.DirectoryInfo(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\"))
-            aryFi = di.GetFiles(_TwR_Kod & "*.jpg")
-            For Each fi In aryFi
-                IO.File.Delete(fi.FullName)
-            Next
-        End If
-
         ' One collection object is created and reused to look up each row's binary data by
         ' DAB_DABID.
         lp_Dab = Sesja.CreateObject("CDN.DaneBinarne")
@@ -236,6 +226,16 @@ Partial Module GenerujDokumenty
         ' The code is upper-cased and path- and URL-unsafe characters are turned into underscores
         ' for file names and links, for example "ab/12 x" becomes "AB_12_X".
         _TwR_Kod = _TwR_Kod.ToUpper.Replace(",", "_").Replace(" ", "_").Replace(">", "_").Replace("<", "_").Replace("|", "_").Replace("*", "_").Replace("?", "_").Replace("/", "_").Replace("\", "_").Replace("'", "_").Replace("""", "_").Replace("%", "_").Replace("&", "_")
+
+        ' Old files for this code are deleted before a fresh export, so a lower image count leaves
+        ' no stale numbers behind.
+        If _Czy_Pobierac_z_Bazy Then
+            di = New IO.DirectoryInfo(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\"))
+            aryFi = di.GetFiles(_TwR_Kod & "_?????.jpg")
+            For Each fi In aryFi
+                IO.File.Delete(fi.FullName)
+            Next
+        End If
 
         Try
             Dim l As Integer = 0
@@ -305,14 +305,6 @@ Partial Module GenerujDokumenty
         Dim aryFi As IO.FileInfo()
         Dim fi As IO.FileInfo
 
-        If _Czy_Pobierac_z_Bazy Then
-            di = New IO.DirectoryInfo(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\"))
-            aryFi = di.GetFiles(_Mrk_Nazwa & "*.jpg")
-            For Each fi In aryFi
-                IO.File.Delete(fi.FullName)
-            Next
-        End If
-
         lp_Dab = Sesja.CreateObject("CDN.DaneBinarne")
 
         SQL_zapytanie = "SELECT DAB_DABID, DAB_TS_Mod, Mrk_MrkID, Mrk_Nazwa"
@@ -328,6 +320,14 @@ Partial Module GenerujDokumenty
         End If
 
         _Mrk_Nazwa = _Mrk_Nazwa.ToUpper.Replace(",", "_").Replace(" ", "_").Replace(">", "_").Replace("<", "_").Replace("|", "_").Replace("*", "_").Replace("?", "_").Replace("/", "_").Replace("\", "_").Replace("'", "_").Replace("""", "_").Replace("%", "_").Replace("&", "_")
+
+        If _Czy_Pobierac_z_Bazy Then
+            di = New IO.DirectoryInfo(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\"))
+            aryFi = di.GetFiles(_Mrk_Nazwa & "_?????.jpg")
+            For Each fi In aryFi
+                IO.File.Delete(fi.FullName)
+            Next
+        End If
 
         Try
             Dim l As Integer = 0

@@ -34,7 +34,7 @@ Partial Module GenerujDokumenty
             Dim directory = New System.IO.DirectoryInfo(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\"))
             ' Earlier files for this name are deleted first so that the numbering starts again
             ' at 00001.
-            Dim fileArray() As System.IO.FileInfo = directory.GetFiles(_Prd_Kod_Pliku & "*.jpg")
+            Dim fileArray() As System.IO.FileInfo = directory.GetFiles(_Prd_Kod_Pliku & "_?????.jpg")
             For Each file As System.IO.FileInfo In fileArray
                 System.IO.File.Delete(file.FullName)
             Next
