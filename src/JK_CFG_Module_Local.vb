@@ -59,9 +59,9 @@ Public Module JK_CFG_Module_Local
             If IsNothing(_ListaWartosci) = True Then _ListaWartosci = ""
             If IsNothing(_GrupaPar) = True Then _GrupaPar = ""
 
-            ' CFG_Typ is not part of this key, so an existing row is updated whatever type it was
-            ' stored with.
-            Dim Warunek As String = " CFG_Parametr = N'" & Sql_Tekst(_Parametr) & "' and CFG_Baza = N'" & Sql_Tekst(_Baza) & "' and CFG_Aplikacja = N'" & Sql_Tekst(_Aplikacja) & "' and CFG_Stanowisko = N'" & Sql_Tekst(_Stanowisko) & "' and CFG_Uzytkownik = N'" & Sql_Tekst(_Uzytkownik) & "' and CFG_SessionID = N'" & Sql_Tekst(_SessionID) & "' and CFG_Profil = N'" & Sql_Tekst(_Profil) & "'"
+            ' CFG_Typ is part of this key, as in JK_CFG_Parametr_Odczytaj_Wartosci_Local, so a row
+            ' stored with another type is left as it is.
+            Dim Warunek As String = " CFG_Typ = N'" & CfgTyp & "' and CFG_Parametr = N'" & Sql_Tekst(_Parametr) & "' and CFG_Baza = N'" & Sql_Tekst(_Baza) & "' and CFG_Aplikacja = N'" & Sql_Tekst(_Aplikacja) & "' and CFG_Stanowisko = N'" & Sql_Tekst(_Stanowisko) & "' and CFG_Uzytkownik = N'" & Sql_Tekst(_Uzytkownik) & "' and CFG_SessionID = N'" & Sql_Tekst(_SessionID) & "' and CFG_Profil = N'" & Sql_Tekst(_Profil) & "'"
 
 
             ' Only CFG_Wartosc changes here. Notes, type, value list and group of an existing row
@@ -96,7 +96,7 @@ Public Module JK_CFG_Module_Local
 
     ''' <summary>
     ''' Returns one two-element Object array of name and value per matching row. When nothing
-    ''' matches, the default is stored and returned.
+    ''' matches, the default is stored and returned, except in Like_Nie_Zawiera.
     ''' </summary>
     Function JK_CFG_Parametr_Odczytaj_Wartosci_Local(ByVal _Baza As String, ByVal _Typ As JK_Bibliotekax_4.JK_Struktury.MyApp_CFG_Parametry_Class.MyApp_CFG_Parametry_Enum_Typ, ByVal _Parametr As String, ByVal _ParametrTyp As JK_CFG_Parametr_Odczytaj_Wartosci_ParametrTyp_Enum, Optional ByVal _Aplikacja As String = "My.Application.Info.AssemblyName", Optional ByVal _Uzytkownik As String = "My.User.Name", Optional ByVal _Stanowisko As String = "My.Computer.Name", Optional ByVal _Profil As String = "Podstawowy", Optional ByVal _Dopisz_Wartosc_Jak_Nie_Ma As String = "") As ArrayList
 
@@ -150,8 +150,9 @@ Public Module JK_CFG_Module_Local
             _L.Add({row.Item("CFG_Parametr"), row.Item("CFG_Wartosc")})
         Next
         ' In the LIKE modes the default is still stored under _Parametr as written. For example,
-        ' Like_Zaczyna_Sie_Od "Druk" with no match creates a row named "Druk".
-        If _L.Count = 0 Then
+        ' Like_Zaczyna_Sie_Od "Druk" with no match creates a row named "Druk". Like_Nie_Zawiera
+        ' stores and returns no default, since a row named _Parametr is the one it excludes.
+        If _L.Count = 0 And _ParametrTyp <> JK_CFG_Parametr_Odczytaj_Wartosci_ParametrTyp_Enum.Like_Nie_Zawiera Then
             JK_CFG_Parametr_Zapisz_Wartosc_Local(_Parametr:=_Parametr, _Wartosc:=_Dopisz_Wartosc_Jak_Nie_Ma, _Baza:=_Baza, _Aplikacja:=_Aplikacja, _Stanowisko:=_Stanowisko, _Uzytkownik:=_Uzytkownik, _Profil:=_Profil, _Typ:=_Typ)
             _L.Add({_Parametr, _Dopisz_Wartosc_Jak_Nie_Ma})
         End If

@@ -91,7 +91,7 @@ Partial Public Class MilaTia
             Dim warunki As String = "Wdr_Rodzaj=1" & IIf(_Warunek.Trim <> "", " and " & _Warunek.Trim, "")
             Dim sortowanie As String = "CDN.WdrPodlaczeniaZestawow.WdPZ_ProcID, CDN.WdrPodlaczeniaZestawow.WdPZ_KontID, CDN.WdrPodlaczeniaZestawow.WdPZ_Lp, Nazwa_Zestawu, " & " Nazwa_Wydruku"
 
-            Return Pobierz_Liste("JK_Wydruk_Spis", _KEY, Me, True, tablica, pola, warunki, sortowanie, 0, 0)
+            Return Pobierz_Liste("JK_Wydruk_Spis", _KEY, Me, True, tablica, pola, warunki, sortowanie, CInt(_Od), CInt(_Ile))
         Else
             If _Od.Trim = "" Then _Od = "empty"
             If _Ile.Trim = "" Then _Ile = "empty"

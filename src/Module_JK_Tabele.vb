@@ -277,11 +277,11 @@ Module Module_JK_Tabele
                     If Connection_Konfiguracja.Database <> _Serwer_Konfiguracja Then
                         Dim _tekst As String = "Data Source=" + _Serwer + ";Initial Catalog=" + _Serwer_Konfiguracja + ";" +
                                         IIf(_Serwer_Integrated_Security, "Integrated Security=true", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
-                        Connection_Konfiguracja = New SqlConnection(_tekst)
                         Try
                             Connection_Konfiguracja.Close()
                         Catch ex As Exception
                         End Try
+                        Connection_Konfiguracja = New SqlConnection(_tekst)
                         Connection_Konfiguracja.Open()
                         Tabela_WykonajPolecenie_Konfiguracja_Command = New SqlCommand With {
                             .Connection = Connection_Konfiguracja,
@@ -308,11 +308,11 @@ Module Module_JK_Tabele
                     If Connection_Baza.Database <> _Serwer_Baza Then
                         Dim _tekst As String = "Data Source=" + _Serwer + ";Initial Catalog=" + _Serwer_Baza + ";" +
                                         IIf(_Serwer_Integrated_Security, "Integrated Security=true", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
-                        Connection_Baza = New SqlConnection(_tekst)
                         Try
                             Connection_Baza.Close()
                         Catch ex As Exception
                         End Try
+                        Connection_Baza = New SqlConnection(_tekst)
                         Connection_Baza.Open()
                         Tabela_WykonajPolecenie_Baza_Command = New SqlCommand With {
                             .Connection = Connection_Baza,

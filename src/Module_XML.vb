@@ -368,8 +368,8 @@ Module Module_XML
             If (My.Settings._XML_v3_Eksportuj_Cene_Klienta.Trim.ToUpper = "TAK") Then
                 Dim _t = ""
                 ' The customer price comes from the price list number stored in the customer's
-                ' Knt_Ceny. It is NULL when the product has no price there, and CDbl on that empty
-                ' text throws further down.
+                ' Knt_Ceny. It is NULL when the product has no price there; <cena> then takes the
+                ' net price (Cena_Netto).
                 _t = " , (SELECT top(1) CDN.TwrCeny.TwC_Wartosc FROM CDN.Kontrahenci INNER JOIN CDN.TwrCeny ON CDN.Kontrahenci.Knt_Ceny = CDN.TwrCeny.TwC_TwCNumer WHERE (CDN.TwrCeny.TwC_TwrID = twr_twrid ) AND (CDN.Kontrahenci.Knt_KntId = " & _KntID & ")) as cena_KNT "
                 Pola_Zapytania &= _t
             End If
@@ -437,7 +437,7 @@ Module Module_XML
                     If (My.Settings._XML_v3_Eksportuj_Cene_Klienta.Trim.ToUpper = "TAK") Then
                         ' With the customer price on, only <cena> changes. The suggested gross
                         ' price still comes from the Cena_Brutto list.
-                        Naglowek_XML = Naglowek_XML & "        <cena>" & CDbl(_Wiersz("cena_KNT").ToString.Replace(".", ",")).ToString.Replace(",", ".") & "</cena>" & vbNewLine
+                        Naglowek_XML = Naglowek_XML & "        <cena>" & CDbl(JK_DBNull(_Wiersz("cena_KNT"), _Wiersz("Cena_Netto")).ToString.Replace(".", ",")).ToString.Replace(",", ".") & "</cena>" & vbNewLine
                     Else
                         Naglowek_XML = Naglowek_XML & "        <cena>" & CDbl(_Wiersz("Cena_Netto").ToString.Replace(".", ",")).ToString.Replace(",", ".") & "</cena>" & vbNewLine
                     End If
@@ -601,7 +601,7 @@ Module Module_XML
                          ") AS derivedtbl_1 " &
                          "ON  CDN.Towary.Twr_TwrId = derivedtbl_1.TwI_TwrId RIGHT OUTER JOIN " &
                          "CDN.TwrCeny ON CDN.Towary.Twr_TwrId = CDN.TwrCeny.TwC_TwrID LEFT OUTER JOIN " &
-                         "CDN.TwrCeny AS TwrCeny_1 ON CDN.Towary.Twr_TwrId = TwrCeny_1.TwC_TwrID"
+                         "CDN.TwrCeny AS TwrCeny_1 ON CDN.Towary.Twr_TwrId = TwrCeny_1.TwC_TwrID AND TwrCeny_1.TwC_TwCNumer = " & My.Settings.Cena_Brutto
         Dim Warunki_Filtrowania As String = "(CDN.TwrCeny.TwC_TwCNumer = " & My.Settings.Cena_Netto & ") and (dostepne > 0) "
 
         Dim _Dane = Tabela_Select_Local(Pola_Zapytania, Warunek_Towary, Warunki_Filtrowania, "Twr_TwrID", False, _Od, _Ile)
