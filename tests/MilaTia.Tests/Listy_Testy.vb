@@ -1,5 +1,5 @@
 ''' <summary>
-''' J7–J24 (lists, stock, photos, XML feed) and the SQL Server stand-in under them (issue 6). Rows 200–499, codes "L…".
+''' Lists, stock, photos, XML feed, and the SQL Server stand-in under them. Rows 200–499, codes "L…".
 ''' In DEMO a list answers the first row of its table (all columns) with totalcount = the count of the caller's filter.
 ''' </summary>
 Public MustInherit Class Listy_Baza
@@ -76,11 +76,11 @@ DELETE FROM JK_Session WHERE JK_Session_KEY = 'Lwygasly'; INSERT INTO JK_Session
     End Sub
 End Class
 
-''' <summary>J8–J21: the lists through Pobierz_Liste.</summary>
+''' <summary>The lists through Pobierz_Liste.</summary>
 Public Class Listy_Testy
     Inherits Listy_Baza
 
-    <Fact> Public Sub J8_Towary_eSklep_jezyki_zamienniki()
+    <Fact> Public Sub Towary_eSklep_jezyki_zamienniki()
         Lista("CDN.Towary", "Twr_TwrID", "Twr_Kod LIKE 'L%'", 2, "JK_pobierz_liste_towarow", "JK_JSON_pobierz_liste_towarow", "JK_pobierz_liste_towarow_pagination", "JK_JSON_pobierz_liste_towarow_pagination")
         Lista("CDN.TwrESklep", "TeS_TeSID", "TeS_TwrID = 201", 1, "JK_pobierz_liste_towarow_eSklep", "JK_JSON_pobierz_liste_towarow_eSklep")
         Lista("CDN.TwrJezykObcy", "TwJ_TwJID", "TwJ_Nazwa = 'Goods one'", 1, "JK_pobierz_jezyki_towarow", "JK_JSON_pobierz_jezyki_towarow")
@@ -88,7 +88,7 @@ Public Class Listy_Testy
               "JK_pobierz_liste_zamiennikow_towarow_pagination", "JK_JSON_pobierz_liste_zamiennikow_towarow_pagination")
     End Sub
 
-    <Fact> Public Sub J9_Grupy_towarow_powiazania_grup_jezyki()
+    <Fact> Public Sub Grupy_towarow_powiazania_grup_jezyki()
         Lista("CDN.TwrGrupy", "TwG_TwGID", "TwG_GrONumer = 201", 2, "JK_pobierz_liste_grup_towaru", "JK_JSON_pobierz_liste_grup_towaru",
               "JK_pobierz_liste_grup_towaru_pagination", "JK_JSON_pobierz_liste_grup_towaru_pagination")
         Lista("CDN.TwrGrupy", "TwG_TwGID", "TwG_Kod LIKE 'L%'", 1, "JK_pobierz_liste_grup_towarow", "JK_JSON_pobierz_liste_grup_towarow")
@@ -96,7 +96,7 @@ Public Class Listy_Testy
         Lista("CDN.TwrGrupyView", "TwG_TwGID", "TwG_Kod LIKE 'L%'", 3, "JK_pobierz_liste_grup_towarow2", "JK_JSON_pobierz_liste_grup_towarow2")
     End Sub
 
-    <Fact> Public Sub J10_Atrybuty_definicje_wartosci()
+    <Fact> Public Sub Atrybuty_definicje_wartosci()
         Lista("CDN.DefAtrybuty", "DeA_DeAID", "DeA_Kod = 'LKOLOR'", 1, "JK_pobierz_liste_definicji_atrybutow", "JK_JSON_pobierz_liste_definicji_atrybutow")
         Lista("CDN.TwrAtrybuty", "TwA_TwAID", "TwA_TwrID = 201", 1, "JK_pobierz_liste_atrybutow_towarow", "JK_JSON_pobierz_liste_atrybutow_towarow")
         For Each m In {"JK_pobierz_liste_wartosci_atrybutu", "JK_JSON_pobierz_liste_wartosci_atrybutu"}
@@ -105,45 +105,45 @@ Public Class Listy_Testy
         Next
     End Sub
 
-    <Fact> Public Sub J11_Magazyny()
+    <Fact> Public Sub Magazyny()
         Lista("CDN.Magazyny", "Mag_MagID", "Mag_Symbol = 'LMAG2'", 1, "JK_pobierz_liste_magazynow", "JK_JSON_pobierz_liste_magazynow")
     End Sub
 
-    <Fact> Public Sub J12_Rodzaje_cen_ceny_towarow()
+    <Fact> Public Sub Rodzaje_cen_ceny_towarow()
         Lista("CDN.DefCeny", "DfC_DfCID", "DfC_Nazwa = 'LDETAL'", 1, "JK_pobierz_liste_cen", "JK_JSON_pobierz_liste_cen")
         Lista("CDN.TwrCeny", "TwC_TwCID", "TwC_TwrID = 201", 2, "JK_pobierz_liste_cen_towarow", "JK_JSON_pobierz_liste_cen_towarow")
     End Sub
 
-    <Fact> Public Sub J13_Marki_producenci()
+    <Fact> Public Sub Marki_producenci()
         Lista("CDN.Marki", "Mrk_MrkID", "Mrk_Nazwa = 'LMARKA'", 1, "JK_pobierz_liste_marek", "JK_JSON_pobierz_liste_marek", "JK_pobierz_liste_marek_pagination", "JK_JSON_pobierz_liste_marek_pagination")
         Lista("CDN.Producenci", "Prd_PrdID", "Prd_Kod LIKE 'LPROD%'", 2, "JK_pobierz_liste_producentow", "JK_JSON_pobierz_liste_producentow",
               "JK_pobierz_liste_producentow_pagination", "JK_JSON_pobierz_liste_producentow_pagination")
     End Sub
 
-    <Fact> Public Sub J14_Kategorie()
+    <Fact> Public Sub Kategorie()
         Lista("CDN.Kategorie", "Kat_KatID", "Kat_KatID = 201", 1, "JK_pobierz_liste_kategorii_pagination", "JK_JSON_pobierz_liste_kategorii_pagination")
     End Sub
 
-    <Fact> Public Sub J15_Formy_platnosci()
+    <Fact> Public Sub Formy_platnosci()
         Lista("CDN.FormyPlatnosci", "FPl_FPlID", "FPl_Nazwa = 'Lgotówka'", 1, "JK_pobierz_liste_form_platnosci_pagination", "JK_JSON_pobierz_liste_form_platnosci_pagination")
         ' a SOAP caller may leave out the optional _Kolumny and _Warunek
         Assert.StartsWith("{""success"":true,""results"":[{", WywolajSOAP("JK_pobierz_liste_form_platnosci_pagination", "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", Klucz()))
     End Sub
 
-    <Fact> Public Sub J16_Kontrahenci_atrybuty_kontrahentow()
+    <Fact> Public Sub Kontrahenci_atrybuty_kontrahentow()
         Lista("CDN.Kontrahenci", "Knt_KntID", "Knt_Kod LIKE 'L%'", 3, "JK_pobierz_liste_kontrahentow", "JK_JSON_pobierz_liste_kontrahentow",
               "JK_pobierz_liste_kontrahentow_pagination", "JK_JSON_pobierz_liste_kontrahentow_pagination")
         Lista("CDN.KntAtrybuty", "KnA_KnAID", "KnA_PodmiotID = 201", 1, "JK_pobierz_liste_atrybutow_kontrahentów", "JK_JSON_pobierz_liste_atrybutow_kontrahentów")
     End Sub
 
-    <Fact> Public Sub J17_Dokumenty_HA_pozycje_atrybuty()
+    <Fact> Public Sub Dokumenty_HA_pozycje_atrybuty()
         Lista("CDN.TraNag", "TrN_TrNID", "TrN_NumerPelny LIKE 'FA/L/%'", 3, "JK_pobierz_liste_dokumentowHA", "JK_JSON_pobierz_liste_dokumentowHA",
               "JK_pobierz_liste_dokumentowHA_pagination", "JK_JSON_pobierz_liste_dokumentowHA_pagination")
         Lista("CDN.TraElem", "TrE_TrEID", "TrE_TrNID = 201", 1, "JK_pobierz_liste_pozycji_dokumentuHA", "JK_JSON_pobierz_liste_pozycji_dokumentuHA", "JK_JSON_pobierz_liste_pozycji_dokumentuHA_pagination")
         Lista("CDN.DokAtrybuty", "DAt_DAtID", "DAt_TrNID = 201", 1, "JK_pobierz_liste_atrybutow_dokumentu", "JK_JSON_pobierz_liste_atrybutow_dokumentu")
     End Sub
 
-    <Fact> Public Sub J18_Rozliczenia_dokumentu_HA()
+    <Fact> Public Sub Rozliczenia_dokumentu_HA()
         Wstaw()
         Dim tabela = "CDN.BnkRozKwoty INNER JOIN CDN.BnkZdarzenia ON BRK_PDokID = BZd_BZdID INNER JOIN CDN.TraNag ON BZd_DokumentID = TrN_TrNID INNER JOIN CDN.BnkZapisy ON BRK_LDokID = BZp_BZpID"
         Pierwszy(Tekst(Wywolaj("JK_pobierz_liste_rozliczen_dokumentuHA", "_TrnID", "202", "_KEY", Klucz())), tabela, "BRK_BRKID", 1)
@@ -153,14 +153,14 @@ Public Class Listy_Testy
         Assert.Equal(Blad("IsNumeric(_Od:=a)=false or IsNumeric(_Ile:=5)=false"), Tekst(Wywolaj("JK_pobierz_liste_rozliczen_dokumentuHA_pagination", "_TrnID", "202", "_Od", "a", "_Ile", "5", "_KEY", Klucz())))
     End Sub
 
-    <Fact> Public Sub J19_Nazwy_kwot_celnych()
+    <Fact> Public Sub Nazwy_kwot_celnych()
         Lista("CDN.KwotyCelne", "KCe_KCeID", "KCe_KCeID = 201", 1, "JK_pobierz_liste_nazw_KorektaGraniczna", "JK_JSON_pobierz_liste_nazw_KorektaGraniczna")
         ' a value with an apostrophe and a backslash stays valid JSON
         Dim odp = Tekst(Wywolaj("JK_pobierz_liste_nazw_KorektaGraniczna", "_Kolumny", "", "_Warunek", "KCe_KCeID = 201", "_Sortowanie", "", "_KEY", Klucz()))
         Assert.Equal("L'cło\", Json(odp)("results")(0)("KCe_Nazwa"))
     End Sub
 
-    <Fact> Public Sub J20_Receptury_skladniki_brak_rekordow()
+    <Fact> Public Sub Receptury_skladniki_brak_rekordow()
         Lista("CDN.ProdReceptury", "PdR_PdRID", "PdR_TwrID = 201", 1, "JK_Towar_Receptury_pobierz_liste")
         Sql("cdn_demo", "DELETE FROM CDN.ProdSkladniki WHERE PdS_PdSID BETWEEN 200 AND 499")
         Dim pola = {"_Kolumny", "", "_Warunek", "PdS_PdRID = 201", "_Sortowanie", "", "_KEY", Klucz()}
@@ -169,7 +169,7 @@ Public Class Listy_Testy
         Pierwszy(Tekst(Wywolaj("JK_Towar_Receptury_Pozycje_pobierz_liste", pola)), "CDN.ProdSkladniki", "PdS_PdSID", 2)
     End Sub
 
-    <Fact> Public Sub J21_Spis_wydrukow_baza_konfiguracyjna()
+    <Fact> Public Sub Spis_wydrukow_baza_konfiguracyjna()
         Wstaw()
         Dim tabela = "CDN.Wydruki JOIN CDN.WdrPodlaczeniaWydrukow ON Wdr_ID = WdPW_WdrID AND Wdr_Standardowy = WdPW_Standardowy JOIN CDN.WdrZestawy ON WdPW_WdZID = WdZ_ID AND WdPW_Standardowy = WdZ_Standardowy JOIN CDN.WdrPodlaczeniaZestawow ON WdZ_ID = WdPZ_WdZID"
         Pierwszy(Tekst(Wywolaj("JK_Wydruk_Spis", "_Warunek", "Wdr_Nazwa LIKE 'L%'", "_Od", "0", "_Ile", "0", "_KEY", Klucz())), tabela, "Wdr_ID", 1, "cdn_knf_www")
@@ -206,11 +206,11 @@ Public Class Listy_Predefiniowane_Kolumny
     End Sub
 End Class
 
-''' <summary>J7 any table, J22 stock, J23 photos and logos, J24 XML feed.</summary>
+''' <summary>Any table, stock, photos and logos, XML feed.</summary>
 Public Class Listy_Stany_Zdjecia_XML
     Inherits Listy_Baza
 
-    <Fact> Public Sub J7_Lista_SQL_licencja_po_sprawdzeniu_sesji()
+    <Fact> Public Sub Lista_SQL_licencja_po_sprawdzeniu_sesji()
         For Each m In {"JK_pobierz_liste_SQL", "JK_JSON_pobierz_liste_SQL", "JK_pobierz_liste_SQL_pagination", "JK_JSON_pobierz_liste_SQL_pagination"}
             Dim pola = {"_Kolumny", "", "_Warunek", "", "_Sortowanie", "", "_Tabela", "CDN.Magazyny", "_Od", "a", "_Ile", "5"}.Take(If(m.EndsWith("_pagination"), 12, 8))
             Assert.Equal(Blad(m & " => Posiadasz licencję DEMO, do uruchomienia tej metody wymagana jest licencja minimum PLUS 1!"), Tekst(Wywolaj(m, pola.Concat({"_KEY", Klucz()}).ToArray)))
@@ -218,7 +218,7 @@ Public Class Listy_Stany_Zdjecia_XML
         Next
     End Sub
 
-    <Fact> Public Sub J22_Stan_towaru_ostatni_do_daty_dostepne_ilosc_minus_rezerwacje()
+    <Fact> Public Sub Stan_towaru_ostatni_do_daty_dostepne_ilosc_minus_rezerwacje()
         Wstaw()
         Dim w201 = "{""Twr_TwrId"":""201"",""Mag_MagId"":""201"",""Twr_Kod"":""LTWR1"",""TwI_Dostepne"":""15.0000"",""TwI_Ilosc"":""20.0000"",""TwI_Braki"":""0.0000"",""TwI_Rezerwacje"":""5.0000"",""TwI_Zamowienia"":""0.0000"",""Mag_Symbol"":""LMAG1""}"
         Dim w202 = "{""Twr_TwrId"":""201"",""Mag_MagId"":""202"",""Twr_Kod"":""LTWR1"",""TwI_Dostepne"":""5.0000"",""TwI_Ilosc"":""7.0000"",""TwI_Braki"":""0.0000"",""TwI_Rezerwacje"":""2.0000"",""TwI_Zamowienia"":""0.0000"",""Mag_Symbol"":""LMAG2""}"
@@ -235,7 +235,7 @@ Public Class Listy_Stany_Zdjecia_XML
         Assert.Equal(Blad("Sesja wygasła."), Tekst(Wywolaj("JK_pobierz_stan_towaru", "_Data", "2024.02.15", "_Twr_ID", "201", "_KEY", "Lwygasly")))
     End Sub
 
-    <Fact> Public Sub J23_Zdjecia_i_logo_sesja_lista_SQL_potem_DEMO()
+    <Fact> Public Sub Zdjecia_i_logo_sesja_lista_SQL_potem_DEMO()
         Wstaw()
         Dim demo = Blad("Wersja demo nie zapisuje danych do Optimy! ")
         Assert.Equal(demo, Tekst(Wywolaj("JK_pobierz_liste_zdjec_towarow", "_Czy_Pobierac_z_Bazy", "TAK", "_TwrIDs", "201", "_KEY", Klucz())))
@@ -249,7 +249,7 @@ Public Class Listy_Stany_Zdjecia_XML
         Assert.Equal(Blad("Brak rekordów."), Wywolaj("JK_JSON_pobierz_liste_zdjec_producentow", "_Czy_Pobierac_z_Bazy", "TAK", "_PrdIds", "202", "_KEY", Klucz()))
     End Sub
 
-    <Fact> Public Sub J24_XML_Stany_licencja_po_sprawdzeniu_Od()
+    <Fact> Public Sub XML_Stany_licencja_po_sprawdzeniu_Od()
         For Each m In {"JK_pobierz_XML_Stany", "JK_JSON_pobierz_XML_Stany"}
             Dim pola = {"_Baza", "DEMO", "_XML_Wersja", "1", "_Aktualizuj_FOTO", "0", "_Od", "0", "_Ile", "0", "_KEY_CONST", "L"}
             Assert.Equal(Blad("Posiadasz licencję DEMO, do uruchomienia tej metody wymagana jest licencja minimum PLUS 2!"), Tekst(Wywolaj(m, pola)))

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' J1–J6 (session, server time, licence, predefined columns). The logins go to an own company SESJA100 (CDN.Bazy row 100, the
+''' Session, server time, licence, predefined columns. The logins go to an own company SESJA100 (CDN.Bazy row 100, the
 ''' same database CDN_DEMO; the ERP stand-in's login opens an empty cdn_sesja100), so that archiving "the user's older sessions"
 ''' never ends the ADMIN/DEMO sessions of other tests.
 ''' </summary>
@@ -20,7 +20,7 @@ Public Class Sesja_Testy
         Return "{""success"":false,""results"":{""error"":""" & tekst & """},""totalcount"":0}"
     End Function
 
-    ''' <summary>A list job (J8 categories): its answer passes the session check (S) or is "Sesja wygasła.".</summary>
+    ''' <summary>A list method (categories): its answer passes the session check (S) or is "Sesja wygasła.".</summary>
     Friend Shared Function Lista(klucz As String) As String
         Return Tekst(Wywolaj("JK_pobierz_liste_kategorii_pagination", "_Kolumny", "", "_Warunek", "", "_Sortowanie", "", "_Od", "0", "_Ile", "0", "_KEY", klucz))
     End Function
@@ -29,7 +29,7 @@ Public Class Sesja_Testy
         Return Sql("cdn_knf_www", "SELECT " & pole & " FROM JK_Session WHERE JK_Session_KEY = '" & klucz & "' AND JK_Session_Arch = 0")
     End Function
 
-    <Fact> Public Sub J1_Login_klucz_otwiera_sesje_starsze_sesje_archiwizowane_zle_haslo()
+    <Fact> Public Sub Login_klucz_otwiera_sesje_starsze_sesje_archiwizowane_zle_haslo()
         Zaloguj()
         Sql("cdn_knf_www", "DELETE FROM JK_Session WHERE JK_Session_KEY = 'stary100'; INSERT INTO JK_Session (JK_Session_User, JK_Session_Baza, JK_Session_Pass, JK_Session_KEY, JK_Session_Date, JK_Session_Time, JK_Session_Arch) " &
             "VALUES ('ADMIN', '" & Firma & "', 'x', 'stary100', '2000-01-01 00:00:00', '2999-01-01 00:00:00', 0)")
@@ -44,14 +44,14 @@ Public Class Sesja_Testy
         Assert.StartsWith("{""success"":false,""results"":{""error"":""BŁĄD logowania do Optimy! ", Tekst(Wywolaj("JK_Login", "_Baza", "NIEMA", "_User", "ADMIN", "_Pass", "admin123")))
     End Sub
 
-    <Fact> Public Sub J1_Sprawdzenie_sesji_przesuwa_jej_wygasniecie()
+    <Fact> Public Sub Sprawdzenie_sesji_przesuwa_jej_wygasniecie()
         Dim klucz = Zaloguj()
         Sql("cdn_knf_www", "UPDATE JK_Session SET JK_Session_Time = '" & Format(Now.AddMinutes(5), "yyyy-MM-dd HH:mm:ss") & "' WHERE JK_Session_KEY = '" & klucz & "'")
         Lista(klucz)
         Assert.InRange(Date.ParseExact(Sesja_Pole(klucz, "JK_Session_Time"), "yyyy-MM-dd HH:mm:ss", Nothing), Now.AddMinutes(29), Now.AddMinutes(31))
     End Sub
 
-    <Fact> Public Sub J2_Logout_dezaktywuje_sesje()
+    <Fact> Public Sub Logout_dezaktywuje_sesje()
         Dim klucz = Zaloguj()
         Assert.Equal("Sesja dezaktywowana.", Tekst(Wywolaj("JK_Logout", "_API_KEY", klucz)))
         Assert.Equal(Blad("Sesja wygasła."), Lista(klucz))
@@ -60,7 +60,7 @@ Public Class Sesja_Testy
         Assert.Equal(Blad("Brak aktywnej sesji."), Wywolaj("JK_JSON_Logout", "_API_KEY", "nieznany100"))
     End Sub
 
-    <Fact> Public Sub J3_Sprawdz_Key_podaje_wygasniecie_lub_Key_wygasl()
+    <Fact> Public Sub Sprawdz_Key_podaje_wygasniecie_lub_Key_wygasl()
         Dim klucz = Zaloguj()
         Assert.Equal("{""success"":true,""results"":{""Data wygaśnięcia"":""" & Sesja_Pole(klucz, "JK_Session_Time") & """},""totalcount"":0}",
                      Tekst(Wywolaj("JK_Sprawdz_Key", "_KEY", klucz)))
@@ -69,21 +69,21 @@ Public Class Sesja_Testy
         Assert.Equal(Blad("Key wygasł!"), Tekst(Wywolaj("JK_Sprawdz_Key", "_KEY", "nieznany100")))
     End Sub
 
-    <Fact> Public Sub J4_Czas_serwera()
+    <Fact> Public Sub Czas_serwera()
         For Each odp In {Tekst(Wywolaj("JK_czas_serwera")), Wywolaj("JK_JSON_czas_serwera")}
             Dim czas = Regex.Match(odp, "^\{""success"":true,""results"":\{""Data i czas serwera"":""([\d :-]{19})""\},""totalcount"":0\}$").Groups(1).Value
             Assert.InRange(Date.ParseExact(czas, "yyyy-MM-dd HH:mm:ss", Nothing), Now.AddMinutes(-1), Now.AddMinutes(1))
         Next
     End Sub
 
-    <Fact> Public Sub J5_Licencja_DEMO()
+    <Fact> Public Sub Licencja_DEMO()
         For Each odp In {Tekst(Wywolaj("JK_Licencja", "_Baza", "DEMO")), Wywolaj("JK_JSON_Licencja", "_Baza", "DEMO")}
             Assert.Matches("^\{""success"":true,""results"":\{""Wersja aplikacji: "":""[\d.]+"",""Licencja w wersji: "":""DEMO"",""Licencja udzielona dla: "":""DEMO""," &
                            """Licencja do dnia: "":""DEMO"",""Data produkcji tej wersji programu: "":"""",""Asysta do dnia: "":""DEMO""\},""totalcount"":0\}$", odp)
         Next
     End Sub
 
-    <Fact> Public Sub J6_Kolumny_predefiniowane()
+    <Fact> Public Sub Kolumny_predefiniowane()
         For Each m In {New String() {"KNT", "{""Adres kontrahenta"":""P_ADRES_KNT"",""krajowy / inny"":""P_KNT_EXPORT"",""odbiorca / dostawca"":""P_KNT_RODZAJ"",""firma / finalny"":""P_KNT_FINALNY""}"},
                        New String() {"TRN", "{""Czy dokument rozliczony"":""P_TRN_ROZLICZONY""}"},
                        New String() {"KB", "{""Nazwa banku"":""P_NAZWA_BANKU"",""RKB obroty"":""P_RKB_Obroty"",""RKB przychody"":""P_RKB_Przychody"",""RKB rozchody"":""P_RKB_Rozchody"",""RKB stan końcowy"":""P_RKB_Stkoncowy""}"}}

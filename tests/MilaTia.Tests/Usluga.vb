@@ -26,7 +26,7 @@ Public Module Usluga
 
     Private _klucz As String
 
-    ''' <summary>A session key of the operator that the ERP stand-in accepts (J1), taken once for the run.</summary>
+    ''' <summary>A session key of the operator that the ERP stand-in accepts, taken once for the run.</summary>
     Public Function Klucz() As String
         If _klucz Is Nothing Then
             Dim odp = Tekst(Wywolaj("JK_Login", "_Baza", "DEMO", "_User", "ADMIN", "_Pass", "admin123"))

@@ -49,7 +49,7 @@ Public Module PlikVAT
 End Module
 
 Public Class VAT_Testy
-    ' J25: downloaded from the stand-in, unpacked by 7z, checked against its sha512sum (and without the check)
+    ' Downloaded from the stand-in, unpacked by 7z, checked against its sha512sum (and without the check)
     <Fact> Public Sub Pobierz_plik_plaski()
         PlikVAT.Zrob("2031-01-15", "1234567890")
         For Each k In {"1", "0"}
@@ -60,7 +60,7 @@ Public Class VAT_Testy
         Assert.True(File.Exists(Path.Combine(Katalog(), "src/Plik_Plaski_VAT/Plik_Plaski_VAT_20310115/20310115.json")))
     End Sub
 
-    ' J26: NIP and account (dashes and spaces dropped) hashed liczbaTransformacji times and found in that date's file, or not
+    ' NIP and account (dashes and spaces dropped) hashed liczbaTransformacji times and found in that date's file, or not
     <Fact> Public Sub Sprawdz_NIP_i_rachunek()
         PlikVAT.Zrob("2036-06-16", "5260250274")
         Pobierz("2036-06-16", "0")

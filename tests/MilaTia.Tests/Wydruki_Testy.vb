@@ -1,12 +1,12 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>J53–J55 (survey/jobs.md §5): download of a print file, the print queue (JK_Cron in the configuration database) and its status.</summary>
+''' <summary>Download of a print file, the print queue (JK_Cron in the configuration database) and its status.</summary>
 Public Class Wydruki_Testy
     Private Shared Function Kolejkuj(typ As String, klucz As String) As String
         Return Tekst(Wywolaj("JK_Wydruk_Generuj_Crone", "_Wydruk_Filtr", "TrN_TrNID = 500", "_Wydruk_TYP", typ, "_Wydruk_ID", "7", "_Wydruk_Nazwa", "W500.pdf", "_KEY", klucz))
     End Function
 
-    <Fact> Public Sub J53_Pobierz_Wydruk_plik_w_base64()
+    <Fact> Public Sub Pobierz_Wydruk_plik_w_base64()
         Dim kat = IO.Path.Combine(IO.Path.GetTempPath(), "MilaTia500")
         IO.Directory.CreateDirectory(kat)
         IO.File.WriteAllBytes(IO.Path.Combine(kat, "W500.pdf"), {37, 80, 68, 70, 0, 255})
@@ -17,7 +17,7 @@ Public Class Wydruki_Testy
         Assert.Equal(Zapisy_Testy.Blad("Sesja wygasła."), Tekst(Wywolaj("JK_Pobierz_Wydruk", "Sciezka_Pliku_Wydruku", kat, "Nazwa_Wydruku", "W500.pdf", "_KEY", "zly500")))
     End Sub
 
-    <Fact> Public Sub J54_Wydruk_do_kolejki_JK_Cron_typ_musi_byc_liczba()
+    <Fact> Public Sub Wydruk_do_kolejki_JK_Cron_typ_musi_byc_liczba()
         Dim id = Regex.Match(Kolejkuj("1", Klucz()), "^\{""success"":true,""results"":\{""JK_Cron_ID"":(\d+)\},""totalcount"":0\}$").Groups(1).Value
         Assert.Equal("Wydruk|TrN_TrNID = 500#1#7#W500.pdf#" & Klucz() & "|0|0", Sql("cdn_knf_www", "SELECT JK_Cron_Dzialanie, JK_Cron_JSON, JK_Cron_Zakonczony, JK_Cron_Poprawnie FROM JK_Cron WHERE JK_Cron_ID = " & id &
             " AND JK_Cron_SessionID IN (SELECT JK_Session_ID FROM JK_Session WHERE JK_Session_KEY = '" & Klucz() & "')"))
@@ -26,7 +26,7 @@ Public Class Wydruki_Testy
     End Sub
 
     ''' <summary>In DEMO the list shows the first queued row (all columns); totalcount counts the rows of the caller's filter.</summary>
-    <Fact> Public Sub J55_Sprawdz_Cron_stan_zadania_z_kolejki()
+    <Fact> Public Sub Sprawdz_Cron_stan_zadania_z_kolejki()
         Dim id = Regex.Match(Kolejkuj("1", Klucz()), "\d+").Value
         Dim pola = {"_Cron_ID", id, "_Cron_KEY", Klucz(), "_KEY", Klucz()}
         Dim odp = Tekst(Wywolaj("JK_Sprawdz_Cron", pola))

@@ -94,12 +94,12 @@ BEGIN
   RETURNING Spl_SplID INTO IdParam;
 END $$;
 
--- CDN.PobierzFakZaliczkowe: the advance invoices (Rodzaj 302200) booked to a pro-forma, with their VAT amounts (J44).
+-- CDN.PobierzFakZaliczkowe: the advance invoices (Rodzaj 302200) booked to a pro-forma, with their VAT amounts.
 CREATE FUNCTION CDN.PobierzFakZaliczkowe(FPF int) RETURNS TABLE (trn_trnid int, trv_nettowal numeric, trv_vatwal numeric)
   LANGUAGE sql AS $$
   SELECT TrN_TrNID, TrV_NettoWal, TrV_VatWal FROM CDN.TraNag JOIN CDN.TraVat ON TrV_TrNID = TrN_TrNID
   WHERE TrN_Rodzaj = 302200 AND TrN_OryginalID = FPF $$;
--- CDN.DodajUsunStawkiVatOSS: the ERP sets a product's OSS VAT rates (J33); the stand-in keeps none, so it only runs.
+-- CDN.DodajUsunStawkiVatOSS: the ERP sets a product's OSS VAT rates; the stand-in keeps none, so it only runs.
 CREATE FUNCTION CDN.DodajUsunStawkiVatOSS(TwrID int, TwrKod text, Dodaj int, p4 text, p5 text, Serwer text, Baza text)
   RETURNS SETOF int LANGUAGE sql AS $$ SELECT NULL::int WHERE false $$;
 
