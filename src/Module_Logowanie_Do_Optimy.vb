@@ -16,10 +16,10 @@ Public Module Module_Logowanie_Do_Optimy
                 ' request. They run before the application object is created.
                 My.Computer.FileSystem.CurrentDirectory = Environment.CurrentDirectory
                 GenerujDokumenty.OPTApplication = New CDNBase.Application
-                Dim _hsps As String = My.Settings.Serwer_HASP.ToString.Trim
+                Dim Serwer_HASP As String = My.Settings.Serwer_HASP.ToString.Trim
                 ' An empty setting leaves the object's own HASP server setting untouched.
-                If _hsps <> "" Then
-                    GenerujDokumenty.OPTApplication.HASPServerCommandLine = _hsps
+                If Serwer_HASP <> "" Then
+                    GenerujDokumenty.OPTApplication.HASPServerCommandLine = Serwer_HASP
                 End If
                 Try
                     ' With no modules configured, login follows the operator's own settings, as in
@@ -27,7 +27,7 @@ Public Module Module_Logowanie_Do_Optimy
                     If My.Settings.Wymagane_moduły_Optimy.ToString.Trim <> "" Then
                         ' Entries are uppercased and trimmed before the Select, so "KP; FA" selects
                         ' FA too. Empty entries from ";;" are ignored.
-                        Dim modulyOptimy() As String = My.Settings.Wymagane_moduły_Optimy.ToString.Trim.ToUpper.Split(CType(";", Char))
+                        Dim modulyOptimy() As String = My.Settings.Wymagane_moduły_Optimy.ToString.Trim.ToUpper.Split(";"c)
                         ' Any result other than 1 takes the classic licence path.
                         If GenerujDokumenty.OPTApplication.IsSubscriptionKeyTypeForCompany(pU, pB) <> 1 Then
 
@@ -121,8 +121,7 @@ Public Module Module_Logowanie_Do_Optimy
                             ' As in the classic branch, entries are trimmed, so spaces after ';'
                             ' are accepted.
                             For Each m In modulyOptimy
-                                Dim mm As String = m.Trim
-                                Select Case mm
+                                Select Case m.Trim
                                     Case "PODSTAWOWY"
                                         _Licencja_Regularna = True
                                     Case "FINANSEBASIC"
