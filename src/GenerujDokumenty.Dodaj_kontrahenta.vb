@@ -52,7 +52,7 @@ Partial Module GenerujDokumenty
                                 Case "Knt_KodPocztowy".ToUpper() : Odb_Kontrahenci.Adres.KodPocztowy = _polecenie(2).ToString.Trim()
                                 Case "Knt_Ulica".ToUpper() : Odb_Kontrahenci.Adres.Ulica = _polecenie(2).ToString.Trim()
                                 Case "Knt_NrDomu".ToUpper() : Odb_Kontrahenci.Adres.NrDomu = _polecenie(2).ToString.Trim()
-                                Case "Knt_NrLokalu".Trim().Trim().ToUpper() : Odb_Kontrahenci.Adres.NrLokalu = _polecenie(2).ToString.Trim()
+                                Case "Knt_NrLokalu".ToUpper() : Odb_Kontrahenci.Adres.NrLokalu = _polecenie(2).ToString.Trim()
 
 
                                 Case "Knt_PowiazanyUoV".ToUpper() : Odb_Kontrahenci.PowiazanyUoV = _polecenie(2).ToString.Trim()

@@ -60,7 +60,7 @@ Partial Module GenerujDokumenty
                                 Osoba.Adres.Ulica = el(2).ToString.Trim
                             Case "Kno_NrDomu".ToUpper
                                 Osoba.Adres.NrDomu = el(2).ToString.Trim
-                            Case "Kno_NrLokalu".Trim.Trim.ToUpper
+                            Case "Kno_NrLokalu".ToUpper
                                 Osoba.Adres.NrLokalu = el(2).ToString.Trim
                             Case "KnO_Domyslny".ToUpper
                                 Osoba.Domyslny = CInt(el(2).ToString.Trim)

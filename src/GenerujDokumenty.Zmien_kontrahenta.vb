@@ -54,7 +54,7 @@ Partial Module GenerujDokumenty
                             Case "Knt_KodPocztowy".ToUpper : kontrahent.Adres.KodPocztowy = _pole(2).ToString.Trim
                             Case "Knt_Ulica".ToUpper : kontrahent.Adres.Ulica = _pole(2).ToString.Trim
                             Case "Knt_NrDomu".ToUpper : kontrahent.Adres.NrDomu = _pole(2).ToString.Trim
-                            Case "Knt_NrLokalu".Trim.Trim.ToUpper : kontrahent.Adres.NrLokalu = _pole(2).ToString.Trim
+                            Case "Knt_NrLokalu".ToUpper : kontrahent.Adres.NrLokalu = _pole(2).ToString.Trim
 
                                 '2026.33
                                 '2026.34
