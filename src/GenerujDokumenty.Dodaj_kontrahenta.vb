@@ -21,8 +21,8 @@ Partial Module GenerujDokumenty
             Dim Loguj_Odp As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
             If Loguj_Odp = _Odp_OK Then
                 Try
-                    Dim Kontrahent As CDNHeal.Kontrahenci = Sesja.CreateObject("CDN.Kontrahenci")
-                    Dim Odb_Kontrahenci As CDNHeal.Kontrahent = Kontrahent.AddNew()
+                    Dim Kontrahenci As CDNHeal.Kontrahenci = Sesja.CreateObject("CDN.Kontrahenci")
+                    Dim Kontrahent As CDNHeal.Kontrahent = Kontrahenci.AddNew()
                     'DOKUMENT
                     If True Then
                         For Each _polecenie In ar_dane_wejsciowe
@@ -30,51 +30,51 @@ Partial Module GenerujDokumenty
                             ' " sets Akronim. Unknown names are skipped, and a repeated name
                             ' keeps the last value.
                             Select Case _polecenie(1).ToString().Trim().ToUpper()
-                                Case "Knt_Kod".ToUpper() : Odb_Kontrahenci.Akronim = _polecenie(2).ToString.Trim()
-                                Case "Knt_Nazwa1".ToUpper() : Odb_Kontrahenci.Nazwa1 = _polecenie(2).ToString.Trim()
-                                Case "Knt_Nazwa2".ToUpper() : Odb_Kontrahenci.Nazwa2 = _polecenie(2).ToString.Trim()
-                                Case "Knt_Nazwa3".ToUpper() : Odb_Kontrahenci.Nazwa3 = _polecenie(2).ToString.Trim()
-                                Case "Knt_NipE".ToUpper() : Odb_Kontrahenci.NumerNIP.NipE = _polecenie(2).ToString.Trim()
-                                Case "Knt_NipKraj".ToUpper() : Odb_Kontrahenci.NumerNIP.NIPKraj = _polecenie(2).ToString.Trim()
-                                Case "Knt_Pesel".ToUpper() : Odb_Kontrahenci.Pesel = _polecenie(2).ToString.Trim()
-                                Case "Knt_Email".ToUpper() : Odb_Kontrahenci.Email = _polecenie(2).ToString.Trim()
-                                Case "Knt_Telefon1".ToUpper() : Odb_Kontrahenci.Telefon = _polecenie(2).ToString.Trim()
-                                Case "Knt_OsNazwisko".ToUpper() : Odb_Kontrahenci.OsNazwisko = _polecenie(2).ToString.Trim()
+                                Case "Knt_Kod".ToUpper() : Kontrahent.Akronim = _polecenie(2).ToString.Trim()
+                                Case "Knt_Nazwa1".ToUpper() : Kontrahent.Nazwa1 = _polecenie(2).ToString.Trim()
+                                Case "Knt_Nazwa2".ToUpper() : Kontrahent.Nazwa2 = _polecenie(2).ToString.Trim()
+                                Case "Knt_Nazwa3".ToUpper() : Kontrahent.Nazwa3 = _polecenie(2).ToString.Trim()
+                                Case "Knt_NipE".ToUpper() : Kontrahent.NumerNIP.NipE = _polecenie(2).ToString.Trim()
+                                Case "Knt_NipKraj".ToUpper() : Kontrahent.NumerNIP.NIPKraj = _polecenie(2).ToString.Trim()
+                                Case "Knt_Pesel".ToUpper() : Kontrahent.Pesel = _polecenie(2).ToString.Trim()
+                                Case "Knt_Email".ToUpper() : Kontrahent.Email = _polecenie(2).ToString.Trim()
+                                Case "Knt_Telefon1".ToUpper() : Kontrahent.Telefon = _polecenie(2).ToString.Trim()
+                                Case "Knt_OsNazwisko".ToUpper() : Kontrahent.OsNazwisko = _polecenie(2).ToString.Trim()
                                 ' Where a property is not a string, VB converts the text on
                                 ' assignment. Text that doesn't convert throws into the Catch,
                                 ' so nothing is saved.
-                                Case "Knt_Finalny".ToUpper() : Odb_Kontrahenci.Finalny = (_polecenie(2).ToString.Trim())
-                                Case "Knt_Export".ToUpper() : Odb_Kontrahenci.Export = (_polecenie(2).ToString.Trim())
-                                Case "Knt_Kraj".ToUpper() : Odb_Kontrahenci.Adres.Kraj = _polecenie(2).ToString.Trim()
-                                Case "Knt_Miasto".ToUpper() : Odb_Kontrahenci.Adres.Miasto = _polecenie(2).ToString.Trim()
-                                Case "Knt_Wojewodztwo".ToUpper() : Odb_Kontrahenci.Adres.Wojewodztwo = _polecenie(2).ToString.Trim()
-                                Case "Knt_Poczta".ToUpper() : Odb_Kontrahenci.Adres.Poczta = _polecenie(2).ToString.Trim()
-                                Case "Knt_KodPocztowy".ToUpper() : Odb_Kontrahenci.Adres.KodPocztowy = _polecenie(2).ToString.Trim()
-                                Case "Knt_Ulica".ToUpper() : Odb_Kontrahenci.Adres.Ulica = _polecenie(2).ToString.Trim()
-                                Case "Knt_NrDomu".ToUpper() : Odb_Kontrahenci.Adres.NrDomu = _polecenie(2).ToString.Trim()
-                                Case "Knt_NrLokalu".ToUpper() : Odb_Kontrahenci.Adres.NrLokalu = _polecenie(2).ToString.Trim()
+                                Case "Knt_Finalny".ToUpper() : Kontrahent.Finalny = (_polecenie(2).ToString.Trim())
+                                Case "Knt_Export".ToUpper() : Kontrahent.Export = (_polecenie(2).ToString.Trim())
+                                Case "Knt_Kraj".ToUpper() : Kontrahent.Adres.Kraj = _polecenie(2).ToString.Trim()
+                                Case "Knt_Miasto".ToUpper() : Kontrahent.Adres.Miasto = _polecenie(2).ToString.Trim()
+                                Case "Knt_Wojewodztwo".ToUpper() : Kontrahent.Adres.Wojewodztwo = _polecenie(2).ToString.Trim()
+                                Case "Knt_Poczta".ToUpper() : Kontrahent.Adres.Poczta = _polecenie(2).ToString.Trim()
+                                Case "Knt_KodPocztowy".ToUpper() : Kontrahent.Adres.KodPocztowy = _polecenie(2).ToString.Trim()
+                                Case "Knt_Ulica".ToUpper() : Kontrahent.Adres.Ulica = _polecenie(2).ToString.Trim()
+                                Case "Knt_NrDomu".ToUpper() : Kontrahent.Adres.NrDomu = _polecenie(2).ToString.Trim()
+                                Case "Knt_NrLokalu".ToUpper() : Kontrahent.Adres.NrLokalu = _polecenie(2).ToString.Trim()
 
 
-                                Case "Knt_PowiazanyUoV".ToUpper() : Odb_Kontrahenci.PowiazanyUoV = _polecenie(2).ToString.Trim()
-                                Case "Knt_EAN".ToUpper() : Odb_Kontrahenci.EAN = _polecenie(2).ToString.Trim()
+                                Case "Knt_PowiazanyUoV".ToUpper() : Kontrahent.PowiazanyUoV = _polecenie(2).ToString.Trim()
+                                Case "Knt_EAN".ToUpper() : Kontrahent.EAN = _polecenie(2).ToString.Trim()
 
 
-                                Case "Knt_Grupa".ToUpper() : Odb_Kontrahenci.Grupa = _polecenie(2).ToString.Trim()
+                                Case "Knt_Grupa".ToUpper() : Kontrahent.Grupa = _polecenie(2).ToString.Trim()
 
 
-                                Case "Knt_FPLID".ToUpper() : Odb_Kontrahenci.FPlID = (_polecenie(2).ToString.Trim())
-                                Case "Knt_TerminPlat".ToUpper() : Odb_Kontrahenci.TerminPlat = (_polecenie(2).ToString.Trim())
-                                Case "Knt_Termin".ToUpper() : Odb_Kontrahenci.Termin = (_polecenie(2).ToString.Trim())
-                                Case "Knt_AwfZgoda".ToUpper() : Odb_Kontrahenci.AwfZgoda = (_polecenie(2).ToString.Trim())
-                                Case "Knt_AwfZgodaData".ToUpper() : Odb_Kontrahenci.AwfZgodaData = (_polecenie(2).ToString.Trim())
-                                Case "Knt_ZgodaNaEFaktury".ToUpper() : Odb_Kontrahenci.ZgodaNaEFaktury = (_polecenie(2).ToString.Trim())
+                                Case "Knt_FPLID".ToUpper() : Kontrahent.FPlID = (_polecenie(2).ToString.Trim())
+                                Case "Knt_TerminPlat".ToUpper() : Kontrahent.TerminPlat = (_polecenie(2).ToString.Trim())
+                                Case "Knt_Termin".ToUpper() : Kontrahent.Termin = (_polecenie(2).ToString.Trim())
+                                Case "Knt_AwfZgoda".ToUpper() : Kontrahent.AwfZgoda = (_polecenie(2).ToString.Trim())
+                                Case "Knt_AwfZgodaData".ToUpper() : Kontrahent.AwfZgodaData = (_polecenie(2).ToString.Trim())
+                                Case "Knt_ZgodaNaEFaktury".ToUpper() : Kontrahent.ZgodaNaEFaktury = (_polecenie(2).ToString.Trim())
 
                                 ' The value is parsed as an Integer before it goes into the
                                 ' filter text. Non-numeric input throws here instead of
                                 ' reaching the lookup.
-                                Case "Knt_KatID".ToUpper() : Odb_Kontrahenci.Kategoria = Sesja.CreateObject("CDN.Kategorie").Item("Kat_KatID = " + Integer.Parse(_polecenie(2).ToString.Trim()).ToString())
+                                Case "Knt_KatID".ToUpper() : Kontrahent.Kategoria = Sesja.CreateObject("CDN.Kategorie").Item("Kat_KatID = " + Integer.Parse(_polecenie(2).ToString.Trim()).ToString())
 
-                                Case "Knt_PodatekVat".ToUpper() : Odb_Kontrahenci.PodatekVAT = _polecenie(2).ToString.Trim()
+                                Case "Knt_PodatekVat".ToUpper() : Kontrahent.PodatekVAT = _polecenie(2).ToString.Trim()
 
                             End Select
                         Next
@@ -83,7 +83,7 @@ Partial Module GenerujDokumenty
                     ' All fields set above are committed by this one Save.
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
-                    Return Return_OK_Tekst("{""KnT_KnTID"":" & Odb_Kontrahenci.ID & "}")
+                    Return Return_OK_Tekst("{""KnT_KnTID"":" & Kontrahent.ID & "}")
                 Catch ex As Exception
                     ' Logs out on failure too, so the login from above doesn't stay open. When
                     ' login itself failed, its response is returned as is with no logout.
