@@ -16,11 +16,11 @@ Partial Module GenerujDokumenty
         ' The call is logged with its raw JSON before the login, so rejected calls are logged too.
         _writeFileLOG(_Funkcja_Wolajaca & "(_TwrId:=" & _TwrId & " ; _TwCNumer:=" & _TwCNumer & " ; _JSON:=" & _JSON.Trim & ")", _form)
 
-        Dim limpio As String
-        Dim Corg As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        Dim _odp As String
+        Dim _Odp_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
         ' Any login result other than _Odp_OK is returned to the caller unchanged, and nothing is
         ' loaded or saved.
-        If Corg = _Odp_OK Then
+        If _Odp_Logowania = _Odp_OK Then
             Try
                 Dim Towary As CDNTwrb1.Towary = Sesja.CreateObject("CDN.Towary")
                 Dim Towar As CDNTwrb1.Towar = Towary.Item("Twr_TwrID = " & _TwrId)
@@ -78,25 +78,25 @@ Partial Module GenerujDokumenty
                 ' The logout happens on both the success and the error path, before the reply is
                 ' built.
                 Wylogowanie_Z_Optimy(_form)
-                limpio = Return_OK_Tekst("{""_TwrId"":" & _TwrId & ",""_TwCNumer"":" & _TwCNumer & "}")
+                _odp = Return_OK_Tekst("{""_TwrId"":" & _TwrId & ",""_TwCNumer"":" & _TwCNumer & "}")
 
             Catch ex As Exception
                 Wylogowanie_Z_Optimy(_form)
-                limpio = Module1.Return_Blad(ex.Message)
+                _odp = Module1.Return_Blad(ex.Message)
             End Try
         Else
-            limpio = Corg
+            _odp = _Odp_Logowania
         End If
 
-        Return limpio
+        Return _odp
     End Function
 
     Function Dodaj_Towar_dodaj_stawkiOSS(_TwrID As String, ByVal _Funkcja_Wolajaca As String, ByVal _form As Object, _KEY As String) As String
         _writeFileLOG("dodaj_Towar(_TwrID:=" & _TwrID.Trim & ")", _form)
 
-        Dim limpio As String
-        Dim Corg As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
-        If Corg = _Odp_OK Then
+        Dim _odp As String
+        Dim _Odp_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        If _Odp_Logowania = _Odp_OK Then
             Try
                 ' A non-numeric id throws here and comes back as an error reply. Surrounding
                 ' spaces are allowed.
@@ -110,24 +110,24 @@ Partial Module GenerujDokumenty
                 Module_JK_Tabele.Tabela_WykonajPolecenie_Local("set nocount on;exec [CDN].[DodajUsunStawkiVatOSS]  " & twrIdLiczba & ", '" & Towar.Kod.Replace("'", "''") & "', 1,'','','" & My.Settings.WS_Serwer & "','" & My.Settings.WS_Serwer_Konfiguracja & "' ;set nocount off;", False)
 
                 Wylogowanie_Z_Optimy(_form)
-                limpio = Return_OK_Tekst("{""Twr_TwrID"":" & Towar.ID & "}")
+                _odp = Return_OK_Tekst("{""Twr_TwrID"":" & Towar.ID & "}")
             Catch ex As Exception
                 Wylogowanie_Z_Optimy(_form)
-                limpio = Module1.Return_Blad(ex.Message)
+                _odp = Module1.Return_Blad(ex.Message)
             End Try
         Else
-            limpio = Corg
+            _odp = _Odp_Logowania
         End If
 
-        Return limpio
+        Return _odp
     End Function
 
     Function Dodaj_Towar(_JSON As String, ByVal _Funkcja_Wolajaca As String, ByVal _form As Object, _KEY As String) As String
         _writeFileLOG("dodaj_Towar(_JSON:=" & _JSON.Trim & ")", _form)
 
-        Dim limpio As String
-        Dim Corg As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
-        If Corg = _Odp_OK Then
+        Dim _odp As String
+        Dim _Odp_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        If _Odp_Logowania = _Odp_OK Then
             Dim Towary As CDNTwrb1.Towary = Sesja.CreateObject("CDN.Towary")
             ' The new product exists only in the session until Sesja.Save.
             Dim Towar As CDNTwrb1.Towar = Towary.AddNew()
@@ -235,58 +235,58 @@ Partial Module GenerujDokumenty
                 Wylogowanie_Z_Optimy(_form)
                 ' Towar.ID is read after Sesja.Save, so the reply carries the id of the saved
                 ' record.
-                limpio = Return_OK_Tekst("{""Twr_TwrID"":" & Towar.ID & "}")
+                _odp = Return_OK_Tekst("{""Twr_TwrID"":" & Towar.ID & "}")
 
             Catch ex As Exception
                 Wylogowanie_Z_Optimy(_form)
-                limpio = Module1.Return_Blad(ex.Message)
+                _odp = Module1.Return_Blad(ex.Message)
             End Try
 
         Else
-            limpio = Corg
+            _odp = _Odp_Logowania
         End If
-        Return limpio
+        Return _odp
     End Function
 
     Function Dodaj_atrybutTWR(_Twr_TwrID As Integer, _DAt_DeAId As Integer, _DAt_WartoscTxt As String, _PrzenosicNaDostawy As String, _PrzenosicNaDokumenty As String, _Obowiazkowy As String, _Funkcja_Wolajaca As String, ByVal _form As Object, _KEY As String) As String
-        Dim limpio As String
+        Dim _odp As String
 
         ' The session key is checked before logging in. An expired session gets an error reply
         ' without a login attempt.
         If Czy_Sessja_Aktywna(_KEY, _Funkcja_Wolajaca, True) Then
-            Dim Corg As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
-            If Corg = _Odp_OK Then
+            Dim _Odp_Logowania As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            If _Odp_Logowania = _Odp_OK Then
                 Try
                     Dim towar As CDNTwrb1.Towar = Sesja.CreateObject("CDN.Towary").Item(" Twr_TwrID = " & _Twr_TwrID & " ")
-                    Dim atrybuty As CDNTwrb1.TwrAtrybutClass = towar.Atrybuty.AddNew
+                    Dim TwrAtrybut As CDNTwrb1.TwrAtrybutClass = towar.Atrybuty.AddNew
 
-                    Dim atrybut As CDNTwrb1.DefAtrybutClass = Sesja.CreateObject("CDN.DefAtrybuty").Item(" DeA_DeAId = " & _DAt_DeAId & " ")
+                    Dim DefAtrybut As CDNTwrb1.DefAtrybutClass = Sesja.CreateObject("CDN.DefAtrybuty").Item(" DeA_DeAId = " & _DAt_DeAId & " ")
 
                     ' The code and id come from the attribute definition, not from the caller, so
                     ' the new attribute always matches an existing definition.
-                    atrybuty.Kod = atrybut.Kod
-                    atrybuty.DeAID = atrybut.ID
-                    atrybuty.Wartosc = _DAt_WartoscTxt
-                    atrybuty.CzyObowiazkowyDostawy = _Obowiazkowy
-                    atrybuty.CzyPrzenosicNaDostawy = _PrzenosicNaDostawy
-                    atrybuty.CzyPrzenosic = _PrzenosicNaDokumenty
+                    TwrAtrybut.Kod = DefAtrybut.Kod
+                    TwrAtrybut.DeAID = DefAtrybut.ID
+                    TwrAtrybut.Wartosc = _DAt_WartoscTxt
+                    TwrAtrybut.CzyObowiazkowyDostawy = _Obowiazkowy
+                    TwrAtrybut.CzyPrzenosicNaDostawy = _PrzenosicNaDostawy
+                    TwrAtrybut.CzyPrzenosic = _PrzenosicNaDokumenty
 
                     Sesja.Save()
 
                     Wylogowanie_Z_Optimy(_form)
-                    limpio = Return_OK("")
+                    _odp = Return_OK("")
                 Catch ex As Exception
                     Wylogowanie_Z_Optimy(_form)
-                    limpio = Module1.Return_Blad(ex.Message)
+                    _odp = Module1.Return_Blad(ex.Message)
                 End Try
             Else
-                limpio = Corg
+                _odp = _Odp_Logowania
             End If
         Else
-            limpio = Module1.Return_Blad("Sesja wygasła.")
+            _odp = Module1.Return_Blad("Sesja wygasła.")
         End If
 
-        Return limpio
+        Return _odp
     End Function
 
 #End Region
