@@ -66,8 +66,6 @@ Partial Module GenerujDokumenty
                     Ile += 1
 
                     If _Czy_Pobierac_z_Bazy Then
-                        Dana_Binarna = New CDNTwrb1.DanaBinarnaClass
-
                         Dana_Binarna = Dane_Binarne("DAB_DABID=" & A_Wiersz("DAB_DABID"))
                         Dana_Binarna.PobierzWartoscEx(JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\") & _Prd_Kod & "_" & Format(Ile, "00000") & ".jpg")
                     End If
