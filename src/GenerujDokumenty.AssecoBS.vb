@@ -34,8 +34,8 @@ Partial Module GenerujDokumenty
                 ' The prefixed escaped forms are replaced before the bare "&lt;", so
                 ' "&lt;ass:" becomes "<" and not "<ass:". This lets an escaped body parse as
                 ' XML with unprefixed element names. Keep this order if you add prefixes.
-                Dim ff As String = _SOAP_1_1_Body.Replace("<ass:", "<").Replace("<abs:", "<").Replace("</ass:", "</").Replace("</abs:", "</").Replace("&lt;ass:", "<").Replace("&lt;abs:", "<").Replace("&lt;/ass:", "</").Replace("&lt;/abs:", "</").Replace("&gt;", ">").Replace("&lt;", "<")
-                XmlDoc.LoadXml(ff)
+                Dim _Tresc_XML As String = _SOAP_1_1_Body.Replace("<ass:", "<").Replace("<abs:", "<").Replace("</ass:", "</").Replace("</abs:", "</").Replace("&lt;ass:", "<").Replace("&lt;abs:", "<").Replace("&lt;/ass:", "</").Replace("&lt;/abs:", "</").Replace("&gt;", ">").Replace("&lt;", "<")
+                XmlDoc.LoadXml(_Tresc_XML)
 
                 If XmlDoc.DocumentElement.Name.Trim().ToUpper() = "WMS_DOC_CREATE" Then
                     ' Expected nesting is WMS_DOC_CREATE, then a document, then a header, then
