@@ -33,10 +33,10 @@ Partial Module GenerujDokumenty
             ' Decoding happens before login, so a JSON that does not decode to an ArrayList throws
             ' here before any Optima session is opened.
             Dim _tablica As ArrayList = CType(dekoduj_dane(_JSON), ArrayList)
-            Dim _OK As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+            Dim _Odp As String = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
 
-            If _OK = _Odp_OK Then
+            If _Odp = _Odp_OK Then
                 Try
 
                     '-- logika właściwa ------------------------------------------------------------------------------
@@ -243,7 +243,7 @@ Partial Module GenerujDokumenty
                 End Try
             Else
                 ' The login result is passed back unchanged when login does not return _Odp_OK.
-                Return _OK
+                Return _Odp
             End If
         Else
             Return Return_Blad("Sesja wygasła.")
