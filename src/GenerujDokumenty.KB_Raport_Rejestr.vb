@@ -23,9 +23,9 @@ Partial Module GenerujDokumenty
             If Wynik = _Odp_OK Then
                 Try
 
-                    Dim _RaportKB As OP_KASBOLib.RaportyKB = Sesja.CreateObject("CDN.RaportyKB")
+                    Dim _RaportyKB As OP_KASBOLib.RaportyKB = Sesja.CreateObject("CDN.RaportyKB")
                     ' The filter is built from an Integer, so it always has the form BRp_BRpID=15.
-                    _RaportKB.Delete("BRp_BRpID=" & _BRp_BRpID)
+                    _RaportyKB.Delete("BRp_BRpID=" & _BRp_BRpID)
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
                     Return Return_OK("")

@@ -119,9 +119,9 @@ Partial Module GenerujDokumenty
             If Wynik = _Odp_OK Then
 
                 Try
-                    Dim zapiskb As OP_KASBOLib.ZapisyKB = Sesja.CreateObject("CDN.ZapisyKB")
+                    Dim ZapisyKB As OP_KASBOLib.ZapisyKB = Sesja.CreateObject("CDN.ZapisyKB")
                     ' The delete is committed only by the Save on the next line.
-                    zapiskb.Delete("BZp_BZpID=" & _BZp_BZpID)
+                    ZapisyKB.Delete("BZp_BZpID=" & _BZp_BZpID)
                     Sesja.Save()
 
 
