@@ -159,11 +159,11 @@ Partial Module GenerujDokumenty
                     Dim objDoc As CDNHlmn.DokumentyHaMag
                     objDoc = Sesja.CreateObject("CDN.DokumentyHaMag")
                     Dim Faktura As CDNHlmn.DokumentHaMag = objDoc("TrN_TrNID=" & _TrN_TrNID)
-                    Dim Elemetymi As Object = Faktura.Elementy
+                    Dim Elementy As Object = Faktura.Elementy
                     ' An empty or non-numeric ID makes CLng throw before Save, so in that case no
                     ' deletion is saved.
                     For Each elem In _TrE_TrEID.Split(","c)
-                        Elemetymi.Delete("TrE_TrEID = " & CLng(elem).ToString & " ")
+                        Elementy.Delete("TrE_TrEID = " & CLng(elem).ToString & " ")
                     Next
                     Sesja.Save()
                     Wylogowanie_Z_Optimy(_form)
