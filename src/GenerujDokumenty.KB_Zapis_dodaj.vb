@@ -66,8 +66,7 @@ Partial Module GenerujDokumenty
                                 Case "BZp_RelID".Trim.ToUpper : obiekt.RelID = CInt(obiekt_Parametr(2).ToString.Trim)
                                 Case "BZp_BRpID".Trim.ToUpper : obiekt.RaportKB = Sesja.CreateObject("cdn.RaportyKB").Item("BRp_BRpID=" & CInt(obiekt_Parametr(2).ToString.Trim))
                                 Case "BZp_BRaID".Trim.ToUpper
-                                    Dim n_BRaID = Sesja.CreateObject("CDN.Rachunki").Item("BRa_BRaID=" & CInt(obiekt_Parametr(2).ToString.Trim))
-                                    obiekt.Rachunek = n_BRaID
+                                    obiekt.Rachunek = Sesja.CreateObject("CDN.Rachunki").Item("BRa_BRaID=" & CInt(obiekt_Parametr(2).ToString.Trim))
 
                                 Case "BZp_Typ".Trim.ToUpper : obiekt.Typ = CInt(obiekt_Parametr(2).ToString.Trim)
                                 Case "BZp_KKrID".Trim.ToUpper : obiekt.KartaKr = Sesja.CreateObject("CDN.Karty").item("KKr_KKrId=" & CInt(obiekt_Parametr(2).ToString.Trim))
