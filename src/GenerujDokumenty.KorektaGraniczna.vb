@@ -67,7 +67,7 @@ Partial Module GenerujDokumenty
 
             Try
 
-                Dim num = New OP_KASBOLib.Numerator
+                Dim num As OP_KASBOLib.Numerator
 
                 ' num now refers to the document's own numerator, so setting DefinicjaDokumentu
                 ' below affects the document.
