@@ -186,12 +186,12 @@ Partial Module GenerujDokumenty
                 Dim tablica_elem As ArrayList = dekoduj_dane(_JSON_Elem)
                 Dim Elemty As Object = Dokument.Elementy
                 Dim Elem As CDNHlmn.ElementHaMag = Nothing
-                Dim KwoatyCelne As CDNHlmn.KwotaCelnaElement = Nothing
-                Dim KwoatyCelneOBJ As Object = Nothing
+                Dim KwotaCelna As CDNHlmn.KwotaCelnaElement = Nothing
+                Dim KwotyCelne As Object = Nothing
 
                 ' Element rows are order-dependent. TrE_LpPow must come first because it picks the
                 ' element and its customs amounts. A name or KCe_KCeId row must precede the value
-                ' rows. Otherwise KwoatyCelne is Nothing, or still holds the amount from an
+                ' rows. Otherwise KwotaCelna is Nothing, or still holds the amount from an
                 ' earlier element.
                 For Each row_elem In tablica_elem
                     If row_elem(2).ToString().Trim() <> "" Then
@@ -200,17 +200,17 @@ Partial Module GenerujDokumenty
                             Case "TrE_LpPow".ToUpper
                                 Elem = Dokument.Elementy.Item(" TrE_LpPow = " & CInt(row_elem(2).ToString().Trim()) & " ")
 
-                                KwoatyCelneOBJ = Elem.TraElemKwotyCelne
+                                KwotyCelne = Elem.TraElemKwotyCelne
 
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
 
                             Case "KwotaCelna_Nazwa".ToUpper
-                                For Each rowKC As CDNHlmn.KwotaCelnaElement In KwoatyCelneOBJ
+                                For Each rowKC As CDNHlmn.KwotaCelnaElement In KwotyCelne
                                     ' The row's value is not used here. The amount is always
                                     ' picked by the name "Wartość akcyzy". If no amount has that
                                     ' name, the previous selection stays.
                                     If rowKC.Nazwa.ToString.Trim.ToUpper = "Wartość akcyzy".ToUpper Then
-                                        KwoatyCelne = rowKC
+                                        KwotaCelna = rowKC
                                         Exit For
                                     End If
                                 Next
@@ -220,9 +220,9 @@ Partial Module GenerujDokumenty
                                 ' by name. If no row is found, Rows(0) throws.
                                 Dim dtKCE = Module_JK_Tabele.Tabela_Select_Local("*", "CDN.KwotyCelne", "KCe_KCeId = " & CInt(row_elem(2).ToString().Trim()) & " ", "", False, 0, 0)
 
-                                For Each rowKC As CDNHlmn.KwotaCelnaElement In KwoatyCelneOBJ
+                                For Each rowKC As CDNHlmn.KwotaCelnaElement In KwotyCelne
                                     If rowKC.Nazwa.ToString.Trim.ToUpper = dtKCE.Rows(0)("KCe_Nazwa").ToString.Trim.ToUpper Then
-                                        KwoatyCelne = rowKC
+                                        KwotaCelna = rowKC
                                         Exit For
                                     End If
                                 Next
@@ -231,10 +231,10 @@ Partial Module GenerujDokumenty
                                 ' Dots become commas before CDbl, which parses with the current
                                 ' culture. With a comma-decimal culture, "12.50" becomes "12,50"
                                 ' and then 12.5.
-                                KwoatyCelne.WartoscPLN = CDbl(row_elem(2).ToString().Trim().Replace(".", ","))
+                                KwotaCelna.WartoscPLN = CDbl(row_elem(2).ToString().Trim().Replace(".", ","))
 
                             Case "KwotaCelna_WplywNaPlatnosc".ToUpper
-                                KwoatyCelne.WplywNaPlatnosc = CDbl(row_elem(2).ToString().Trim().Replace(".", ","))
+                                KwotaCelna.WplywNaPlatnosc = CDbl(row_elem(2).ToString().Trim().Replace(".", ","))
 
                             Case Else
                                 JK_Bibliotekax_4.Module_JK_Funkcje.oo()
