@@ -319,7 +319,7 @@ Partial Module GenerujDokumenty
 
                     'Dodaj_Elementy
 
-                    Dim Kolekcja_Pozycji_DoUsuniecia As New List(Of Integer)
+                    Dim Kolekcja_Pozycji_DoZachowania As New List(Of Integer)
 
                     Dim Pozycja As CDNHlmn.ElementHaMag = Nothing
 
@@ -333,7 +333,6 @@ Partial Module GenerujDokumenty
                             If Linia(2).ToString.Trim <> "" Then
 
                                 'Stan linii 
-                                Dim filed As String = Linia(1).ToString.Trim.ToUpper
                                 Select Case Linia(1).ToString.Trim.ToUpper
                                     ' A TrE_Lp entry picks the line that the following Tre_Ilosc,
                                     ' Tre_Rabat and Tre_CenaWWD entries change, so it must come
@@ -343,7 +342,7 @@ Partial Module GenerujDokumenty
                                         ' Fails when no line of the correction has that Lp.
                                         Pozycja = Dokument.Elementy(" TrE_Lp = " & CInt(Linia(2).ToString.Trim) & " ")
 
-                                        Kolekcja_Pozycji_DoUsuniecia.Add(Pozycja.Lp)
+                                        Kolekcja_Pozycji_DoZachowania.Add(Pozycja.Lp)
 
                                     Case ("Tre_Ilosc").ToUpper
 
@@ -374,7 +373,7 @@ Partial Module GenerujDokumenty
 
                         Pozycja = Dokument.Elementy.Item(I)
 
-                        If Not Kolekcja_Pozycji_DoUsuniecia.Contains(Pozycja.Lp) Then
+                        If Not Kolekcja_Pozycji_DoZachowania.Contains(Pozycja.Lp) Then
 
                             Dokument.Elementy.Delete(I)
 
