@@ -31,7 +31,7 @@ Partial Module GenerujDokumenty
                 Dim _JSON As ArrayList
                 _JSON = dekoduj_dane(_JSON_Nag)
 
-                Dim _Numerator As New OP_KASBOLib.Numerator
+                Dim _Numerator As OP_KASBOLib.Numerator
                 _Numerator = _DokumentHaMag.Numerator
                 ' The current number is read first, so a "trn_numernr" entry only overrides it. It
                 ' is written back once, after all other fields are set.
@@ -144,7 +144,7 @@ Partial Module GenerujDokumenty
                     _JSON_E = dekoduj_dane(_JSON_Elem)
 
                     ' The item is looked up only among this document's own items.
-                    Dim _Elementy As CDNHlmn.ElementHaMag = _DokumentHaMag.Elementy.Item(" Tre_TreID = " & CInt(_TreID) & " ")
+                    Dim _Element As CDNHlmn.ElementHaMag = _DokumentHaMag.Elementy.Item(" Tre_TreID = " & CInt(_TreID) & " ")
 
                     For Each _JSON_Elem_Kol As Object In _JSON_E
                         If _JSON_Elem_Kol(2).ToString.Trim <> "" Then
@@ -152,20 +152,20 @@ Partial Module GenerujDokumenty
                                 ' Decimal values are passed on with a comma separator, e.g.
                                 ' "12.50" becomes "12,50". Input that already uses a comma is left
                                 ' as is.
-                                Case "TrE_IloscJM".ToUpper : _Elementy.IloscJM = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
-                                Case "TrE_Jm".ToUpper : _Elementy.JM = _JSON_Elem_Kol(2).ToString.Trim
-                                Case "TrE_Cena0WD".ToUpper : _Elementy.Cena0 = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
-                                Case "TrE_CenaWWD".ToUpper : _Elementy.CenaWWD = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
-                                Case "TrE_Rabat".ToUpper : _Elementy.Rabat = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
+                                Case "TrE_IloscJM".ToUpper : _Element.IloscJM = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
+                                Case "TrE_Jm".ToUpper : _Element.JM = _JSON_Elem_Kol(2).ToString.Trim
+                                Case "TrE_Cena0WD".ToUpper : _Element.Cena0 = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
+                                Case "TrE_CenaWWD".ToUpper : _Element.CenaWWD = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
+                                Case "TrE_Rabat".ToUpper : _Element.Rabat = _JSON_Elem_Kol(2).ToString.Trim.Replace(".", ",")
 
                                 ' The product name is set through UstawNazweTowaru, not a
                                 ' property.
-                                Case "TrE_TwrNazwa".ToUpper : _Elementy.UstawNazweTowaru(_JSON_Elem_Kol(2).ToString.Trim)
-                                Case "TrE_TwrOpis".ToUpper : _Elementy.TowarOpis = _JSON_Elem_Kol(2).ToString.Trim
+                                Case "TrE_TwrNazwa".ToUpper : _Element.UstawNazweTowaru(_JSON_Elem_Kol(2).ToString.Trim)
+                                Case "TrE_TwrOpis".ToUpper : _Element.TowarOpis = _JSON_Elem_Kol(2).ToString.Trim
                                 ' Tre_KatID and Tre_Kategoria may both be sent. They are applied
                                 ' in JSON order.
-                                Case "Tre_KatID".ToUpper : _Elementy.Kategoria = Sesja.CreateObject("CDN.Kategorie").Item("Kat_KatID = " & CInt(_JSON_Elem_Kol(2).ToString.Trim))
-                                Case "Tre_Kategoria".ToUpper : _Elementy.KategoriaOpis = _JSON_Elem_Kol(2).ToString.Trim
+                                Case "Tre_KatID".ToUpper : _Element.Kategoria = Sesja.CreateObject("CDN.Kategorie").Item("Kat_KatID = " & CInt(_JSON_Elem_Kol(2).ToString.Trim))
+                                Case "Tre_Kategoria".ToUpper : _Element.KategoriaOpis = _JSON_Elem_Kol(2).ToString.Trim
                             End Select
                         End If
                     Next
