@@ -120,7 +120,7 @@ Partial Module GenerujDokumenty
                     Return Return_Blad("Dokument NIE jest ustawiony jako POBRANIE tylko jako REZERWACJA!")
                 End If
                 'wypełniamy grid elementów
-                Dim _ARR As ArrayList = dekoduj_dane(_JSON_Dostawy)
+                Dim _Lista_Pol_JSON As ArrayList = dekoduj_dane(_JSON_Dostawy)
                 Dim Elementy As Object = Dokument.Elementy
                 Dim Element As CDNHlmn.ElementHaMag = Nothing
                 Dim Dostawy As CDNBase.ClientCollectionClass = Nothing
@@ -129,15 +129,15 @@ Partial Module GenerujDokumenty
                 ' Order of entries matters: a TrE_TreId entry must come before its TrSIdDost
                 ' entries, and each Ilosc applies to the delivery last matched. A TrSIdDost before
                 ' any TrE_TreId finds no Dostawy, and the exception is returned as an error.
-                For Each _Element In _ARR
+                For Each _Pole_JSON In _Lista_Pol_JSON
                     ' Entries with a blank value are skipped entirely.
-                    If Microsoft.VisualBasic.Trim(_Element(2).ToString) <> "" Then
+                    If Microsoft.VisualBasic.Trim(_Pole_JSON(2).ToString) <> "" Then
                         'na początku wskazujemy każdego ElementHaMag, a do niego ustawiamy dostawy poprzez ((ElementHaMag)Element).UstawDostawy()
                         'następnie Dostawy poprzez Dostawy = ((ElementHaMag)Element).Dostawy();
                         'w tym miejscu przeszukaniu  ustawia się ilość 
-                        Select Case Microsoft.VisualBasic.Trim(_Element(1).ToString).ToUpper
+                        Select Case Microsoft.VisualBasic.Trim(_Pole_JSON(1).ToString).ToUpper
                             Case "TrE_TreId".ToUpper
-                                Element = Elementy.item(" Tre_TreID = " & CLng(Microsoft.VisualBasic.Trim(_Element(2).ToString)))
+                                Element = Elementy.item(" Tre_TreID = " & CLng(Microsoft.VisualBasic.Trim(_Pole_JSON(2).ToString)))
                                 Element.UstawDostawy()
                                 Dostawy = Element.Dostawy()
                                 ' Cleared on each new element, so an Ilosc that comes before any
@@ -145,7 +145,7 @@ Partial Module GenerujDokumenty
                                 FindDostawa = False
                             Case "TrSIdDost".ToUpper
                                 For i As Integer = 0 To Dostawy.Count - 1
-                                    If Dostawy.item(i).TrSIdDost = Microsoft.VisualBasic.Trim(_Element(2).ToString) Then
+                                    If Dostawy.item(i).TrSIdDost = Microsoft.VisualBasic.Trim(_Pole_JSON(2).ToString) Then
                                         Dostawa = Dostawy.item(i)
                                         FindDostawa = True
                                         Exit For
@@ -157,7 +157,7 @@ Partial Module GenerujDokumenty
                                     ' before assignment; "1.5" becomes "1,5" so the
                                     ' string-to-number conversion reads it under a comma-decimal
                                     ' culture.
-                                    Dostawa.Ilosc = Microsoft.VisualBasic.Trim(_Element(2).ToString).Replace(".", ",")
+                                    Dostawa.Ilosc = Microsoft.VisualBasic.Trim(_Pole_JSON(2).ToString).Replace(".", ",")
                                 End If
                         End Select
                     End If
