@@ -18,14 +18,14 @@ Partial Module GenerujDokumenty
     ''' the document ID as JSON or an error text.
     ''' </summary>
     Public Function Dodaj_dostawy_pozycji_dokumentuHA(_TrnID As String, _JSON_Dostawy As String, _Funkcja_Wolajaca As String, _form As Object, _KEY As String, Optional _Wyloguj_Z_Optimy As Boolean = True) As String
-        Dim s As String = ""
+        Dim Logowanie As String = ""
 
         _writeFileLOG("dodaj_dostawy_pozycji_dokumentuHA(_TrnID :=" & _TrnID.Trim & " ; _JSON_Dostawy:=" & _JSON_Dostawy.Trim & ")", _form)
         ' Any answer other than _Odp_OK from the login is returned unchanged, and the document is
         ' not touched.
-        s = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
+        Logowanie = Logowanie_Do_Optimy(_Funkcja_Wolajaca, _form, _KEY)
 
-        If s = _Odp_OK Then
+        If Logowanie = _Odp_OK Then
             Try
                 Dim pHaMag As CDNHlmn.DokumentyHaMag = Sesja.CreateObject("CDN.DokumentyHaMag")
                 ' A non-numeric _TrnID makes CLng throw, and the catch below turns that into an
@@ -185,7 +185,7 @@ Partial Module GenerujDokumenty
                 Return Return_Blad(ex.Message)
             End Try
         Else
-            Return s
+            Return Logowanie
         End If
     End Function
 
@@ -238,7 +238,7 @@ Partial Module GenerujDokumenty
         End If
 
         Try
-            Dim l As Integer = 0
+            Dim Nr_Pliku As Integer = 0
 
             Dim lp_Linki As New Text.StringBuilder
             For Each r As DataRow In SQL_Dane.Rows
@@ -247,19 +247,18 @@ Partial Module GenerujDokumenty
                     ' its number and the file names stay aligned with row order. The per-row Try
                     ' lets one failing image leave out only its own link, while the others are
                     ' still produced.
-                    l += 1
+                    Nr_Pliku += 1
 
                     ' When false, nothing is exported and the links point to files already in the
                     ' folder under the same naming.
                     If _Czy_Pobierac_z_Bazy Then
-                        lp_DanaBinarna = New CDNTwrb1.DanaBinarnaClass
                         lp_DanaBinarna = lp_Dab.Item("DAB_DABID=" & r("DAB_DABID"))
 
                         'Eksporotwanie do formatów jpg, png, gif obrazów o wymiarach do 2000 pikseli. 
                         lp_DanaBinarna.PobierzWartoscEx(
                                                         JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") &
                                                         JK_LastChar(My.Settings.Folder_Zdjec, "\") &
-                                                        _TwR_Kod & "_" & Format(l, "00000") & ".jpg")
+                                                        _TwR_Kod & "_" & Format(Nr_Pliku, "00000") & ".jpg")
                     End If
 
                     ' A comma goes before every entry except the first, which keeps the JSON array
@@ -275,7 +274,7 @@ Partial Module GenerujDokumenty
                     lp_Linki.Append("_")
                     ' The number is zero-padded to five digits, for example row 3 gives
                     ' "..._00003.jpg". It matches the name used for the exported file.
-                    lp_Linki.Append(Format(l, "00000"))
+                    lp_Linki.Append(Format(Nr_Pliku, "00000"))
                     lp_Linki.Append(".jpg"",""Czas"":""")
                     lp_Linki.Append(r("DAB_TS_Mod"))
                     lp_Linki.Append("""}")
@@ -330,22 +329,21 @@ Partial Module GenerujDokumenty
         End If
 
         Try
-            Dim l As Integer = 0
+            Dim Nr_Pliku As Integer = 0
 
             Dim lp_Linki As New Text.StringBuilder
             For Each r As DataRow In SQL_Dane.Rows
                 Try
-                    l += 1
+                    Nr_Pliku += 1
 
                     If _Czy_Pobierac_z_Bazy Then
-                        lp_DanaBinarna = New CDNTwrb1.DanaBinarnaClass
                         lp_DanaBinarna = lp_Dab.Item("DAB_DABID=" & r("DAB_DABID"))
 
                         'Eksporotwanie do formatów jpg, png, gif obrazów o wymiarach do 2000 pikseli. 
                         lp_DanaBinarna.PobierzWartoscEx(
                                                         JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") &
                                                         JK_LastChar(My.Settings.Folder_Zdjec, "\") &
-                                                       _Mrk_Nazwa & "_" & Format(l, "00000") & ".jpg")
+                                                       _Mrk_Nazwa & "_" & Format(Nr_Pliku, "00000") & ".jpg")
                     End If
 
                     If lp_Linki.Length > 0 Then
@@ -357,7 +355,7 @@ Partial Module GenerujDokumenty
                     lp_Linki.Append(JK_LastChar(My.Settings.Folder_Zdjec, "/"))
                     lp_Linki.Append(_Mrk_Nazwa.ToUpper)
                     lp_Linki.Append("_")
-                    lp_Linki.Append(Format(l, "00000"))
+                    lp_Linki.Append(Format(Nr_Pliku, "00000"))
                     lp_Linki.Append(".jpg"",""Czas"":""")
                     lp_Linki.Append(r("DAB_TS_Mod"))
                     lp_Linki.Append("""}")
