@@ -81,7 +81,7 @@ Partial Module GenerujDokumenty
                                    , ByRef pomTrnID_Duplikacja As String) As String
         Dim ret As String = ""
 
-        Dim tekstPolaczenia As String = Sesja.Connection.ConnectionString.ToString
+        Dim tekstPolaczenia As String = Sesja.Connection.ConnectionString
         ' Any password or pwd value is replaced by *** before the connection string is written to
         ' the log.
         tekstPolaczenia = System.Text.RegularExpressions.Regex.Replace(tekstPolaczenia, "(?i)(password|pwd)\s*=[^;]*", "$1=***")
@@ -114,7 +114,7 @@ Partial Module GenerujDokumenty
                     D.Uwagi = Dokument._Descryption & vbCrLf & "DocId:" & Dokument._DocId & " DocNumber:" & Dokument._DocNumber & " RelatedDocId:" & Dokument._RelatedDocId
                     'pozycje
 
-                    Dim POZCAION As Object = D.Elementy
+                    Dim Pozycje_Dokumentu As Object = D.Elementy
                     ' Pozycionowane holds the Lp of every matched line, including those queued in
                     ' DoSkasowania, so the second pass keeps only lines named in the correction.
                     Dim Pozycionowane As New ArrayList
@@ -122,7 +122,7 @@ Partial Module GenerujDokumenty
                     ' If the document has no positions, For Each over a Nothing array throws, and
                     ' the catch below records the error.
                     For Each Towar As Dokument_Assecobs.Pozycja In Dokument._Pozycje
-                        Dim element As CDNHlmn.ElementHaMag = POZCAION.Item(" Tre_TwrKod = '" & TekstSql(Towar._MaterialCode) & "' ")
+                        Dim element As CDNHlmn.ElementHaMag = Pozycje_Dokumentu.Item(" Tre_TwrKod = '" & TekstSql(Towar._MaterialCode) & "' ")
                         ' A line is queued for deletion when its current quantity plus the
                         ' received quantity is zero. Otherwise the quantity becomes received minus
                         ' the absolute current value. For example, received 3 with current 10
@@ -233,7 +233,7 @@ Partial Module GenerujDokumenty
                               , ByRef pomTrnID_Duplikacja As String) As String
         Dim ret As String = ""
 
-        Dim tekstPolaczenia As String = Sesja.Connection.ConnectionString.ToString
+        Dim tekstPolaczenia As String = Sesja.Connection.ConnectionString
         tekstPolaczenia = System.Text.RegularExpressions.Regex.Replace(tekstPolaczenia, "(?i)(password|pwd)\s*=[^;]*", "$1=***")
         _writeFileLOG("ConnectionString Optimy (Dodaj_Dok_AssecoBS) : " & tekstPolaczenia, Nothing)
         'sprawdzenie czy nie ma dokumentu dodanego (dokumenty w buforze sprawdza już wołający)
