@@ -49,7 +49,6 @@ Partial Public Class MilaTia
                 If _Dt_obrazki.Rows.Count > 0 Then
 
                     Dim res As New StringBuilder
-                    Dim Nazwa_zdj_string As String = ""
 
                     Dim _logowanie_do_opt As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_pobierz_liste_zdjec_towarow", Me, _KEY)
                     If _logowanie_do_opt = _Odp_OK Then
