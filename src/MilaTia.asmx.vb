@@ -270,8 +270,7 @@ Partial Public Class MilaTia
             Return Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
         Else
             _writeFileLOG("JK_Lista_Kolumn_Predefiniowanych_KNT", Me)
-            Dim _Wart As String = "[{""Adres kontrahenta"":""P_ADRES_KNT"",""krajowy / inny"":""P_KNT_EXPORT"",""odbiorca / dostawca"":""P_KNT_RODZAJ"",""firma / finalny"":""P_KNT_FINALNY""}]"
-            Return Return_OK_Tekst(_Wart)
+            Return Return_OK_Tekst("[{""Adres kontrahenta"":""P_ADRES_KNT"",""krajowy / inny"":""P_KNT_EXPORT"",""odbiorca / dostawca"":""P_KNT_RODZAJ"",""firma / finalny"":""P_KNT_FINALNY""}]")
         End If
 
 
@@ -285,8 +284,7 @@ Partial Public Class MilaTia
             Return Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
         Else
             _writeFileLOG("JK_Lista_Kolumn_Predefiniowanych_TRN", Me)
-            Dim _Wart As String = "[{""Czy dokument rozliczony"":""P_TRN_ROZLICZONY""}]"
-            Return Return_OK_Tekst(_Wart)
+            Return Return_OK_Tekst("[{""Czy dokument rozliczony"":""P_TRN_ROZLICZONY""}]")
         End If
 
 
