@@ -32,20 +32,16 @@ Partial Public Class MilaTia
                             Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""ID rekordu""},""totalcount"":0},
                             jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_Wydruk_Generuj_Crone(_Wydruk_Filtr As String, _Wydruk_TYP As String, _Wydruk_ID As String, _Wydruk_Nazwa As String, _KEY As String) As String
-        Dim result As String
         If Sprawdz_upr_do_metody(92, _KEY) = False Then
-            result = Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
-            Return result
+            Return Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
         End If
         _Last_Error = _Czy_Integer("JK_Wydruk_Generuj_Crone", _Wydruk_TYP, Me)
         If _Last_Error <> _Odp_OK Then
-            result = _Last_Error
-            Return result
+            Return _Last_Error
         End If
         _Last_Error = _Czy_Integer("JK_Wydruk_Generuj_Crone", _Wydruk_ID, Me)
         If _Last_Error <> _Odp_OK Then
-            result = _Last_Error
-            Return result
+            Return _Last_Error
         End If
         _writeFileLOG("JK_Wydruk_Generuj_Crone  
     _Wydruk_TYP:=" & _Wydruk_TYP & "  
@@ -58,15 +54,12 @@ Partial Public Class MilaTia
                       "JK_Session_KEY='" & _KEY.Replace("'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
             If dt.Rows.Count > 0 Then
                 Dim _p As String = dt.Rows(0)("JK_Session_ID") & ",'Wydruk','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & _Wydruk_Filtr.Replace("'", "''") & "#" & _Wydruk_TYP & "#" & _Wydruk_ID & "#" & _Wydruk_Nazwa.Replace("'", "''") & "#" & _KEY.Replace("'", "''") & "'"
-                result = Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _p, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
-                Return result
+                Return Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _p, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
             Else
-                result = Return_Blad("Sesja wygasła.")
-                Return result
+                Return Return_Blad("Sesja wygasła.")
             End If
         Catch ex As Exception
-            result = Return_Blad("BŁĄD logowania do Optimy! " & ex.Message)
-            Return result
+            Return Return_Blad("BŁĄD logowania do Optimy! " & ex.Message)
         End Try
     End Function
 
@@ -106,19 +99,15 @@ Partial Public Class MilaTia
                             Zwracana wartość: wykonanie poprawne {""success"":true,""results"":[""tablica JSON""],""totalcount"":0},
                             jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_Sprawdz_Cron(_Cron_ID As String, _Cron_KEY As String, _KEY As String) As String
-        Dim result As String
         If Sprawdz_upr_do_metody(94, _KEY) = False Then
-            result = Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
-            Return result
+            Return Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
         End If
         If My.Settings.Tylko_Pobieranie_XML.ToUpper.Trim = "TAK" Then
-            result = Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
-            Return result
+            Return Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
         End If
         _Last_Error = _Czy_Integer("JK_Sprawdz_Cron", _Cron_ID, Me)
         If _Last_Error <> _Odp_OK Then
-            result = _Last_Error
-            Return result
+            Return _Last_Error
         End If
         _writeFileLOG("JK_Sprawdz_Cron  
     _Cron_ID:=" & _Cron_ID & " 
@@ -128,8 +117,7 @@ Partial Public Class MilaTia
             Return Pobierz_Liste("JK_Sprawdz_Cron", _KEY, Me, True, "JK_Cron INNER JOIN JK_Session ON JK_Cron.JK_Cron_SessionID = JK_Session.JK_Session_ID",
                            "JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie", ("JK_Cron_ID = " & _Cron_ID & " and JK_Session_KEY ='" & _Cron_KEY.Replace("'", "''") & "'"), "", 0, 0)
         Catch ex As Exception
-            result = Return_Blad("BŁĄD sprawdzenia Cron-a! " & ex.Message)
-            Return result
+            Return Return_Blad("BŁĄD sprawdzenia Cron-a! " & ex.Message)
         End Try
     End Function
 #End Region
