@@ -88,7 +88,7 @@ Partial Public Class MilaTia
         Else
             If _Od.Trim = "" Then _Od = "empty"
             If _Ile.Trim = "" Then _Ile = "empty"
-            Return Return_Blad("IsNumeric(_Od:=" & _Od.ToString & ")=false or IsNumeric(_Ile:=" & _Ile.ToString & ")=false")
+            Return Return_Blad("IsNumeric(_Od:=" & _Od & ")=false or IsNumeric(_Ile:=" & _Ile & ")=false")
         End If
     End Function
 
