@@ -53,8 +53,8 @@ Partial Public Class MilaTia
             dt = Tabela_Select_Local("*", "JK_Session",
                       "JK_Session_KEY='" & _KEY.Replace("'", "''") & "' and JK_Session_Arch=0 and JK_Session_Time >= '" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "'", "", True, 0, 0)
             If dt.Rows.Count > 0 Then
-                Dim _p As String = dt.Rows(0)("JK_Session_ID") & ",'Wydruk','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & _Wydruk_Filtr.Replace("'", "''") & "#" & _Wydruk_TYP & "#" & _Wydruk_ID & "#" & _Wydruk_Nazwa.Replace("'", "''") & "#" & _KEY.Replace("'", "''") & "'"
-                Return Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _p, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
+                Dim _Wartosci As String = dt.Rows(0)("JK_Session_ID") & ",'Wydruk','" & Format(Now, "yyyy-MM-dd HH:mm:ss") & "','','',0,0,N'" & _Wydruk_Filtr.Replace("'", "''") & "#" & _Wydruk_TYP & "#" & _Wydruk_ID & "#" & _Wydruk_Nazwa.Replace("'", "''") & "#" & _KEY.Replace("'", "''") & "'"
+                Return Return_OK_Tekst("{""JK_Cron_ID"":" & Tabela_Insert_Local("JK_Cron", "JK_Cron_SessionID, JK_Cron_Dzialanie, JK_Cron_Start, JK_Cron_Koniec, JK_Cron_Rezultat, JK_Cron_Zakonczony, JK_Cron_Poprawnie, JK_Cron_JSON", _Wartosci, "JK_Cron_ID", "JK_Cron_ID", True) & "}")
             Else
                 Return Return_Blad("Sesja wygasła.")
             End If
