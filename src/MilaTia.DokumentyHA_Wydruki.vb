@@ -120,7 +120,6 @@ Partial Public Class MilaTia
 
     <WebMethod(Description:="(id:92) Parametry: TrnID as String (par.wymagany), Standardowy As String (par.wymagany), Wydruk_ID As String (par.wymagany), Plik_Wynikowy_Sciezka As String (par.opcjonalny), Wydruk_Nazwa As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""Plik_Wynikowy_Sciezka"":""c:\"",""Wydruk_Nazwa"":""Wydruk.pdf""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Sub JK_JSON_Generuj_Wydruk(ByVal TrnID As Integer, ByVal Standardowy As Integer, ByVal Wydruk_ID As String, ByVal Plik_Wynikowy_Sciezka As String, ByVal Wydruk_Nazwa As String, ByVal _KEY As String)
-        Dim ret As String
         If My.Settings.Tylko_Pobieranie_XML.ToUpper().Trim() = "TAK" Then
             Context.Response.Write(Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!"))
             Exit Sub
@@ -129,17 +128,14 @@ Partial Public Class MilaTia
             Context.Response.Write(Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!"))
             Exit Sub
         End If
-        ret = Generuj_Wydruk("JK_Generuj_Wydruk", Me, _KEY, "Trn_TrnID = " & TrnID, CInt(IIf(Standardowy = 1, 0, 1)), CInt(Wydruk_ID), Plik_Wynikowy_Sciezka, Wydruk_Nazwa, JK_Wydruki_WEB_Class.Rodzaj_Dokumentu.Handlowy, Nothing)
-        Context.Response.Write(ret)
+        Context.Response.Write(Generuj_Wydruk("JK_Generuj_Wydruk", Me, _KEY, "Trn_TrnID = " & TrnID, CInt(IIf(Standardowy = 1, 0, 1)), CInt(Wydruk_ID), Plik_Wynikowy_Sciezka, Wydruk_Nazwa, JK_Wydruki_WEB_Class.Rodzaj_Dokumentu.Handlowy, Nothing))
     End Sub
 
     <WebMethod(Description:="(id:92) Parametry: TrnID as String (par.wymagany), Standardowy As String (par.wymagany), Wydruk_ID As String (par.wymagany), Plik_Wynikowy_Sciezka As String (par.opcjonalny), Wydruk_Nazwa As String (par.opcjonalny), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""Plik_Wynikowy_Sciezka"":""c:\"",""Wydruk_Nazwa"":""Wydruk.pdf""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
     Public Function JK_Generuj_Wydruk(ByVal TrnID As Integer, ByVal Standardowy As Integer, ByVal Wydruk_ID As String, ByVal Plik_Wynikowy_Sciezka As String, ByVal Wydruk_Nazwa As String, ByVal _KEY As String) As String
-        Dim ret As String
         If My.Settings.Tylko_Pobieranie_XML.ToUpper().Trim() = "TAK" Then Return Return_Blad("Włączono tylko pobieranie plików XML! Pozostałe funkcje NIE działają!")
         If Not Sprawdz_upr_do_metody(92, _KEY) Then Return Return_Blad("Włączono ograniczenie dostępu do metod hasłem - wynik kontroli: Brak uprawnień do metody!")
-        ret = Generuj_Wydruk("JK_Generuj_Wydruk", Me, _KEY, "Trn_TrnID = " & TrnID, CInt(IIf(Standardowy = 1, 0, 1)), CInt(Wydruk_ID), Plik_Wynikowy_Sciezka, Wydruk_Nazwa, JK_Wydruki_WEB_Class.Rodzaj_Dokumentu.Handlowy, Nothing)
-        Return ret
+        Return Generuj_Wydruk("JK_Generuj_Wydruk", Me, _KEY, "Trn_TrnID = " & TrnID, CInt(IIf(Standardowy = 1, 0, 1)), CInt(Wydruk_ID), Plik_Wynikowy_Sciezka, Wydruk_Nazwa, JK_Wydruki_WEB_Class.Rodzaj_Dokumentu.Handlowy, Nothing)
     End Function
 
     <WebMethod(Description:="(id:92) Parametry: Sciezka_Pliku_Wydruku As String (par.opcjonalny), Nazwa_Wydruku As String (par.wymagany), _KEY As String (par.wymagany). Zwracana wartość: wykonanie poprawne {""success"":true,""results"":{""Dane_Wydruku_Base64"":""fsdfsdfffwr3rer""},""totalcount"":0}, jeśli błąd {""success"":false,""results"":{""error"":""komunikat błędu""},""totalcount"":0}")>
