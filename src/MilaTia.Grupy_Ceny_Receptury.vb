@@ -107,7 +107,6 @@ Partial Public Class MilaTia
                     Else
                         If _Tabela_RET.Rows.Count > 0 Then
                             Dim _Lista_kodow_zdjec As New StringBuilder
-                            Dim _Kody_zdjec As String = ""
                             Dim _ret As String = Logowanie_Do_Optimy("JK_pobierz_liste_zdjec_towarow", Me, _KEY)
                             If _ret = _Odp_OK Then
                                 For Each _wiersz As DataRow In _Tabela_RET.Rows

@@ -75,7 +75,6 @@ Partial Public Class MilaTia
                 End If
                 If _DT.Rows.Count > 0 Then
                     Dim _sb_Zdjecia_base64 As New StringBuilder
-                    Dim _Kod_Contrahenta As String = ""
                     Dim _Logowanie_Odp As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_JSON_pobierz_liste_zdjec_marek", Me, _KEY)
                     If _Logowanie_Odp = _Odp_OK Then
                         For Each row As DataRow In _DT.Rows
@@ -134,7 +133,6 @@ Partial Public Class MilaTia
                 End If
                 If _DT.Rows.Count > 0 Then
                     Dim _sb_Zdjecia_base64 As New StringBuilder
-                    Dim _Kod_Contrahenta As String = ""
                     Dim _Logowanie_Odp As String = GenerujDokumenty.Logowanie_Do_Optimy("JK_JSON_pobierz_liste_zdjec_producentow", Me, _KEY)
                     If _Logowanie_Odp = _Odp_OK Then
                         For Each row As DataRow In _DT.Rows
