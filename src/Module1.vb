@@ -606,20 +606,20 @@ Module Module1
             Try
                 Dim jsonParser As New System.Net.Json.JsonTextParser()
                 Dim obj As System.Net.Json.JsonObject = jsonParser.Parse(jsonText)
-                Dim num As System.Net.Json.JsonObjectCollection = New System.Net.Json.JsonObjectCollection
-                num.Add(obj)
-                Dim obj2 As Object = num.Item(0)
-                If obj2.GetType.Name = "JsonArrayCollection" Then
+                Dim _kolekcja As System.Net.Json.JsonObjectCollection = New System.Net.Json.JsonObjectCollection
+                _kolekcja.Add(obj)
+                Dim _korzen As Object = _kolekcja.Item(0)
+                If _korzen.GetType.Name = "JsonArrayCollection" Then
                     Dim _nr As Integer = 0
-                    For Each obj3 In obj2
+                    For Each _pozycja In _korzen
                         _nr += 1
-                        _Last_Error = dekoduj_dane2(obj3, Format(_nr, "000000") & "__", 0)
+                        _Last_Error = dekoduj_dane2(_pozycja, Format(_nr, "000000") & "__", 0)
                         If _Last_Error <> _Odp_OK Then
                             Return _Last_Error
                         End If
                     Next
                 Else
-                    _Last_Error = dekoduj_dane2(obj2, "", 0)
+                    _Last_Error = dekoduj_dane2(_korzen, "", 0)
                     If _Last_Error <> _Odp_OK Then
                         Return _Last_Error
                     End If
@@ -630,22 +630,22 @@ Module Module1
             End Try
         End If
     End Function
-    Private Function dekoduj_dane2(ByVal obj4 As Object, _name As String, _poziom As Integer) As String
+    Private Function dekoduj_dane2(ByVal _kolekcja As Object, _name As String, _poziom As Integer) As String
         Try
-            For i As Integer = 0 To obj4.count - 1
-                Select Case obj4(i).GetType.Name
+            For i As Integer = 0 To _kolekcja.count - 1
+                Select Case _kolekcja(i).GetType.Name
                     Case "JsonStringValue"
-                        pom_tbl.Add(New Object() {_poziom, _name & obj4(i).name, obj4(i).value})
+                        pom_tbl.Add(New Object() {_poziom, _name & _kolekcja(i).name, _kolekcja(i).value})
                     Case "JsonBooleanValue"
-                        pom_tbl.Add(New Object() {_poziom, _name & obj4(i).name, IIf(IsNothing(obj4(i).value), "", obj4(i).value)})
+                        pom_tbl.Add(New Object() {_poziom, _name & _kolekcja(i).name, IIf(IsNothing(_kolekcja(i).value), "", _kolekcja(i).value)})
                     Case "JsonNumericValue"
-                        pom_tbl.Add(New Object() {_poziom, _name & obj4(i).name, obj4(i).value})
+                        pom_tbl.Add(New Object() {_poziom, _name & _kolekcja(i).name, _kolekcja(i).value})
                     Case "JsonArrayCollection"
-                        If obj4(i).count > 0 Then
+                        If _kolekcja(i).count > 0 Then
                             Dim name2 As String = _name
-                            _name = _name & obj4(i).name
+                            _name = _name & _kolekcja(i).name
                             If _name.Trim <> "" Then _name = _name & "_"
-                            _Last_Error = dekoduj_dane2(obj4(i), _name, _poziom + 1)
+                            _Last_Error = dekoduj_dane2(_kolekcja(i), _name, _poziom + 1)
                             If _Last_Error <> _Odp_OK Then
                                 Return _Last_Error
                             End If
@@ -653,15 +653,15 @@ Module Module1
                         End If
                     Case "JsonObjectCollection"
                         Dim name3 As String = _name
-                        _name = _name & obj4(i).name
+                        _name = _name & _kolekcja(i).name
                         If _name.Trim <> "" Then _name = _name & "_"
-                        _Last_Error = dekoduj_dane2(obj4(i), _name, _poziom + 1)
+                        _Last_Error = dekoduj_dane2(_kolekcja(i), _name, _poziom + 1)
                         If _Last_Error <> _Odp_OK Then
                             Return _Last_Error
                         End If
                         _name = name3
                     Case Else
-                        Return Return_Blad("Nie obsługiwany typ danych: " & obj4(i).GetType.Name)
+                        Return Return_Blad("Nie obsługiwany typ danych: " & _kolekcja(i).GetType.Name)
                 End Select
             Next i
             Return _Odp_OK
