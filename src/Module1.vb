@@ -261,8 +261,7 @@ Module Module1
                     New Char(encDestination.GetCharCount(bytDestination, 0,
                 bytDestination.Length) - 1) {}
             encDestination.GetChars(bytDestination, 0, bytDestination.Length, _res, 0)
-            Dim res As String = New String(_res)
-            Return res
+            Return New String(_res)
         End With
 
     End Function
@@ -280,8 +279,7 @@ Module Module1
                         New Char(encSource.GetCharCount(bytDestination, 0,
                     bytDestination.Length - 1)) {}
                 encSource.GetChars(bytDestination, 0, bytDestination.Length, _res, 0)
-                Dim res As String = New String(_res)
-                Return res
+                Return New String(_res)
             End With
         Else
             Return ""
@@ -375,7 +373,7 @@ Module Module1
                 End If
                 If dt.Rows.Count > 0 Then
                     Dim tw As New System.Text.StringBuilder
-                    Dim tp As New System.Text.StringBuilder
+                    Dim tp As System.Text.StringBuilder
                     For Each row As DataRow In dt.Rows
                         If tw.Length > 0 Then tw.Append(",")
 
@@ -414,7 +412,7 @@ Module Module1
                 End If
                 If dt.Rows.Count > 0 Then
                     Dim tw As New System.Text.StringBuilder
-                    Dim tp As New System.Text.StringBuilder
+                    Dim tp As System.Text.StringBuilder
                     For Each row As DataRow In dt.Rows
                         If tw.Length > 0 Then tw.Append(",")
                         tp = New System.Text.StringBuilder
@@ -448,9 +446,8 @@ Module Module1
                     Return _Last_Error
                 End If
                 If dt.Rows.Count > 0 Then
-                    Dim xtw As New System.Text.StringBuilder
                     Dim tw As New System.Text.StringBuilder
-                    Dim tp As New System.Text.StringBuilder
+                    Dim tp As System.Text.StringBuilder
                     For Each row As DataRow In dt.Rows
                         tp = New System.Text.StringBuilder
                         For Each column As DataColumn In dt.Columns
@@ -460,8 +457,7 @@ Module Module1
                         If tw.Length > 0 Then tw.Append(",")
                         tw.Append("{") : tw.Append(tp) : tw.Append("}")
                     Next row
-                    xtw.Append(tw)
-                    Return Return_OK_tablica(xtw.ToString, dt.Rows.Count)
+                    Return Return_OK_tablica(tw.ToString, dt.Rows.Count)
                 Else
                     Return Return_Blad("Brak rekordów (kolumny: " & IIf(_Kolumny.Trim = "", "*", _Kolumny.Trim) & " oraz warunek: " & IIf(_Warunek.Trim.Replace("\'", "'").Replace("\""", """") = "", "empty", _Warunek.Trim.Replace("\'", "'").Replace("\""", """")) & ")")
                 End If
@@ -535,7 +531,7 @@ Module Module1
     Public Function encodePassword(_User As String, _Pass As String, _Baza As String) As String
         Dim _Session_Val_Start As Date = Now
         Dim _Session_Val_End As Date = _Session_Val_Start.AddMinutes(30)
-        Dim _Session_Key As String = CalculateSHA256Hash((_User & "{" & Format(_Session_Val_End, "yyyy-MMdd-HHmm-ss") & "}" & "{" & _Baza & "}" & "{" & Format(_Session_Val_Start, "yyyy-MMdd-HHmm-ss") & "}" & _Pass).ToString).ToLower()
+        Dim _Session_Key As String = CalculateSHA256Hash(_User & "{" & Format(_Session_Val_End, "yyyy-MMdd-HHmm-ss") & "}" & "{" & _Baza & "}" & "{" & Format(_Session_Val_Start, "yyyy-MMdd-HHmm-ss") & "}" & _Pass).ToLower()
 
         Tabela_WykonajPolecenie_Local("update JK_Session set JK_Session_Arch = 1 where JK_Session_User = '" & Replace(_User, "'", "''") & "' and JK_Session_Baza = '" & Replace(_Baza, "'", "''") & "'", True)
 
@@ -558,7 +554,7 @@ Module Module1
 #Region "Funkcje_Zwracaja_Odpowiedz"
     Public Function Return_Blad(_Tekst As String) As String
         _writeFileLOG("{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & _Tekst & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}", _GarlaTo_WS_Optima)
-        Return "{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & JSON_Tekst(_Tekst.ToString) & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
+        Return "{" & Chr(34) & "success" & Chr(34) & ":false," & Chr(34) & "results" & Chr(34) & ":{" & Chr(34) & "error" & Chr(34) & ":" & Chr(34) & JSON_Tekst(_Tekst) & Chr(34) & "}," & Chr(34) & "totalcount" & Chr(34) & ":0}"
     End Function
 
     ''' <summary>Text as it stands between the quotes of a JSON string: backslash, quote and control characters escaped.</summary>
