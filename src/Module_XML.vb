@@ -44,24 +44,22 @@ Module Module_XML
                 Dim FName As String = m.Groups("fileName").Value
                 Dim FSize As String = m.Groups("size").Value
 
-                Dim _l As String = m.Groups("fileName").Value
-
                 ' A line starting with "d" (the Unix permission column) is a directory and is
                 ' walked recursively. Its photos are still stored flat in the one local folder
                 ' under their bare names.
                 If Mid(linia, 1, 1).ToUpper = "D" Then
                     'Jesli folder to rekurencja
-                    Pobierz_Pliki_Z_FTP(_Adres & "/" & _l, _form)
+                    Pobierz_Pliki_Z_FTP(_Adres & "/" & FName, _form)
                 Else
                     'Jeżeli plik to: sprawdz czy jpg
                     Dim folderZdjec As String = JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\")
                     ' ".JPG" may appear anywhere in the name, and case is ignored. The path check
                     ' keeps files inside the photo folder, so a listed name that resolves outside
                     ' it (for example one containing "..\") is neither added nor downloaded.
-                    If InStrRev(_l.ToUpper, ".JPG") > 0 AndAlso Sciezka_W_Folderze(folderZdjec, folderZdjec & _l) Then
+                    If InStrRev(FName.ToUpper, ".JPG") > 0 AndAlso Sciezka_W_Folderze(folderZdjec, folderZdjec & FName) Then
                         'Pobierz Pliki Jeżeli trzeba
-                        Pliki_Z_FTP.Add(_l)
-                        Dim plik As String = folderZdjec & _l 'z aktualizacją
+                        Pliki_Z_FTP.Add(FName)
+                        Dim plik As String = folderZdjec & FName 'z aktualizacją
                         Dim F As New FileInfo(plik)
 
                         ' File.Exists must come first: OrElse then skips F.Length for a missing
@@ -71,7 +69,7 @@ Module Module_XML
                             Try
                                 ' A failed download is logged, and the loop goes on with the next
                                 ' entry.
-                                WC.DownloadFile(_Adres & "/" & _l, JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\") & _l)
+                                WC.DownloadFile(_Adres & "/" & FName, JK_LastChar(My.Settings.Sciezka_do_Folderu_Zdjec, "\") & JK_LastChar(My.Settings.Folder_Zdjec, "\") & FName)
                             Catch ex As Exception
                                 Dim a_id = 0
                                 _writeFileLOG("Błąd! (Pobierz_Pliki_Z_FTP(0)): " & ex.Message, _form)
@@ -193,9 +191,8 @@ Module Module_XML
                         ' then "123". For codes of four characters or fewer Mid returns "", which
                         ' every name contains, so step one alone decides.
                         Fragment_Kodu = Mid(_Wiersz("twr_kod"), 5, 3)
-                        Dim wynik2 = wynik.ToArray()
                         Dim foty2 As New ArrayList
-                        foty2.AddRange(Array.FindAll(wynik2, Function(y) y IsNot Nothing AndAlso y.ToString().Contains(Fragment_Kodu)))
+                        foty2.AddRange(Array.FindAll(wynik, Function(y) y IsNot Nothing AndAlso y.ToString().Contains(Fragment_Kodu)))
 
                         'Wyświetlamy wyniki
                         If foty2.Count > 0 Then
@@ -301,9 +298,8 @@ Module Module_XML
                         ' contains the whole code. For example, "ABC-123" also matches
                         ' "ABC-1234.jpg".
                         symbol = _Wiersz("twr_kod")
-                        Dim wynik2 = wynik.ToArray()
                         Dim foty2 As New ArrayList
-                        foty2.AddRange(Array.FindAll(wynik2, Function(y) y IsNot Nothing AndAlso y.ToString().Contains(symbol)))
+                        foty2.AddRange(Array.FindAll(wynik, Function(y) y IsNot Nothing AndAlso y.ToString().Contains(symbol)))
 
                         'Wyświetlamy wyniki
                         If foty2.Count > 0 Then
@@ -357,42 +353,36 @@ Module Module_XML
         Naglowek_XML = _Naglowek_XML
 
         'FILTR po Kontrahencie
-        Dim _KOD1 = Tabela_Select_Local("Knt_Kod", "cdn.kontrahenci", "Knt_KntID = " & _KntID, "", False, 0, 0)
+        Dim _Kontrahent = Tabela_Select_Local("Knt_Kod", "cdn.kontrahenci", "Knt_KntID = " & _KntID, "", False, 0, 0)
 
         'pobieramy jeżeli jest kod kontrahenta!
-        If (_KOD1.Rows.Count > 0) Then
+        If (_Kontrahent.Rows.Count > 0) Then
 
             ' Grupa comes out as "[code] name".
             Dim Pola_Zapytania As String = " '[' + CDN.TwrGrupy.TwG_Kod + '] ' + CDN.TwrGrupy.TwG_Nazwa AS Grupa, twr_twrid, isnull((SELECT top(1) Mrk_Nazwa FROM CDN.Marki WHERE (Mrk_MrkId = Twr_MrkId)),'') as Twr_MrkId, Twr_KosztKGO, Twr_WagaKG, CDN.TwrCeny.TwC_Wartosc AS Cena_Netto, TwrCeny_1.TwC_Wartosc AS Cena_Brutto, CDN.Towary.Twr_Kod, CDN.Towary.Twr_Nazwa, CDN.Towary.Twr_EAN, CDN.Towary.Twr_URL, CDN.Towary.Twr_Opis, CDN.Towary.Twr_JM, CDN.Towary.Twr_Stawka, derivedtbl_1.Dostepne"
             'zakres
             If (My.Settings._XML_v3_Eksportuj_Cene_Klienta.Trim.ToUpper = "TAK") Then
-                Dim _t = ""
                 ' The customer price comes from the price list number stored in the customer's
                 ' Knt_Ceny. It is NULL when the product has no price there; <cena> then takes the
                 ' net price (Cena_Netto).
-                _t = " , (SELECT top(1) CDN.TwrCeny.TwC_Wartosc FROM CDN.Kontrahenci INNER JOIN CDN.TwrCeny ON CDN.Kontrahenci.Knt_Ceny = CDN.TwrCeny.TwC_TwCNumer WHERE (CDN.TwrCeny.TwC_TwrID = twr_twrid ) AND (CDN.Kontrahenci.Knt_KntId = " & _KntID & ")) as cena_KNT "
-                Pola_Zapytania &= _t
+                Pola_Zapytania &= " , (SELECT top(1) CDN.TwrCeny.TwC_Wartosc FROM CDN.Kontrahenci INNER JOIN CDN.TwrCeny ON CDN.Kontrahenci.Knt_Ceny = CDN.TwrCeny.TwC_TwCNumer WHERE (CDN.TwrCeny.TwC_TwrID = twr_twrid ) AND (CDN.Kontrahenci.Knt_KntId = " & _KntID & ")) as cena_KNT "
             End If
 
             'zakres
             If (My.Settings._XML_v3_Zakresy_Ilosci_z_Atrybutu.Trim.ToUpper = "TAK") Then
-                Dim _t = ""
-
                 ' Both columns read the same attribute, whose text is expected as "min;max".
                 ' zakres_XML_1 supplies the minimum and zakres_XML_2 the maximum.
-                _t = " , isnull( (SELECT  TOP (1) TwA_WartoscTxt " &
+                Pola_Zapytania &= " , isnull( (SELECT  TOP (1) TwA_WartoscTxt " &
                                 "FROM CDN.TwrAtrybuty " &
                                 " WHERE (TwA_DeAId = " & _
                                              My.Settings._XML_v3_Zakresy_Ilosci_z_IDAtrybutu & ") AND " &
                                              "(TwA_TwrId = twr_twrid)) ,0) as zakres_XML_1 "
-                Pola_Zapytania &= _t
 
-                _t = " , isnull( (SELECT  TOP (1) TwA_WartoscTxt " &
+                Pola_Zapytania &= " , isnull( (SELECT  TOP (1) TwA_WartoscTxt " &
                                 "FROM CDN.TwrAtrybuty " &
                                 " WHERE (TwA_DeAId = " & _
                                              My.Settings._XML_v3_Zakresy_Ilosci_z_IDAtrybutu & ") AND " &
                                              "(TwA_TwrId = twr_twrid)) ,0) as zakres_XML_2 "
-                Pola_Zapytania &= _t
             End If
 
             Dim Warunek_Towary As String
@@ -417,7 +407,7 @@ Module Module_XML
             ' doubled so it stays a single N'' literal.
             Dim Warunki_Filtrowania As String = "(CDN.TwrCeny.TwC_TwCNumer = " & My.Settings.Cena_Netto & ") " &
                                       IIf(My.Settings._XML_v3_Eksportuj_Zerowe_Stany.Trim.ToUpper = "TAK", "", "  and (dostepne > 0) ") &
-                                      " AND (CDN.TwrAtrybuty.TwA_DeAId = " & My.Settings._XML_v3_ID_TWR_ATR_KNT & ") and (CDN.TwrAtrybuty.TwA_WartoscTxt = N'" & _KOD1.Rows(0)("Knt_Kod").ToString.Replace("'", "''") & "') " &
+                                      " AND (CDN.TwrAtrybuty.TwA_DeAId = " & My.Settings._XML_v3_ID_TWR_ATR_KNT & ") and (CDN.TwrAtrybuty.TwA_WartoscTxt = N'" & _Kontrahent.Rows(0)("Knt_Kod").ToString.Replace("'", "''") & "') " &
                                       "AND (TwrCeny_1.TwC_TwCNumer = " & My.Settings.Cena_Brutto & ") "
             Warunki_Filtrowania &= " and (CDN.TwrGrupy.TwG_GIDTyp = - 16) AND (CDN.TwrGrupy.TwG_GrOTyp = - 16) "
 
