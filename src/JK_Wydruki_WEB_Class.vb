@@ -124,7 +124,7 @@ Public Class JK_Wydruki_WEB_Class
                 _session = GenerujDokumenty.Login.CreateSession()
                 Dim _dictionary As CDNLib.Dictionary = _session.CreateObject("CDNLib.Dictionary")
                 Dim _wydrukObj = _session.CreateObject("CDN.WydrFormat")
-                Dim _DokumentObj As New Object
+                Dim _DokumentObj As Object
                 Dim _ZmiennaObjIdentyfikator = _session.CreateObject("CDN.ZmiennaDyn")
 
                 If _Rodzaj_Dokumentu <> Rodzaj_Dokumentu.Nieokreslony Then
@@ -381,7 +381,7 @@ Public Class JK_Wydruki_WEB_Class
                 Catch ex As Exception
                     Return_Blad("Błąd wydruku: (Ustalenie_Nazwy_Pliku) " & ex.Message)
                 End Try
-                Dim _Sciezka_Plik_Pelen = (_Sciezka_Plik & _Nazwa_Plik).ToString.Replace("/", "_")
+                Dim _Sciezka_Plik_Pelen = (_Sciezka_Plik & _Nazwa_Plik).Replace("/", "_")
 
                 If InStrRev(_Sciezka_Plik_Pelen, ".") > 0 Then
                     _Sciezka_Plik_Pelen = Mid(_Sciezka_Plik_Pelen, 1, InStrRev(_Sciezka_Plik_Pelen, ".") - 1) & IIf(_Pliki_Wynikowe.Count + 1 > 1, "_" & Chr(64 + _Pliki_Wynikowe.Count + 1), "") & Mid(_Sciezka_Plik_Pelen, InStrRev(_Sciezka_Plik_Pelen, "."))
@@ -389,9 +389,9 @@ Public Class JK_Wydruki_WEB_Class
                     _Sciezka_Plik_Pelen = _Sciezka_Plik_Pelen & IIf(_Pliki_Wynikowe.Count + 1 > 1, "_" & Chr(64 + _Pliki_Wynikowe.Count + 1), "")
                 End If
 
-                _Pliki_Wynikowe.Add(_Sciezka_Plik_Pelen.ToString.Replace("/", "_"))
+                _Pliki_Wynikowe.Add(_Sciezka_Plik_Pelen.Replace("/", "_"))
 
-                _wydrukObj.PlikDocelowy = _Sciezka_Plik_Pelen.ToString.Replace("/", "_")
+                _wydrukObj.PlikDocelowy = _Sciezka_Plik_Pelen.Replace("/", "_")
                 _wydrukObj.EMAIL_ATTACHFILEPREFIX = _Nazwa_Plik
                 _wydrukObj.Wykonaj(_dictionary)
 
@@ -406,22 +406,22 @@ Public Class JK_Wydruki_WEB_Class
     Sub Kopiuj_Folder_WEB(ByVal _SourcePath As String, ByVal _DestinationPath As String)
         If Not System.IO.Directory.Exists(_DestinationPath) Then System.IO.Directory.CreateDirectory(_DestinationPath)
         _DestinationPath = JK_LastChar(_DestinationPath, "\")
-        Dim lista() As String
-        Dim _file() As String
-        Dim listaPP() As String
-        Dim _filePP() As String
-        lista = IO.Directory.GetFiles(_SourcePath, "*.*")
-        For Each Item_File In lista
-            _filePP = Item_File.Split("\")
-            IO.File.Copy(Item_File, _DestinationPath & _filePP(_filePP.Length - 1), True)
+        Dim lista_plikow() As String
+        Dim _czesci_folderu() As String
+        Dim lista_folderow() As String
+        Dim _czesci_pliku() As String
+        lista_plikow = IO.Directory.GetFiles(_SourcePath, "*.*")
+        For Each Item_File In lista_plikow
+            _czesci_pliku = Item_File.Split("\")
+            IO.File.Copy(Item_File, _DestinationPath & _czesci_pliku(_czesci_pliku.Length - 1), True)
         Next
-        listaPP = IO.Directory.GetDirectories(_SourcePath)
-        For Each Item_Dir In listaPP
-            _file = Item_Dir.Split("\")
-            If _file.Length > 1 Then
-                Kopiuj_Folder_WEB(Item_Dir, _DestinationPath & _file(_file.Length - 1))
+        lista_folderow = IO.Directory.GetDirectories(_SourcePath)
+        For Each Item_Dir In lista_folderow
+            _czesci_folderu = Item_Dir.Split("\")
+            If _czesci_folderu.Length > 1 Then
+                Kopiuj_Folder_WEB(Item_Dir, _DestinationPath & _czesci_folderu(_czesci_folderu.Length - 1))
             Else
-                Kopiuj_Folder_WEB(Item_Dir, _DestinationPath & _file(0))
+                Kopiuj_Folder_WEB(Item_Dir, _DestinationPath & _czesci_folderu(0))
             End If
         Next
     End Sub
