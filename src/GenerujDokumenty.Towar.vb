@@ -4,7 +4,7 @@ Imports CDNBase
 Imports CDNHlmn
 Imports CDNLib
 Imports CDNTwrb1
-Imports IOP_KASBOLib
+Imports OP_KASBOLib
 Imports IsolationLevel = System.Data.IsolationLevel
 
 Partial Module GenerujDokumenty

@@ -18,7 +18,7 @@ Imports JK_Bibliotekax_4.Myapp_Cfg_JK_Parametry_Gen_Class
 Imports Microsoft.Win32
 Imports System.Xml.XPath
 Imports System.Data.SqlClient
-Imports ICDNBase
+Imports CDNBase
 Imports System.Xml.Serialization
 
 Public Module JK_Wydruki_WEB_Module

@@ -16,7 +16,7 @@ Imports System.Xml
 Imports MilaTia.Module1
 Imports Newtonsoft.Json
 Imports CDNHlmn
-Imports IOP_KASBOLib
+Imports OP_KASBOLib
 
 
 Partial Public Class MilaTia

@@ -5,8 +5,6 @@ Imports System.ComponentModel
 Imports System.Text
 Imports System.Data
 Imports ADODB
-Imports ICDNHeal.DefinicjaDokumentow
-Imports ICDNHeal.KodyDokumentow
 Imports Heal_Dokument_Lib
 
 

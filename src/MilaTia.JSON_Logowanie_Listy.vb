@@ -8,18 +8,12 @@ Imports System.Net.Json
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports ADODB
-Imports ICDNBase.mZarzadzanieBazami
 Imports JK_Bibliotekax_4
 
-Imports IOP_KASBOLib.IOperatorzy
-Imports IOP_KASBOLib.IApplication
-Imports IOP_KASBOLib.ISettings
-Imports IOP_KASBOLib.IModuleGateway
-Imports IOP_KASBOLib.IDatabases
-Imports ICDNTwrb1
-Imports IOP_KASBOLib
-Imports ICDNHeal
-Imports ICDNHlmn
+Imports CDNTwrb1
+Imports OP_KASBOLib
+Imports CDNHeal
+Imports CDNHlmn
 
 
 Partial Public Class MilaTia

@@ -4,12 +4,12 @@ Imports System.ComponentModel
 Imports ADODB
 Imports System.Text
 Imports System.Data
-Imports ICDNBase
-Imports ICDNTwrb1
-Imports ICDNHeal
-Imports ICDNHlmn
+Imports CDNBase
+Imports CDNTwrb1
+Imports CDNHeal
+Imports CDNHlmn
 Imports System.Xml
-Imports IOP_KASBOLib
+Imports OP_KASBOLib
 
 Partial Public Class MilaTia
     Inherits System.Web.Services.WebService
