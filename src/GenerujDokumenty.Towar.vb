@@ -36,35 +36,35 @@ Partial Module GenerujDokumenty
                     ' saved and OK is returned.
                     Dim cena As CDNTwrb1.Cena = Towar.Ceny.Item(" TwC_TwCNumer = " & _TwCNumer)
 
-                    For Each kontrach In _jsonArray
+                    For Each _pole In _jsonArray
 
                         ' Each entry holds the field name at Item(1) and the value at Item(2).
                         ' Entries with an empty value are skipped, so this call cannot clear a
                         ' field.
-                        If kontrach.Item(2).ToString.Trim <> "" Then
+                        If _pole.Item(2).ToString.Trim <> "" Then
 
                             ' Field names are trimmed and matched without regard to case. Unknown
                             ' names are ignored, and a repeated name keeps its last value.
-                            Select Case kontrach.Item(1).ToString.Trim.ToUpper
+                            Select Case _pole.Item(1).ToString.Trim.ToUpper
                                 Case "TwC_Aktualizacja".ToUpper
-                                    cena.Aktualizacja = kontrach.Item(2).ToString.Trim
+                                    cena.Aktualizacja = _pole.Item(2).ToString.Trim
 
                                 Case "TwC_Marza".ToUpper
                                     ' The decimal point becomes a comma before the value is
                                     ' assigned, so "12.5" is passed as "12,5".
-                                    cena.Marza = kontrach.Item(2).ToString.Trim.Replace(".", ",")
+                                    cena.Marza = _pole.Item(2).ToString.Trim.Replace(".", ",")
 
                                 Case "TwC_MarzaWStu".ToUpper
-                                    cena.MarzaWStu = kontrach.Item(2).ToString.Trim.Replace(".", ",")
+                                    cena.MarzaWStu = _pole.Item(2).ToString.Trim.Replace(".", ",")
 
                                 Case "TwC_NazwaCeny".ToUpper
-                                    cena.NazwaCeny = kontrach.Item(2).ToString.Trim
+                                    cena.NazwaCeny = _pole.Item(2).ToString.Trim
 
                                 Case "TwC_Offset".ToUpper
-                                    cena.Offset = kontrach.Item(2).ToString.Trim.Replace(".", ",")
+                                    cena.Offset = _pole.Item(2).ToString.Trim.Replace(".", ",")
 
                                 Case "TwC_Wartosc".ToUpper
-                                    cena.Wartosc = kontrach.Item(2).ToString.Trim.Replace(".", ",")
+                                    cena.Wartosc = _pole.Item(2).ToString.Trim.Replace(".", ",")
 
                             End Select
                         End If
@@ -138,64 +138,64 @@ Partial Module GenerujDokumenty
 
                 '---------------------------------------------------------------------
 
-                For Each kontrach In _jsonArray
+                For Each _pole In _jsonArray
 
-                    If kontrach.Item(2).ToString.Trim <> "" Then
+                    If _pole.Item(2).ToString.Trim <> "" Then
 
-                        Select Case kontrach.Item(1).ToString.Trim.ToUpper
+                        Select Case _pole.Item(1).ToString.Trim.ToUpper
                             Case "Twr_Kod".ToUpper
-                                Towar.Kod = kontrach.Item(2).ToString.Trim
+                                Towar.Kod = _pole.Item(2).ToString.Trim
 
                             Case "Twr_EdycjaOpisu".ToUpper
-                                Towar.EdycjaOpisu = kontrach.Item(2).ToString.Trim
+                                Towar.EdycjaOpisu = _pole.Item(2).ToString.Trim
 
                             Case "Twr_EdycjaNazwy".ToUpper
-                                Towar.EdycjaNazwy = kontrach.Item(2).ToString.Trim
+                                Towar.EdycjaNazwy = _pole.Item(2).ToString.Trim
 
                             Case "Twr_JMCalkowite".ToUpper
-                                Towar.JMCalkowite = kontrach.Item(2).ToString.Trim
+                                Towar.JMCalkowite = _pole.Item(2).ToString.Trim
 
                             Case "Twr_SplitPay".ToUpper
-                                Towar.SplitPay = kontrach.Item(2).ToString.Trim
+                                Towar.SplitPay = _pole.Item(2).ToString.Trim
 
                             Case "Twr_KV7ID".ToUpper
-                                If kontrach.Item(2).ToString.Trim <> "" Then
+                                If _pole.Item(2).ToString.Trim <> "" Then
                                     ' The JPK_V7 code is turned into its row id. An unknown code
                                     ' leaves no rows, so Rows(0) throws and the call returns an
                                     ' error.
-                                    Dim TableKV7ID As DataTable = Module_JK_Tabele.Tabela_Select_Local("KV7_KV7ID", "CDN.KodyJPKV7", "KV7_Kod = '" & kontrach.Item(2).ToString.Trim.Replace("'", "''") & "'", "", False, 0, 0)
+                                    Dim TableKV7ID As DataTable = Module_JK_Tabele.Tabela_Select_Local("KV7_KV7ID", "CDN.KodyJPKV7", "KV7_Kod = '" & _pole.Item(2).ToString.Trim.Replace("'", "''") & "'", "", False, 0, 0)
                                     Towar.KV7ID = CInt(TableKV7ID.Rows(0).Item("KV7_KV7ID"))
                                 End If
 
                             Case "Twr_KodDostawcy".ToUpper
-                                Towar.KodDostawcy = kontrach.Item(2).ToString.Trim
+                                Towar.KodDostawcy = _pole.Item(2).ToString.Trim
 
                             Case "Twr_EAN".ToUpper
-                                Towar.EAN = kontrach.Item(2).ToString.Trim
+                                Towar.EAN = _pole.Item(2).ToString.Trim
 
                             Case "Twr_NumerKat".ToUpper
-                                Towar.NumerKat = kontrach.Item(2).ToString.Trim
+                                Towar.NumerKat = _pole.Item(2).ToString.Trim
 
                             Case "Twr_TwGGIDNumer".ToUpper
-                                Towar.TwGGIDNumer = kontrach.Item(2).ToString.Trim
+                                Towar.TwGGIDNumer = _pole.Item(2).ToString.Trim
 
                             Case "Twr_Produkt".ToUpper
-                                Towar.Produkt = kontrach.Item(2).ToString.Trim
+                                Towar.Produkt = _pole.Item(2).ToString.Trim
 
                             Case "Twr_Typ".ToUpper  '0 '<Option value="0">Towar</option><Option value="16">Usługa</option>
-                                Towar.Typ = kontrach.Item(2).ToString.Trim
+                                Towar.Typ = _pole.Item(2).ToString.Trim
 
                             Case "Twr_Nazwa".ToUpper
-                                Towar.Nazwa = kontrach.Item(2).ToString.Trim
+                                Towar.Nazwa = _pole.Item(2).ToString.Trim
 
                             Case "Twr_Opis".ToUpper
-                                Towar.Opis = kontrach.Item(2).ToString.Trim
+                                Towar.Opis = _pole.Item(2).ToString.Trim
 
                             Case "Twr_Stawka".ToUpper
                                 ' ZW and NP set a zero rate with flag 1 or 4. Any other value is a
                                 ' numeric rate with flag 2; for example "8.5" becomes 8,5. The
                                 ' sales and purchase fields always receive the same values.
-                                Select Case kontrach.Item(2).ToString.Trim.ToUpper
+                                Select Case _pole.Item(2).ToString.Trim.ToUpper
                                     Case "ZW".ToUpper
                                         Towar.Stawka = 0
                                         Towar.StawkaZak = 0
@@ -209,18 +209,18 @@ Partial Module GenerujDokumenty
                                     Case Else
                                         ' CDbl parses with the current culture, so the comma form
                                         ' only reads as a decimal under a comma-decimal culture.
-                                        Towar.Stawka = CDbl(kontrach.Item(2).ToString.Trim.Replace(".", ","))
-                                        Towar.StawkaZak = CDbl(kontrach.Item(2).ToString.Trim.Replace(".", ","))
+                                        Towar.Stawka = CDbl(_pole.Item(2).ToString.Trim.Replace(".", ","))
+                                        Towar.StawkaZak = CDbl(_pole.Item(2).ToString.Trim.Replace(".", ","))
                                         Towar.Flaga = 2
                                         Towar.FlagaZak = 2
                                 End Select
 
 
                             Case "Twr_JM".ToUpper
-                                Towar.JM = kontrach.Item(2).ToString.Trim
+                                Towar.JM = _pole.Item(2).ToString.Trim
                             ' Unrecognised field names are ignored.
                             Case Else
-                                Dim tmp As Object = kontrach.Item(2).ToString.Trim
+                                Dim tmp As Object = _pole.Item(2).ToString.Trim
                         End Select
 
                     End If
