@@ -148,9 +148,7 @@ Partial Module GenerujDokumenty
                     DokZaliczkaHAMag.TypDokumentu = 302 'Typ dokumentu docelowego. Typ dokumentu, po przekształceniu którego dokument obecny powinien pojawić się na pozycji.
                     DokZaliczkaHAMag.OryginalID = _TrN_TrNID_FPF 'Identyfikator FPF, do ktorej zrobiona jest zaliczka
 
-                    Dim numerator As OP_KASBOLib.Numerator = New OP_KASBOLib.NumeratorClass
-                    ' The new NumeratorClass instance is replaced at once by the document's own
-                    ' numerator, so the settings below apply to this document.
+                    Dim numerator As OP_KASBOLib.Numerator
                     numerator = DokZaliczkaHAMag.Numerator
                     ' When both _DDfID and _DDf_Symbol are given, the symbol lookup runs second
                     ' and its definition is the one kept. A non-numeric _DDfID throws in
